@@ -1,12 +1,12 @@
-Imports CylazaFx40.Sysatro.CAS.Domain.Common
+Imports Cylaza.Mediware.CAS.Domain.Common
 Imports System.Data.SqlClient
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.IO
 Imports System.Net.Mail
 Imports System.Text
 Imports System.Web
 Imports System.Web.Configuration
-Imports Cylaza.Sysatro.PdfGenerator
+Imports Cylaza.Mediware.PdfGenerator
 
 Partial Class Pharmacy_PrintPharmacy
     Inherits System.Web.UI.Page
@@ -238,10 +238,10 @@ Partial Class Pharmacy_PrintPharmacy
                         contentsplit = contentsplit.Replace("[department]", billdetails.Rows(0).Item("DPC_DESC").ToString)
                     End If
 
-                    Dim objPharBll As New Cylaza.Sysatro.CAS.Domain.PharmacyBLL
+                    Dim objPharBll As New Cylaza.Mediware.CAS.Domain.PharmacyBLL
                     Dim dtUser As DataTable
                     dtUser = New DataTable
-                    Dim _MenuBLL As New Cylaza.Sysatro.CAS.Domain.MenuBLL
+                    Dim _MenuBLL As New Cylaza.Mediware.CAS.Domain.MenuBLL
                     Dim BillLans As Boolean = False
 
                     dtUser = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
@@ -930,7 +930,7 @@ Partial Class Pharmacy_PrintPharmacy
 
 
                     ' Create the object and Pass the Html Content as Argument
-                    Dim SysatroPDF As Cylaza.Sysatro.PdfGenerator.PDFGenerator = New Cylaza.Sysatro.PdfGenerator.PDFGenerator
+                    Dim SysatroPDF As Cylaza.Mediware.PdfGenerator.PDFGenerator = New Cylaza.Mediware.PdfGenerator.PDFGenerator
                     SysatroPDF.SourceHtmlString = contentsplit
                     Dim strFileName As String = ""
                     ' The file name has one-second resolution, so two prints in the same second
@@ -1023,10 +1023,10 @@ Partial Class Pharmacy_PrintPharmacy
                     contentsplit = contentsplit.Replace("[doctor]", billdetails.Rows(0).Item("DOC_NAME").ToString)
                     contentsplit = contentsplit.Replace("[department]", billdetails.Rows(0).Item("DPC_DESC").ToString)
 
-                    Dim objPharBll As New Cylaza.Sysatro.CAS.Domain.PharmacyBLL
+                    Dim objPharBll As New Cylaza.Mediware.CAS.Domain.PharmacyBLL
                     Dim dtUser As DataTable
                     dtUser = New DataTable
-                    Dim _MenuBLL As New Cylaza.Sysatro.CAS.Domain.MenuBLL
+                    Dim _MenuBLL As New Cylaza.Mediware.CAS.Domain.MenuBLL
                     Dim BillLans As Boolean = False
 
                     dtUser = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
@@ -1403,7 +1403,7 @@ Partial Class Pharmacy_PrintPharmacy
 
 
                     ' Create the object and Pass the Html Content as Argument
-                    Dim SysatroPDF As Cylaza.Sysatro.PdfGenerator.PDFGenerator = New Cylaza.Sysatro.PdfGenerator.PDFGenerator
+                    Dim SysatroPDF As Cylaza.Mediware.PdfGenerator.PDFGenerator = New Cylaza.Mediware.PdfGenerator.PDFGenerator
                     SysatroPDF.SourceHtmlString = contentsplit
                     Dim strFileName As String = ""
                     strFileName = "RES_" & DateTime.Now.ToString("dd_MM_yy_HH_mm_ss") & ".pdf"

@@ -3,8 +3,8 @@ Imports System.Data
 Imports System.Net.Mail
 Imports System.Data.SqlClient
 Imports System.Text
-Imports Cylaza.Sysatro.CAS.Core
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Drawing
 
 Partial Class Pharmacy_PrintPharmacy
@@ -18,14 +18,14 @@ Partial Class Pharmacy_PrintPharmacy
             ' decides whether the medicine-return count or the pharmacy bill count is raised.
             If hfbmcslno.Value <> "" Then
                 If Request("ReqType") = "BL_PrintMedicineReturn" Then
-                    Dim MedReturnbll As New Cylaza.Sysatro.CAS.Domain.MedicineReturnBLL
+                    Dim MedReturnbll As New Cylaza.Mediware.CAS.Domain.MedicineReturnBLL
                     Dim cnt As Integer = 0
                     Dim bmcslno As String = hfbmcslno.Value.ToString
                     cnt = MedReturnbll.GetPrintCount(bmcslno)
                     cnt = cnt + 1
                     MedReturnbll.UpdateBillForPrint(bmcslno, cnt + 1)
                 Else
-                    Dim phbll As New Cylaza.Sysatro.CAS.Domain.PharmacyBLL
+                    Dim phbll As New Cylaza.Mediware.CAS.Domain.PharmacyBLL
                     Dim cnt As Integer = 0
                     Dim bmcslno As String = hfbmcslno.Value.ToString
                     cnt = phbll.GetPrintCount(bmcslno)
@@ -50,7 +50,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim dt_currency As DataTable
         Dim content As String = ""
         Dim rowCount As Integer = 0
-        Dim pettybll As New Cylaza.Sysatro.CAS.Domain.PhPettyCashBLL
+        Dim pettybll As New Cylaza.Mediware.CAS.Domain.PhPettyCashBLL
 
         Dim sb = New StringBuilder
         Dim total As Double = 0.0
@@ -105,6 +105,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' Lines are numbered from 1 in the order the query returns them.
                 For Each dr As DataRow In dt.Select()
                     rowCount += 1
+                    total += Convert.ToDouble(dr("totamt"))
                     sb.AppendLine("<tr>")
                     sb.AppendLine("<td style='width:2px;text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & rowCount & "</td>")
                     sb.AppendLine("<td style='width:5px;text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & Server.HtmlEncode(Convert.ToString(dr("pcc_desc"))) & "</td>")
@@ -115,13 +116,13 @@ Partial Class Pharmacy_PrintPharmacy
                 Next
                 sb.AppendLine("        </tbody></table>")
                 content = content.Replace("[item List]", sb.ToString())
-                ' The total comes from the first row's totamt, not from a sum of the listed lines.
-                ' A zero value still prints, formatted to decimalCount places.
-                content = content.Replace("[Total]", FormatNumber(IIf(Convert.ToDouble(dt.Rows(0)("totamt").ToString) <> 0, Convert.ToDouble(dt.Rows(0)("totamt").ToString), 0), Convert.ToInt32(decimalCount)))
+                ' The total is the sum of the listed lines. A zero value still prints, formatted to
+                ' decimalCount places.
+                content = content.Replace("[Total]", FormatNumber(total, Convert.ToInt32(decimalCount)))
                 content = content.Replace("[PrintDate]", Date.Today)
                 content = content.Replace("[user]", Server.HtmlEncode(Session("UserName").ToString))
                 content = content.Replace("[counter]", Server.HtmlEncode(dt.Rows(0)("PHC_NAME").ToString))
-                Dim words As String = _genfun.NumberToWords(CDec(dt.Rows(0)("totamt")), Convert.ToInt32(decimalCount), Currency, CurrencyCoin, "")
+                Dim words As String = _genfun.NumberToWords(CDec(total), Convert.ToInt32(decimalCount), Currency, CurrencyCoin, "")
                 content = content.Replace("[rupees]", Server.HtmlEncode(words.ToString()))
                 PrintAreaDiv.InnerHtml = content
             End If

@@ -47,7 +47,7 @@ Partial Public Class Pharmacy_PrintPharmacy
                     _FileData = _FileData.Replace("[Address2]", _OpPatientDetails.Rows(0)("PTC_LOADD3").ToString + _OpPatientDetails.Rows(0)("PTC_LOADD4").ToString)
                 End If
 
-                _FileData = _FileData.Replace("[Sex]", _genfun.GetGender(_OpPatientDetails.Rows(0)("PTC_SEX")))
+                _FileData = _FileData.Replace("[Sex]", GetGender(_OpPatientDetails.Rows(0)("PTC_SEX")))
                 _FileData = _FileData.Replace("[Age]", _OpPatientDetails.Rows(0)("PtAge").ToString)
                 Dim Dob As String
                 If IsDBNull(_OpPatientDetails.Rows(0)("PTD_DOB")) Then

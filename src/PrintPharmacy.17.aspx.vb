@@ -47,8 +47,8 @@ Partial Public Class Pharmacy_PrintPharmacy
                 coinname = dtCurrency.Rows(0).Item("COINNOTATION") & ""
             End If
             ' The page title is hidden and the top margin removed so only the bill prints.
-            _genfun.RunScript(Me, "$('.TitleDisplay').hide();", True)
-            _genfun.RunScript(Me, "$('#PGBorder').css({'margin-top': '0px'});", True)
+            RunScript("$('.TitleDisplay').hide();", True)
+            RunScript("$('#PGBorder').css({'margin-top': '0px'});", True)
             ' Row 0 is read without a check. A setup table with no rows throws, and the exception
             ' is logged.
             dtsetup = bllPharmacy.GetParamDetails(Session("HoCode").ToString, Session("PHCode").ToString)

@@ -267,8 +267,8 @@ Partial Class Pharmacy_PrintPharmacy
             dirInfo = New System.IO.FileInfo(Server.MapPath("~") & "\Html\" & "MedicineReturnBalance.htm")
             spTitle.InnerText = ""
             ' Hides the page title and top margin so only the bill shows in print.
-            _genfun.RunScript(Me, "$('.TitleDisplay').hide();", True)
-            _genfun.RunScript(Me, "$('#PGBorder').css({'margin-top': '0px'});", True)
+            RunScript("$('.TitleDisplay').hide();", True)
+            RunScript("$('#PGBorder').css({'margin-top': '0px'});", True)
 
             ' Rows(0) is read without a count check; an empty result throws into the Catch.
             dtPharmacyParamDetails = objHCBLL.GetParamDetails(Session("HoCode").ToString, Session("PHCode").ToString)
@@ -1020,7 +1020,7 @@ Partial Class Pharmacy_PrintPharmacy
 
             Else
                 ' An empty result means no items remain after the return, and no PDF is made.
-                _genfun.RunScript(Me, "ShowError('Warning', 'There is no balance item.');", True)
+                RunScript("ShowError('Warning', 'There is no balance item.');", True)
             End If
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message &

@@ -70,8 +70,8 @@ Partial Class Pharmacy_PrintPharmacy
             End If
             ' Hides the page title and removes the top margin, so the printed page starts at the
             ' top.
-            _genfun.RunScript(Me, "$('.TitleDisplay').hide();", True)
-            _genfun.RunScript(Me, "$('#PGBorder').css({'margin-top': '0px'});", True)
+            RunScript("$('.TitleDisplay').hide();", True)
+            RunScript("$('#PGBorder').css({'margin-top': '0px'});", True)
             '...Getting the pharmacy details
             If Len(Session("PHCode")) > 0 Then
                 dtPhDetails = oPhBll.GetParamDetails(Session("HoCode").ToString, Session("PHCode").ToString)

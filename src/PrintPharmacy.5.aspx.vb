@@ -5,11 +5,10 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web.HttpContext
 Imports System.Web
-Imports Datamate.Mediware.CAS.Domain
-Imports DatamateFx40.Mediware.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 Imports System.Reflection
-Imports DatamateFx40.Mediware.CAS.Domain
-Imports Datamate.Mediware.PdfGenerator
+Imports Cylaza.Mediware.PdfGenerator
 
 Partial Class Pharmacy_PrintPharmacy
     Inherits System.Web.UI.Page

@@ -1,6 +1,6 @@
 Imports System.Data
-Imports Cylaza.Sysatro.CAS.Domain
-Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 Imports System.IO
 Imports System.Drawing.Printing
 Imports System.Drawing
@@ -11,7 +11,7 @@ Imports System.Runtime.InteropServices
 Imports System.Drawing.Drawing2D
 Imports System.Math
 Imports System.Data.SqlClient
-Imports Cylaza.Sysatro.PdfGenerator
+Imports Cylaza.Mediware.PdfGenerator
 Imports System.Web.UI.HtmlControls
 
 

@@ -62,8 +62,8 @@ Partial Class Pharmacy_PrintPharmacy
             spTitle.InnerText = ""
             ' The page title is hidden and the border's top margin removed, leaving only the bill
             ' on the printed page.
-            _genfun.RunScript(Me, "$('.TitleDisplay').hide();", True)
-            _genfun.RunScript(Me, "$('#PGBorder').css({'margin-top': '0px'});", True)
+            RunScript("$('.TitleDisplay').hide();", True)
+            RunScript("$('#PGBorder').css({'margin-top': '0px'});", True)
 
             ' Row 0 must exist here. Its MHC_GST flag decides the tax columns below.
             dtparm = pharmbal.GetParamDetails(Session.Item("HoCode").ToString, Session.Item("PHCode").ToString)
@@ -479,7 +479,7 @@ Partial Class Pharmacy_PrintPharmacy
 
             Else
                 ' With no balance rows, only a warning is shown and nothing is printed.
-                _genfun.RunScript(Me, "ShowError('Warning', 'There is no balance item.');", True)
+                RunScript("ShowError('Warning', 'There is no balance item.');", True)
             End If
 
         Catch ex As Exception

@@ -1,9 +1,9 @@
 Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.IO
-Imports Cylaza.Sysatro.PdfGenerator
+Imports Cylaza.Mediware.PdfGenerator
 Imports System.Reflection
 
 Partial Class Pharmacy_PrintPharmacy

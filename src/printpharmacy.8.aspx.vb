@@ -1,7 +1,7 @@
 Imports System.Collections.Generic
 Imports System.Web.HttpContext
 Imports System.Math
-Imports DatamateFx40.Mediware.CAS.Core.TParse
+Imports Cylaza.Mediware.CAS.Core.TParse
 Imports System.Xml
 
 Partial Class Pharmacy_PrintPharmacy

@@ -25,7 +25,7 @@ Partial Public Class Pharmacy_PrintPharmacy
 
     '******** Initialize Object for Generated Files ************************
     Dim _genfun As New GenFunction
-    Dim decimalCount As Decimal
+    Dim decimalCount As Integer
     Dim InvDecimal As Decimal
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load

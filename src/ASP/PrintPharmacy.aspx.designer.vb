@@ -14,7 +14,6 @@ Public Class pharmacy_printpharmacy_aspx
         MyBase.New()
         Me.AppRelativeVirtualPath = "~/Pharmacy/PrintPharmacy.aspx"
         If Not __initialized Then
-            __stringResource = Me.ReadStringResource()
             Dim dependencies As String() = New String() {"~/Pharmacy/PrintPharmacy.aspx", "~/Pharmacy/PrintPharmacy.aspx.vb"}
             __fileDependencies = Me.GetWrappedFileDependencies(dependencies)
             __initialized = True
