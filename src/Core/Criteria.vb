@@ -32,10 +32,10 @@ Namespace Cylaza.Mediware.CAS.Core
                 If Not columns.ContainsKey(item(0)) OrElse Array.IndexOf(ops, item(1).ToUpper()) < 0 Then
                     Throw New ArgumentException("Criteria not allowed: " & item(0) & " " & item(1))
                 End If
-                If i > 0 Then sql &= IIf(item(2).ToUpper() = "OR", " OR ", " AND ")
+                If i > 0 Then sql &= If(item(2).ToUpper() = "OR", " OR ", " AND ")
                 sql &= columns(item(0)) & " " & item(1) & " @p" & i
             Next
-            Return IIf(sql = "", "", " WHERE " & sql)
+            Return If(sql = "", "", " WHERE " & sql)
         End Function
     End Class
 

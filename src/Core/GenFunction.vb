@@ -78,10 +78,10 @@ Namespace Cylaza.Mediware.CAS.Core
             amount = Math.Abs(Math.Round(amount, decimals))
             Dim whole As Decimal = Decimal.Truncate(amount)
             Dim coins As Decimal = Decimal.Truncate((amount - whole) * CDec(10 ^ decimals))
-            Dim words As String = (currency & " " & IIf(whole = 0, "Zero", WholeToWords(whole))).Trim()
+            Dim words As String = (currency & " " & If(whole = 0, "Zero", WholeToWords(whole))).Trim()
             If coins > 0 Then words &= " and " & (WholeToWords(coins) & " " & coin).Trim()
             words &= " Only"
-            Return IIf(lowerCase = "Y", words.ToLower(), words)
+            Return If(lowerCase = "Y", words.ToLower(), words)
         End Function
 
         Private Function WholeToWords(ByVal number As Decimal) As String
@@ -94,9 +94,9 @@ Namespace Cylaza.Mediware.CAS.Core
             While number > 0
                 Dim group As Integer = CInt(number Mod 1000)
                 If group > 0 Then
-                    Dim text As String = IIf(group >= 100, ones(group \ 100) & " Hundred ", "")
+                    Dim text As String = If(group >= 100, ones(group \ 100) & " Hundred ", "")
                     Dim rest As Integer = group Mod 100
-                    text &= IIf(rest < 20, ones(rest), tens(rest \ 10) & " " & ones(rest Mod 10))
+                    text &= If(rest < 20, ones(rest), tens(rest \ 10) & " " & ones(rest Mod 10))
                     parts.Insert(0, text.Trim() & scales(scale))
                 End If
                 number = Decimal.Truncate(number / 1000)

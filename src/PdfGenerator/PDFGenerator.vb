@@ -30,7 +30,7 @@ Namespace Cylaza.Mediware.PdfGenerator
             If pdf Is Nothing Then Return
             Dim response As HttpResponse = HttpContext.Current.Response
             response.ContentType = "application/pdf"
-            response.AddHeader("content-disposition", IIf(openInline, "inline", "attachment") & ";filename=" & fileName)
+            response.AddHeader("content-disposition", If(openInline, "inline", "attachment") & ";filename=" & fileName)
             SendPdf(pdf)
         End Sub
 
@@ -47,8 +47,8 @@ Namespace Cylaza.Mediware.PdfGenerator
             ErrorString = ""
             Try
                 Dim exe As String = System.Configuration.ConfigurationManager.AppSettings("WkHtmlToPdfPath")
-                Dim info As New ProcessStartInfo(IIf(String.IsNullOrEmpty(exe), "wkhtmltopdf", exe),
-                    "--quiet --encoding utf-8" & IIf(landscape, " -O Landscape", "") & " - -")
+                Dim info As New ProcessStartInfo(If(String.IsNullOrEmpty(exe), "wkhtmltopdf", exe),
+                    "--quiet --encoding utf-8" & If(landscape, " -O Landscape", "") & " - -")
                 info.UseShellExecute = False
                 info.RedirectStandardInput = True
                 info.RedirectStandardOutput = True
