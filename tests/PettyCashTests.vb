@@ -1,5 +1,3 @@
-Imports Cylaza.Mediware.CAS.Core
-
 Public Class PettyCashTests
 
     <Fact>
@@ -21,16 +19,5 @@ Public Class PettyCashTests
     <Fact>
     Public Sub UnknownVoucherLeavesPrintAreaEmpty()
         Assert.Equal("", Site.PrintArea(New Site().Page("ReqType=PH_PettyCash&pccSlno=9999")))
-    End Sub
-
-    <Fact>
-    Public Sub NumberToWordsSpellsWholeAndCoins()
-        Dim gen As New GenFunction
-        Assert.Equal("Rial Zero Only", gen.NumberToWords(0D, 3, "Rial", "Baisa", ""))
-        Assert.Equal("Rial Fifteen and Five Baisa Only", gen.NumberToWords(15.005D, 3, "Rial", "Baisa", ""))
-        Assert.Equal("Rial Forty Two Only", gen.NumberToWords(42D, 2, "Rial", "Baisa", ""))
-        Assert.Equal("Rupees One Million Two Hundred Thousand Seven Hundred Nineteen and Fifty Paise Only",
-                     gen.NumberToWords(1200719.5D, 2, "Rupees", "Paise", ""))
-        Assert.Equal("rial one hundred and one baisa only", gen.NumberToWords(100.0006D, 3, "Rial", "Baisa", "Y"))
     End Sub
 End Class

@@ -6,9 +6,39 @@ INSERT INTO hospital VALUES ('H1', 'City Care Hospital', '12 Main Road', '555-01
     ON CONFLICT (hoc_code) DO UPDATE SET hoc_name = EXCLUDED.hoc_name, hoc_address = EXCLUDED.hoc_address,
         hoc_phone = EXCLUDED.hoc_phone, hon_decimal = 3, hon_inventorydecimal = 3;
 INSERT INTO currency VALUES ('OMR', 'Rial', 'Baisa') ON CONFLICT (cur_code) DO NOTHING;
-INSERT INTO ph_counter VALUES ('C1', 'Main Counter') ON CONFLICT (phc_code) DO NOTHING;
+INSERT INTO ph_counter (phc_code, phc_name) VALUES ('C1', 'Main Counter') ON CONFLICT (phc_code) DO NOTHING;
 
 INSERT INTO ph_pettycash VALUES (9001, 'PC-9001', '2026-12-01', 'Expense', 'N', 'C1'),
                                 (9002, 'PC-9002', '2026-12-02', 'Receipt', 'C', 'C1');
 INSERT INTO ph_pettycash_line VALUES (9001, 1, 'Tea supplies', 12.5), (9001, 2, 'Courier <fast>', 7.25),
                                      (9002, 1, 'Refund', 3), (9002, 2, 'Stamps', 1);
+
+-- Bills
+DELETE FROM ph_billpayment WHERE bmc_slno >= 9000;
+DELETE FROM ph_billpresc WHERE bmc_slno >= 9000;
+DELETE FROM ph_medrequest WHERE bmc_slno >= 9000;
+DELETE FROM ph_billdetail WHERE bmc_slno >= 9000;
+DELETE FROM ph_bill WHERE bmc_slno >= 9000;
+INSERT INTO app_user VALUES ('U1', 'asha', 'Asha Menon'), ('U2', 'ravi', 'Ravi Kumar') ON CONFLICT (usc_code) DO NOTHING;
+DELETE FROM user_menu WHERE usc_code IN ('U1', 'U2');
+INSERT INTO user_menu VALUES ('U2', 'PB', 'S', 'ALLOW_ORIGINAL_BILL_PRINT');
+INSERT INTO portal_settings VALUES ('H1', 'U1') ON CONFLICT (hoc_code) DO NOTHING;
+UPDATE ph_counter SET hoc_code = 'H1', phd_dldate = 'DL-20/21-778', mhc_gst = 'Y', mhc_gstin = '27AAAPH1234C1Z5',
+    mhc_b2bbillprint = 'N', ouc_desc = 'OP Pharmacy', pcc_desc = 'Counter 1', phc_tinnumber = 'TIN-55' WHERE phc_code = 'C1';
+INSERT INTO ph_counter (phc_code, hoc_code, phc_name, mhc_gst, mhc_gstin, mhc_b2bbillprint, ouc_desc, pcc_desc)
+    VALUES ('C2', 'H1', 'Wholesale Counter', 'Y', '27AAAPH1234C1Z5', 'Y', 'Wholesale', 'Counter 2') ON CONFLICT (phc_code) DO NOTHING;
+INSERT INTO patient VALUES ('P1', 'Mr.', 'john mathew', 'M', 'General') ON CONFLICT (pt_no) DO NOTHING;
+INSERT INTO doctor VALUES ('D1', 'Dr. Priya Nair', 'MBBS, MD', 'REG-4411', 'General Medicine') ON CONFLICT (doc_code) DO NOTHING;
+INSERT INTO customer VALUES ('CU1', 'Apex Traders', '29ABCDE1234F1Z5', '4 Market Street', 'Pune', '555-0199', 'buy@apex.test')
+    ON CONFLICT (cu_code) DO NOTHING;
+
+INSERT INTO ph_bill (bmc_slno, bm_no, bmc_finyear, bmc_cacr, bmd_date, pt_no, doc_code, phc_code, usc_code, cu_code,
+        bmn_yearage, bmc_loadd1, bmn_gramt, bmn_cash, rpn_ptpayable, rpn_finalptpayable)
+    VALUES (9101, 'PB-9101', '2026-27', 'C', '2026-12-10 10:30:45', 'P1', 'D1', 'C1', 'U1', NULL, 42, 'Hill Road', 70, 70, 70, 70),
+           (9102, 'PB-9102', '2026-27', 'C', '2026-12-11 09:05:00', 'P1', 'D1', 'C2', 'U1', 'CU1', 42, 'Hill Road', 70, 70, 70, 70);
+INSERT INTO ph_billdetail (bmc_slno, bdn_lineno, it_code, itc_desc, itc_hsncode, itc_batchno, itd_expdate, bdn_qty, itn_mrp,
+        taxableamt, bdn_cgstper, bdn_cgstamt, bdn_sgstper, bdn_sgstamt)
+    SELECT b, l, it, d, h, bt, e::date, q, m, t, 0, 0, 0, 0
+    FROM (VALUES (1, 'IT1', 'Paracetamol 500mg', '3004', 'B-771', '2027-08-31', 10, 2.0, 20.0),
+                 (2, 'IT2', 'Amoxicillin 250mg', '3004', 'B-905', '2027-03-31', 5, 10.0, 50.0)) AS v(l, it, d, h, bt, e, q, m, t),
+         (VALUES (9101), (9102)) AS bills(b);

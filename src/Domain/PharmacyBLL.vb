@@ -3,29 +3,59 @@ Imports System.Collections.Generic
 Namespace Cylaza.Mediware.CAS.Domain
 
     Public Class PharmacyBLL
+
+        ''' <summary>The settings of counter phCode of hospital hoCode, with the currency's name.</summary>
         Public Function GetParamDetails(ByVal hoCode As String, ByVal phCode As String) As DataTable
-            Throw New NotImplementedException("issue 3")
+            Return GetTable("SELECT c.*, (SELECT currancy FROM currency ORDER BY cur_code LIMIT 1) AS currancy" &
+                            " FROM ph_counter c WHERE c.hoc_code = @p0 AND c.phc_code = @p1", hoCode, phCode)
         End Function
+
+        ''' <summary>
+        ''' The item lines of bill billSlno, each with its bill's columns, in line order or by item name
+        ''' when printInAsc; returnItemInfo leaves returned items out, lowerCase "Y" gives item names in lower case.
+        ''' </summary>
         Public Function PB_BilledDetails(ByVal billSlno As String, Optional ByVal printInAsc As Boolean = False, Optional ByVal returnItemInfo As Boolean = False, Optional ByVal lowerCase As String = "") As DataTable
-            Throw New NotImplementedException("issue 3")
+            Return GetTable("SELECT b.bmc_slno, bm_no, bmc_billnoprefix, bmc_finyear, bmc_cacr, bmc_ipop, b.pt_no, b.cu_code, b2bcuc_name," &
+                            " bmc_mobileno, bmn_billtocken, bmn_yearage, bmn_monthage, bmn_dayage, bmc_loadd1, bmc_loadd2, bmc_ponumber," &
+                            " bmc_ewaybillno, bmc_carriername, bmc_checkeduscode, bmc_dispenseduscode, bdc_no, nsc_desc, bmc_empcode, empname," &
+                            " bmc_igstbill, bmc_remark, sc_code, inc_desc, po_name, scc_desc, bmn_gramt, bmn_cash, bmn_card, bmn_cheque," &
+                            " bmn_credit, bmn_saletaxcr1, bmn_cesscr1, bmn_advamount, bmn_copayded_credit, rpn_totcopayment, noninsured," &
+                            " rpn_ptpayable, rpn_finalptpayable, crrecvd, arnamount," &
+                            " to_char(bmd_date, 'DD/MM/YYYY HH12:MI:SS AM') AS bmd_date, to_char(bmd_date, 'DD/MM/YYYY HH24:MI') AS billdate," &
+                            " p.sac_alias, p.hoc_ptname, p.ptc_sex, p.ptc_desc, d.doc_name, d.doc_qual, d.doc_regno, d.dpc_desc," &
+                            " cu.cuc_name, cu.cuc_gstin, c.phc_tinnumber, c.ouc_desc, c.pcc_desc, u.usc_name," &
+                            " CASE WHEN @p2 = 'Y' THEN lower(itc_desc) ELSE itc_desc END AS itc_desc," &
+                            " to_char(itd_expdate, 'DD/MM/YYYY') AS itd_expdate, itd_expdate AS expirydate, it_code, genericname," &
+                            " mcc_alias, mfc_alias, medtype, itc_hsncode, itc_batchno, rkc_desc, rkc_alias, ins_phdtlapprovalcode, bdn_qty," &
+                            " bdn_loose, itc_mrptype, itn_mrp, itn_originalmrp, itn_pack, itn_strip, pbc_itc_breakable, pbn_itn_breakqty," &
+                            " detdisamt, detcoamt, cramt, taxableamt, txn_salper, bmn_saletax, cessperc, bmn_cess, bdn_cgstper, bdn_cgstamt," &
+                            " bdn_sgstper, bdn_sgstamt, bdn_igstper, bdn_igstamt, rpc_scheme" &
+                            " FROM ph_bill b JOIN ph_billdetail i ON i.bmc_slno = b.bmc_slno" &
+                            " LEFT JOIN patient p ON p.pt_no = b.pt_no LEFT JOIN doctor d ON d.doc_code = b.doc_code" &
+                            " LEFT JOIN customer cu ON cu.cu_code = b.cu_code LEFT JOIN ph_counter c ON c.phc_code = b.phc_code" &
+                            " LEFT JOIN app_user u ON u.usc_code = b.usc_code" &
+                            " WHERE b.bmc_slno::text = @p0 AND (NOT @p1 OR bdn_returned <> 'Y')" &
+                            " ORDER BY " & If(printInAsc, "itc_desc, ", "") & "bdn_lineno", billSlno, returnItemInfo, lowerCase)
         End Function
         Public Function GetBilledPrescDetails(ByVal billSlno As String, ByVal itemCode As String) As DataTable
-            Throw New NotImplementedException("issue 3")
+            Return GetTable("SELECT * FROM ph_billpresc WHERE bmc_slno::text = @p0 AND (@p1 = '' OR it_code = @p1)", billSlno, itemCode)
         End Function
         Public Function GetDrugLICNo(ByVal phCode As String) As DataTable
-            Throw New NotImplementedException("issue 3")
+            Return GetTable("SELECT phd_dldate FROM ph_counter WHERE phc_code = @p0", phCode)
         End Function
         Public Function GetMedRequestDetails(ByVal billSlno As String, ByVal ptNo As String) As DataTable
-            Throw New NotImplementedException("issue 3")
+            Return GetTable("SELECT r.dr_slno, to_char(r.drd_date, 'DD/MM/YYYY') AS drd_date, u.usc_name FROM ph_medrequest r" &
+                            " LEFT JOIN app_user u ON u.usc_code = r.usc_code WHERE r.bmc_slno::text = @p0 AND r.pt_no = @p1", billSlno, ptNo)
         End Function
         Public Function GetPaymentModewiseAmount(ByVal billSlno As String) As DataTable
-            Throw New NotImplementedException("issue 3")
+            Return GetTable("SELECT * FROM ph_billpayment WHERE bmc_slno::text = @p0", billSlno)
         End Function
         Public Function GetPrintCount(ByVal billSlno As String) As Integer
-            Throw New NotImplementedException("issue 3")
+            Dim dt As DataTable = GetTable("SELECT bmn_printcount FROM ph_bill WHERE bmc_slno::text = @p0", billSlno)
+            Return If(dt.Rows.Count = 0, 0, CInt(dt.Rows(0)(0)))
         End Function
         Public Sub UpdateBillForPrint(ByVal billSlno As String, ByVal printCount As Integer)
-            Throw New NotImplementedException("issue 3")
+            Execute("UPDATE ph_bill SET bmn_printcount = @p1 WHERE bmc_slno::text = @p0", billSlno, printCount)
         End Sub
         Public Function GetTopupDetailPrint(ByVal billSlno As String, ByVal mode As String) As DataTable
             Throw New NotImplementedException("issue 4")
