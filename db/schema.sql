@@ -92,6 +92,7 @@ CREATE TABLE IF NOT EXISTS ph_bill (
     phc_code            varchar(20) REFERENCES ph_counter,
     usc_code            varchar(20) REFERENCES app_user,
     cu_code             varchar(20) REFERENCES customer,
+    bmc_othercucode     varchar(20) REFERENCES customer,  -- billed the co-pay and deductible of a top-up bill
     b2bcuc_name         varchar(150),
     bmc_mobileno        varchar(30),
     bmn_billtocken      integer DEFAULT 0,

@@ -16,7 +16,7 @@ psql_pg "-tc \"SELECT 1 FROM pg_database WHERE datname='pharmacy'\"" | grep -q 1
     psql_pg "-c \"CREATE DATABASE pharmacy OWNER pharmacy\""
 PGPASSWORD=pharmacy psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U pharmacy pharmacy -f db/schema.sql
 
-for f in "$RUN"/*.pid; do [ -f "$f" ] && kill "$(cat "$f")" 2>/dev/null; rm -f "$f"; done
+for f in "$RUN"/*.pid; do [ -f "$f" ] && { kill "$(cat "$f")" 2>/dev/null || true; rm -f "$f"; }; done
 sleep 1
 cat >"$RUN/nginx.conf" <<CONF
 daemon on;

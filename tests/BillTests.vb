@@ -18,8 +18,8 @@ Public Class BillTests
         SetPrintCount(9101, 0)
         Dim text As String = Site.PdfText(New Site().Send("ReqType=BL_PrintBill&Bill_SLNO=9101"))
         Assert.NotNull(text)
-        For Each expected In {"City Care Hospital", "Mr. John Mathew", "PB-9101", "CASH BILL", "Paracetamol 500mg", "20.000",
-                              "Amoxicillin 250mg", "50.000", "70.000", "Rial Seventy Only"}
+        For Each expected In {"City Care Hospital", "Mr. John Mathew", "PB-9101", "CASH BILL", "Paracetamol", "20.000",
+                              "Amoxicillin", "50.000", "70.000", "Rial Seventy Only"}
             Assert.Contains(expected, text)
         Next
         Assert.DoesNotContain("Duplicate Bill", text)

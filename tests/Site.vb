@@ -9,7 +9,7 @@ Public Class Site
     Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("SITE_URL"), "http://127.0.0.1:8080")
     Private ReadOnly client As HttpClient
 
-    Public Sub New(Optional ByVal signIn As String = "HoCode=H1&UserName=Asha&UserCode=U1&PHCode=C1&OutletCode=O1")
+    Public Sub New(Optional ByVal signIn As String = "HoCode=H1&UserName=Asha&UserCode=U1&PHCode=C1&OutletCode=O1&PHOUTLET=Main Outlet")
         client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer})
         If signIn <> "" Then Assert.Equal("OK", client.GetStringAsync(BaseUrl & "/SignIn.axd?" & signIn).Result)
     End Sub

@@ -39,6 +39,22 @@ INSERT INTO ph_bill (bmc_slno, bm_no, bmc_finyear, bmc_cacr, bmd_date, pt_no, do
 INSERT INTO ph_billdetail (bmc_slno, bdn_lineno, it_code, itc_desc, itc_hsncode, itc_batchno, itd_expdate, bdn_qty, itn_mrp,
         taxableamt, bdn_cgstper, bdn_cgstamt, bdn_sgstper, bdn_sgstamt)
     SELECT b, l, it, d, h, bt, e::date, q, m, t, 0, 0, 0, 0
-    FROM (VALUES (1, 'IT1', 'Paracetamol 500mg', '3004', 'B-771', '2027-08-31', 10, 2.0, 20.0),
-                 (2, 'IT2', 'Amoxicillin 250mg', '3004', 'B-905', '2027-03-31', 5, 10.0, 50.0)) AS v(l, it, d, h, bt, e, q, m, t),
+    FROM (VALUES (1, 'IT1', 'Paracetamol', '3004', 'B-771', '2027-08-31', 10, 2.0, 20.0),
+                 (2, 'IT2', 'Amoxicillin', '3004', 'B-905', '2027-03-31', 5, 10.0, 50.0)) AS v(l, it, d, h, bt, e, q, m, t),
          (VALUES (9101), (9102)) AS bills(b);
+
+-- Normal and top-up bills: C3 prints without GST, C4 in VAT mode.
+INSERT INTO ph_counter (phc_code, hoc_code, phc_name, mhc_gst, mhc_gstin, ouc_desc, pcc_desc, phd_dldate)
+    VALUES ('C3', 'H1', 'Retail Counter', 'N', NULL, 'Retail', 'Counter 3', 'DL-33'),
+           ('C4', 'H1', 'Insurance Counter', 'V', 'VAT-8812', 'Insurance', 'Counter 4', 'DL-44') ON CONFLICT (phc_code) DO NOTHING;
+INSERT INTO customer (cu_code, cuc_name, cuc_gstin) VALUES ('CU2', 'Gulf Assurance', NULL) ON CONFLICT (cu_code) DO NOTHING;
+INSERT INTO ph_bill (bmc_slno, bm_no, bmc_finyear, bmc_cacr, bmd_date, pt_no, doc_code, phc_code, usc_code, cu_code, bmc_othercucode,
+        bmn_yearage, bmc_loadd1, bmn_gramt, bmn_cash, bmn_credit, rpn_ptpayable, rpn_finalptpayable, bmn_copayded_credit)
+    VALUES (9201, 'PB-9201', '2026-27', 'C', '2026-12-12 11:00:00', 'P1', 'D1', 'C1', 'U1', NULL, NULL, 42, 'Hill Road', 70, 70, 0, 70, 70, 0),
+           (9301, 'PB-9301', '2026-27', 'R', '2026-12-13 12:00:00', 'P1', 'D1', 'C4', 'U1', 'CU1', 'CU2', 42, 'Hill Road', 70, 10, 60, 10, 10, 10);
+INSERT INTO ph_billdetail (bmc_slno, bdn_lineno, it_code, itc_desc, itc_hsncode, itc_batchno, itd_expdate, bdn_qty, itn_mrp,
+        taxableamt, cramt, detcoamt)
+    SELECT b, l, it, d, '3004', bt, e::date, q, m, t, cr, co
+    FROM (VALUES (1, 'IT1', 'Paracetamol', 'B-771', '2027-08-31', 10, 2.0, 20.0, 16.5, 3.5),
+                 (2, 'IT2', 'Amoxicillin', 'B-905', '2027-03-31', 5, 10.0, 50.0, 43.5, 6.5)) AS v(l, it, d, bt, e, q, m, t, cr, co),
+         (VALUES (9201), (9301)) AS bills(b);

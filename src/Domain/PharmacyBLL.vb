@@ -57,8 +57,10 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Sub UpdateBillForPrint(ByVal billSlno As String, ByVal printCount As Integer)
             Execute("UPDATE ph_bill SET bmn_printcount = @p1 WHERE bmc_slno::text = @p0", billSlno, printCount)
         End Sub
+        ''' <summary>The customer (CUC_NAME) of top-up bill billSlno: its credit customer under mode "TC", else the one billed its co-pay.</summary>
         Public Function GetTopupDetailPrint(ByVal billSlno As String, ByVal mode As String) As DataTable
-            Throw New NotImplementedException("issue 4")
+            Return GetTable("SELECT c.cuc_name FROM ph_bill b JOIN customer c" &
+                            " ON c.cu_code = CASE WHEN @p1 = 'TC' THEN b.cu_code ELSE b.bmc_othercucode END WHERE b.bmc_slno::text = @p0", billSlno, mode)
         End Function
         Public Function GetPharmacyRoudingDetails(ByVal phCounter As String, ByVal hoCode As String, ByVal phCode As String) As DataTable
             Throw New NotImplementedException("issue 8")
