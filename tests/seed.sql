@@ -58,3 +58,20 @@ INSERT INTO ph_billdetail (bmc_slno, bdn_lineno, it_code, itc_desc, itc_hsncode,
     FROM (VALUES (1, 'IT1', 'Paracetamol', 'B-771', '2027-08-31', 10, 2.0, 20.0, 16.5, 3.5),
                  (2, 'IT2', 'Amoxicillin', 'B-905', '2027-03-31', 5, 10.0, 50.0, 43.5, 6.5)) AS v(l, it, d, bt, e, q, m, t, cr, co),
          (VALUES (9201), (9301)) AS bills(b);
+
+-- Insured and settled bills: 9401 an insured OP credit bill, 9402 a cash bill, 9403 a credit bill.
+INSERT INTO ph_bill (bmc_slno, bm_no, bmc_finyear, bmc_cacr, bmd_date, pt_no, doc_code, phc_code, usc_code, bmn_yearage,
+        bmc_loadd1, bmn_gramt, bmn_credit, rpn_totcopayment, rpn_ptpayable, rpn_finalptpayable, arnamount, inc_desc, po_name, scc_desc)
+    VALUES (9401, 'PB-9401', '2026-27', 'O', '2026-12-14 08:15:00', 'P1', 'D1', 'C1', 'U1', 42, 'Hill Road', 275, 230, 35, 35, 35, 20,
+            'Star Health', 'Gold Plan', 'Corporate'),
+           (9402, 'PB-9402', '2026-27', 'C', '2026-12-14 09:15:00', 'P1', 'D1', 'C1', 'U1', 42, 'Hill Road', 275, 0, 35, 273, 273, 273,
+            NULL, NULL, NULL),
+           (9403, 'PB-9403', '2026-27', 'R', '2026-12-14 10:15:00', 'P1', 'D1', 'C1', 'U1', 42, 'Hill Road', 275, 0, 35, 273, 273, 0,
+            NULL, NULL, NULL);
+INSERT INTO ph_billdetail (bmc_slno, bdn_lineno, it_code, itc_desc, itc_batchno, itd_expdate, bdn_qty, bdn_loose, itn_mrp,
+        pbc_itc_breakable, pbn_itn_breakqty, bmn_saletax, bmn_cess, detdisamt, detcoamt, rpc_scheme)
+    SELECT b, l, it, d, bt, e::date, q, lo, m, br, bq, tx, ce, di, co, 'Y'
+    FROM (VALUES (1, 'IT1', 'Paracetamol', 'B-771', '2027-08-31', 2, 0, 100.0, 'N', 1, 5.0, 1.0, 10.0, 20.0),
+                 (2, 'IT2', 'Amoxicillin', 'B-905', '2027-03-31', 1, 5, 50.0, 'Y', 10, 3.0, 0.0, 0.0, 15.0))
+             AS v(l, it, d, bt, e, q, lo, m, br, bq, tx, ce, di, co),
+         (VALUES (9401), (9402), (9403)) AS bills(b);
