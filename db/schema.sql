@@ -9,7 +9,9 @@ CREATE TABLE IF NOT EXISTS hospital (
     hoc_address          varchar(400),
     hoc_phone            varchar(50),
     hon_decimal          integer NOT NULL DEFAULT 0,
-    hon_inventorydecimal integer NOT NULL DEFAULT 0
+    hon_inventorydecimal integer NOT NULL DEFAULT 0,
+    mhc_gst              char(1) DEFAULT 'Y',  -- N: the hospital prints no tax registration
+    mhc_gstin            varchar(30)
 );
 
 CREATE TABLE IF NOT EXISTS currency (
@@ -30,7 +32,9 @@ CREATE TABLE IF NOT EXISTS ph_counter (
     mhc_gstin                varchar(30),
     mhc_b2bbillprint         char(1) DEFAULT 'N',
     ouc_desc                 varchar(100),         -- the outlet
-    pcc_desc                 varchar(100)          -- the counter's print name
+    pcc_desc                 varchar(100),         -- the counter's print name
+    phc_rndtype              char(1) DEFAULT 'N',  -- payable rounding: N nearest, F up, B down
+    phn_round                numeric(8,2) DEFAULT 0  -- its unit in hundredths (50 = 0.50)
 );
 
 CREATE TABLE IF NOT EXISTS app_user (
@@ -85,6 +89,7 @@ CREATE TABLE IF NOT EXISTS ph_bill (
     bmc_billnoprefix    varchar(10) DEFAULT '',
     bmc_finyear         varchar(10),
     bmc_cacr            char(1) NOT NULL,          -- C cash, R credit, O OP credit, I IP credit, M complimentary
+    bmc_cancel          char(1) NOT NULL DEFAULT 'N',
     bmc_ipop            varchar(2) DEFAULT 'O',
     bmd_date            timestamp NOT NULL,
     pt_no               varchar(20) REFERENCES patient,
@@ -231,4 +236,42 @@ CREATE TABLE IF NOT EXISTS ph_pettycash_line (
     pcc_desc   varchar(200) NOT NULL,
     totamt     numeric(14,3) NOT NULL,
     PRIMARY KEY (pcc_slno, pcl_lineno)
+);
+
+-- A medicine return against a bill; its lines point at the bill's lines.
+CREATE TABLE IF NOT EXISTS ph_medreturn (
+    mrc_slno             integer PRIMARY KEY,
+    mr_no                varchar(30) NOT NULL,
+    mrd_date             timestamp NOT NULL,
+    bmc_slno             integer NOT NULL REFERENCES ph_bill,
+    mrc_cacr             char(1) NOT NULL,
+    mrc_igstbill         char(1) NOT NULL DEFAULT 'N',
+    mrc_cancel           char(1) NOT NULL DEFAULT 'N',
+    phc_code             varchar(20) REFERENCES ph_counter,
+    usc_code             varchar(20) REFERENCES app_user,
+    mrc_remarks          varchar(300),
+    mrn_gramt            numeric(14,3) NOT NULL,
+    mrn_disamt           numeric(14,3) NOT NULL DEFAULT 0,
+    bmn_rtcredit         numeric(14,3) NOT NULL DEFAULT 0,
+    rpn_finalrtptpayable numeric(14,3) NOT NULL,
+    nonisured            numeric(14,3) DEFAULT 0,
+    mrn_printcount       integer NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS ph_medreturndetail (
+    mrc_slno      integer REFERENCES ph_medreturn,
+    bdn_lineno    integer,
+    retqty        integer NOT NULL,
+    retloose      integer NOT NULL DEFAULT 0,
+    detlmrnamount numeric(14,3) NOT NULL,
+    detldiscamt   numeric(14,3) NOT NULL DEFAULT 0,
+    mrn_saletax   numeric(14,3) NOT NULL DEFAULT 0,
+    mrn_cess      numeric(14,3) NOT NULL DEFAULT 0,
+    mrn_cgstper   numeric(6,2) NOT NULL DEFAULT 0,
+    mrn_cgstamt   numeric(14,3) NOT NULL DEFAULT 0,
+    mrn_sgstper   numeric(6,2) NOT NULL DEFAULT 0,
+    mrn_sgstamt   numeric(14,3) NOT NULL DEFAULT 0,
+    mrn_igstper   numeric(6,2) NOT NULL DEFAULT 0,
+    mrn_igstamt   numeric(14,3) NOT NULL DEFAULT 0,
+    PRIMARY KEY (mrc_slno, bdn_lineno)
 );

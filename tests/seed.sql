@@ -1,5 +1,7 @@
 -- The tests' own data, loaded by tests/run.sh before they run; loading it again resets it.
 SET client_min_messages = warning;
+DELETE FROM ph_medreturndetail WHERE mrc_slno >= 9000;
+DELETE FROM ph_medreturn WHERE mrc_slno >= 9000;
 DELETE FROM ph_pettycash_line WHERE pcc_slno >= 9000;
 DELETE FROM ph_pettycash WHERE pcc_slno >= 9000;
 INSERT INTO hospital VALUES ('H1', 'City Care Hospital', '12 Main Road', '555-0100', 3, 3)
@@ -75,3 +77,21 @@ INSERT INTO ph_billdetail (bmc_slno, bdn_lineno, it_code, itc_desc, itc_batchno,
                  (2, 'IT2', 'Amoxicillin', 'B-905', '2027-03-31', 1, 5, 50.0, 'Y', 10, 3.0, 0.0, 0.0, 15.0))
              AS v(l, it, d, bt, e, q, lo, m, br, bq, tx, ce, di, co),
          (VALUES (9401), (9402), (9403)) AS bills(b);
+
+-- Medicine returns: 9501 returns part of both lines of bill 9101, 9502 part of B2B bill 9102.
+UPDATE hospital SET mhc_gst = 'Y', mhc_gstin = 'HOSP-GST-1' WHERE hoc_code = 'H1';
+INSERT INTO ph_medreturn (mrc_slno, mr_no, mrd_date, bmc_slno, mrc_cacr, phc_code, usc_code, mrn_gramt, rpn_finalrtptpayable)
+    VALUES (9501, 'MR-9501', '2026-12-12 16:20:00', 9101, 'C', 'C1', 'U1', 28, 28),
+           (9502, 'MR-9502', '2026-12-12 17:20:00', 9102, 'C', 'C2', 'U1', 28, 28);
+INSERT INTO ph_medreturndetail (mrc_slno, bdn_lineno, retqty, detlmrnamount)
+    SELECT r, l, q, a FROM (VALUES (1, 4, 8.0), (2, 2, 20.0)) AS v(l, q, a), (VALUES (9501), (9502)) AS returns(r);
+-- 9503 returns from an IP bill, 9504 is an IGST return.
+INSERT INTO ph_bill (bmc_slno, bm_no, bmc_cacr, bmc_ipop, bdc_no, nsc_desc, bmd_date, pt_no, doc_code, phc_code, usc_code, bmn_gramt)
+    VALUES (9103, 'PB-9103', 'I', 'IP', 'BED-7', 'Ward A', '2026-12-11 09:05:00', 'P1', 'D1', 'C1', 'U1', 20);
+INSERT INTO ph_billdetail (bmc_slno, bdn_lineno, it_code, itc_desc, genericname, itc_batchno, itd_expdate, bdn_qty, itn_mrp)
+    VALUES (9103, 1, 'IT1', 'Paracetamol', 'Acetaminophen', 'B-771', '2027-08-31', 10, 2.0);
+INSERT INTO ph_medreturn (mrc_slno, mr_no, mrd_date, bmc_slno, mrc_cacr, mrc_igstbill, phc_code, usc_code, mrn_gramt, rpn_finalrtptpayable)
+    VALUES (9503, 'MR-9503', '2026-12-12 18:00:00', 9103, 'I', 'N', 'C1', 'U1', 4, 4),
+           (9504, 'MR-9504', '2026-12-12 18:30:00', 9101, 'C', 'Y', 'C1', 'U1', 8, 8);
+INSERT INTO ph_medreturndetail (mrc_slno, bdn_lineno, retqty, detlmrnamount, mrn_igstper, mrn_igstamt)
+    VALUES (9503, 1, 2, 4.0, 0, 0), (9504, 1, 4, 8.0, 12, 0.96);
