@@ -23,8 +23,9 @@ Partial Class Pharmacy_PrintPharmacy
                 Script = "$(document).ready(function() {   " & Script & "});"
             End If
             ' The key mixes the time to the second with Rnd, so calls within one second still
-            ' differ; a repeated key and type would be dropped. True adds the script tags.
-            ScriptManager.RegisterClientScriptBlock(Me, Me.GetType(), DateTime.Now.ToString("yyyyMMddHHmmss") & Rnd(1500), Script, True)
+            ' differ; a repeated key and type would be dropped. True adds the script tags. The page
+            ' holds no ScriptManager, so the script goes through the page's own ClientScript.
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), DateTime.Now.ToString("yyyyMMddHHmmss") & Rnd(1500), Script, True)
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try

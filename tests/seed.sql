@@ -95,3 +95,21 @@ INSERT INTO ph_medreturn (mrc_slno, mr_no, mrd_date, bmc_slno, mrc_cacr, mrc_igs
            (9504, 'MR-9504', '2026-12-12 18:30:00', 9101, 'C', 'Y', 'C1', 'U1', 8, 8);
 INSERT INTO ph_medreturndetail (mrc_slno, bdn_lineno, retqty, detlmrnamount, mrn_igstper, mrn_igstamt)
     VALUES (9503, 1, 2, 4.0, 0, 0), (9504, 1, 4, 8.0, 12, 0.96);
+
+-- Balance bills: 9601 had its first item returned by 9601, 9602 had everything returned by 9602.
+-- Counters C5 to C8 round the payable: nearest to 0.50, up to 0.50, down to 0.50, nearest to 1.00.
+INSERT INTO ph_counter (phc_code, hoc_code, phc_name, phc_rndtype, phn_round)
+    VALUES ('C5', 'H1', 'Round N', 'N', 50), ('C6', 'H1', 'Round F', 'F', 50), ('C7', 'H1', 'Round B', 'B', 50),
+           ('C8', 'H1', 'Round N1', 'N', 100) ON CONFLICT (phc_code) DO NOTHING;
+INSERT INTO ph_bill (bmc_slno, bm_no, bmc_cacr, bmd_date, pt_no, doc_code, phc_code, usc_code, bmc_loadd1, bmn_gramt)
+    VALUES (9601, 'PB-9601', 'C', '2026-12-09 10:00:00', 'P1', 'D1', 'C1', 'U1', 'Hill Road', 172.74),
+           (9602, 'PB-9602', 'C', '2026-12-09 11:00:00', 'P1', 'D1', 'C1', 'U1', 'Hill Road', 10);
+INSERT INTO ph_billdetail (bmc_slno, bdn_lineno, it_code, itc_desc, itc_batchno, itd_expdate, bdn_qty, itn_mrp)
+    VALUES (9601, 1, 'IT1', 'Paracetamol', 'B-771', '2027-08-31', 2, 5.00),
+           (9601, 2, 'IT3', 'Cetirizine', 'B-310', '2027-05-31', 3, 20.58),
+           (9601, 3, 'IT4', 'Insulin', 'B-402', '2027-01-31', 1, 101.00),
+           (9602, 1, 'IT1', 'Paracetamol', 'B-771', '2027-08-31', 2, 5.00);
+INSERT INTO ph_medreturn (mrc_slno, mr_no, mrd_date, bmc_slno, mrc_cacr, phc_code, usc_code, mrn_gramt, rpn_finalrtptpayable)
+    VALUES (9601, 'MR-9601', '2026-12-10 10:00:00', 9601, 'C', 'C1', 'U1', 10, 10),
+           (9602, 'MR-9602', '2026-12-10 11:00:00', 9602, 'C', 'C1', 'U1', 10, 10);
+INSERT INTO ph_medreturndetail (mrc_slno, bdn_lineno, retqty, detlmrnamount) VALUES (9601, 1, 2, 10.0), (9602, 1, 2, 10.0);

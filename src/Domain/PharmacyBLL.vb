@@ -62,8 +62,10 @@ Namespace Cylaza.Mediware.CAS.Domain
             Return GetTable("SELECT c.cuc_name FROM ph_bill b JOIN customer c" &
                             " ON c.cu_code = CASE WHEN @p1 = 'TC' THEN b.cu_code ELSE b.bmc_othercucode END WHERE b.bmc_slno::text = @p0", billSlno, mode)
         End Function
+        ''' <summary>The payable rounding (PHC_RNDTYPE, PHN_ROUND) of counter phCounter, or of phCode when no counter is given.</summary>
         Public Function GetPharmacyRoudingDetails(ByVal phCounter As String, ByVal hoCode As String, ByVal phCode As String) As DataTable
-            Throw New NotImplementedException("issue 8")
+            Return GetTable("SELECT phc_rndtype, phn_round FROM ph_counter WHERE hoc_code = @p1" &
+                            " AND phc_code = COALESCE(NULLIF(@p0, ''), @p2)", phCounter, hoCode, phCode)
         End Function
         Public Function GetMedicinePrescriptionDetails(ByVal drSlno As String) As DataTable
             Throw New NotImplementedException("issue 9")
