@@ -11,7 +11,10 @@ CREATE TABLE IF NOT EXISTS hospital (
     hon_decimal          integer NOT NULL DEFAULT 0,
     hon_inventorydecimal integer NOT NULL DEFAULT 0,
     mhc_gst              char(1) DEFAULT 'Y',  -- N: the hospital prints no tax registration
-    mhc_gstin            varchar(30)
+    mhc_gstin            varchar(30),
+    hsc_emergencyphone   varchar(50) DEFAULT '',
+    hsc_checkmedgen      boolean DEFAULT false,  -- prescriptions name the generic before the brand
+    hsc_genericnameonly  boolean DEFAULT false   -- prescriptions name the generic alone
 );
 
 CREATE TABLE IF NOT EXISTS currency (
@@ -57,19 +60,42 @@ CREATE TABLE IF NOT EXISTS portal_settings (
 );
 
 CREATE TABLE IF NOT EXISTS patient (
-    pt_no      varchar(20) PRIMARY KEY,
-    sac_alias  varchar(10),
-    hoc_ptname varchar(150) NOT NULL,
-    ptc_sex    char(1) NOT NULL,
-    ptc_desc   varchar(50)                         -- the patient type
+    pt_no               varchar(20) PRIMARY KEY,
+    sac_alias           varchar(10),
+    hoc_ptname          varchar(150) NOT NULL,
+    ptc_sex             char(1) NOT NULL,
+    ptc_desc            varchar(50),               -- the patient type
+    ptd_dob             date,
+    ptd_date            date,                      -- registered on
+    ptc_loadd1          varchar(150),
+    ptc_loadd2          varchar(150),
+    ptc_loadd3          varchar(150),
+    ptc_loadd4          varchar(150),
+    ptc_lophone         varchar(30),
+    ptc_mobile          varchar(30),
+    ptc_email           varchar(100),
+    occupation          varchar(60),
+    marritalstatus      varchar(20),
+    religion            varchar(30),
+    ptc_nationality     varchar(40),
+    nextofkin           varchar(100),
+    kinrelation         varchar(30),
+    sourceofinformation varchar(60),
+    do_code             varchar(20),
+    refdoctor           varchar(100),
+    reffrom             varchar(100)
 );
 
 CREATE TABLE IF NOT EXISTS doctor (
-    doc_code  varchar(20) PRIMARY KEY,
-    doc_name  varchar(150) NOT NULL,
-    doc_qual  varchar(100),
-    doc_regno varchar(50),
-    dpc_desc  varchar(100)                         -- the department
+    doc_code        varchar(20) PRIMARY KEY,
+    doc_name        varchar(150) NOT NULL,
+    doc_qual        varchar(100),
+    doc_regno       varchar(50),
+    dpc_desc        varchar(100),                  -- the department
+    speciality      varchar(100),
+    drconsulttype   varchar(30) DEFAULT '',
+    directopdnumber varchar(30) DEFAULT '',
+    sig             bytea                          -- the signature image
 );
 
 CREATE TABLE IF NOT EXISTS customer (
@@ -274,4 +300,65 @@ CREATE TABLE IF NOT EXISTS ph_medreturndetail (
     mrn_igstper   numeric(6,2) NOT NULL DEFAULT 0,
     mrn_igstamt   numeric(14,3) NOT NULL DEFAULT 0,
     PRIMARY KEY (mrc_slno, bdn_lineno)
+);
+
+-- A doctor's prescription of medicines for a visit.
+CREATE TABLE IF NOT EXISTS ph_prescription (
+    dr_slno   varchar(20) PRIMARY KEY,
+    pt_no     varchar(20) REFERENCES patient,
+    vsc_slno  varchar(20),
+    do_code   varchar(20) REFERENCES doctor,
+    drd_date  timestamp,
+    ins_slno  varchar(20)
+);
+
+CREATE TABLE IF NOT EXISTS ph_prescriptiondetail (
+    dr_slno    varchar(20) REFERENCES ph_prescription,
+    lineno     integer,
+    itc_desc   varchar(200) NOT NULL,              -- brand
+    cmc_desc   varchar(200),                       -- generic
+    strength   varchar(30),
+    dosage     numeric(8,2),
+    uom        varchar(30),
+    frequency  varchar(30),
+    route      varchar(30),
+    days       varchar(30),
+    remarks    varchar(200),
+    reqqty     integer,
+    PRIMARY KEY (dr_slno, lineno)
+);
+
+CREATE TABLE IF NOT EXISTS pt_allergy (
+    pt_no        varchar(20) REFERENCES patient,
+    lineno       integer,
+    meddesc      varchar(200),
+    gen_desc     varchar(200),
+    otherallergy varchar(200),
+    PRIMARY KEY (pt_no, lineno)
+);
+
+CREATE TABLE IF NOT EXISTS insurance (
+    ins_slno          varchar(20) PRIMARY KEY,
+    insurancememberid varchar(40) DEFAULT '',
+    policynumber      varchar(40) DEFAULT ''
+);
+
+-- An outpatient consultation: its advice, review date and whether the doctor signed it.
+CREATE TABLE IF NOT EXISTS op_consult (
+    vsc_slno       varchar(20),
+    pt_no          varchar(20) REFERENCES patient,
+    do_code        varchar(20) REFERENCES doctor,
+    opc_cancel     char(1) NOT NULL DEFAULT 'N',
+    ptc_otheradv   text,
+    reviewdate     date,
+    signauthorized char(1) NOT NULL DEFAULT 'N',
+    PRIMARY KEY (vsc_slno, pt_no, do_code)
+);
+
+CREATE TABLE IF NOT EXISTS appointment (
+    do_code  varchar(20) REFERENCES doctor,
+    pt_no    varchar(20) REFERENCES patient,
+    app_date date,
+    token    integer NOT NULL,
+    PRIMARY KEY (do_code, pt_no, app_date)
 );

@@ -113,3 +113,29 @@ INSERT INTO ph_medreturn (mrc_slno, mr_no, mrd_date, bmc_slno, mrc_cacr, phc_cod
     VALUES (9601, 'MR-9601', '2026-12-10 10:00:00', 9601, 'C', 'C1', 'U1', 10, 10),
            (9602, 'MR-9602', '2026-12-10 11:00:00', 9602, 'C', 'C1', 'U1', 10, 10);
 INSERT INTO ph_medreturndetail (mrc_slno, bdn_lineno, retqty, detlmrnamount) VALUES (9601, 1, 2, 10.0), (9602, 1, 2, 10.0);
+
+-- Prescriptions: 7001 by D1 (signature a PNG), 7002 by D2 (signature bytes that are no image).
+DELETE FROM appointment WHERE pt_no = 'P1';
+DELETE FROM op_consult WHERE pt_no = 'P1';
+DELETE FROM pt_allergy WHERE pt_no = 'P1';
+DELETE FROM ph_prescriptiondetail WHERE dr_slno IN ('7001', '7002');
+DELETE FROM ph_prescription WHERE dr_slno IN ('7001', '7002');
+UPDATE hospital SET hsc_emergencyphone = '555-0911', hsc_checkmedgen = false, hsc_genericnameonly = false WHERE hoc_code = 'H1';
+UPDATE patient SET ptd_dob = '1984-05-06', ptd_date = '2020-01-15', ptc_loadd1 = 'Hill Road', ptc_loadd2 = 'Kochi',
+    ptc_mobile = '98470 12345', ptc_email = 'john@example.test', occupation = 'Teacher' WHERE pt_no = 'P1';
+UPDATE doctor SET speciality = 'Internal Medicine', drconsulttype = 'New', directopdnumber = 'OPD-12',
+    sig = decode('iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNkYPhfDwAChwGA60e6kgAAAABJRU5ErkJggg==', 'base64')
+    WHERE doc_code = 'D1';
+INSERT INTO doctor (doc_code, doc_name, doc_qual, dpc_desc, sig) VALUES ('D2', 'Dr. Arun Rao', 'MBBS', 'Pediatrics', 'not an image')
+    ON CONFLICT (doc_code) DO UPDATE SET sig = EXCLUDED.sig;
+INSERT INTO insurance VALUES ('INS1', 'MEM-555', 'POL-1'), ('INS2', '', 'POL-9') ON CONFLICT (ins_slno) DO NOTHING;
+INSERT INTO ph_prescription VALUES ('7001', 'P1', 'V1', 'D1', '2026-12-15 09:30:00', 'INS1'),
+                                   ('7002', 'P1', 'V2', 'D2', '2026-12-15 10:30:00', 'INS2');
+INSERT INTO ph_prescriptiondetail VALUES
+    ('7001', 1, 'Crocin', 'Paracetamol', '500 mg', 1, 'Tablet', '1-0-1', 'Oral', '5 Days', 'after food', 10),
+    ('7001', 2, 'Mox', 'Amoxicillin', '250 mg', 2, 'Capsule', '1-1-1', 'Oral', '7 Days', 'before food', 42),
+    ('7002', 1, 'Crocin', 'Paracetamol', '500 mg', 1, 'Tablet', '0-0-1', 'Oral', '3 Days', '', 3);
+INSERT INTO pt_allergy VALUES ('P1', 1, 'Penicillin G', 'Penicillin', NULL), ('P1', 2, NULL, NULL, 'Dust');
+INSERT INTO op_consult (vsc_slno, pt_no, do_code, ptc_otheradv, reviewdate, signauthorized)
+    VALUES ('V1', 'P1', 'D1', 'Drink plenty of water', '2026-12-22', 'Y'), ('V2', 'P1', 'D2', '', NULL, 'Y');
+INSERT INTO appointment VALUES ('D1', 'P1', '2026-12-22', 14);

@@ -1,9 +1,7 @@
-Imports System.Collections.Generic
-
 Namespace Cylaza.Mediware.CAS.Domain
 
+    ''' <summary>Appointments; PatientDetails makes one and calls nothing on it.</summary>
     Public Class AppointmentBLL
-
     End Class
 
 End Namespace

@@ -1,13 +1,11 @@
-Imports System.Collections.Generic
-
 Namespace Cylaza.Mediware.CAS.Domain
 
     Public Class DoctorDto
-        Public Property DocName As String
-        Public Property DocQualification As String
-        Public Property Speciality As String
-        Public Property DepartmentName As String
-        Public Property DocRegNo As String
+        Public Property DocName As String = ""
+        Public Property DocQualification As String = ""
+        Public Property Speciality As String = ""
+        Public Property DepartmentName As String = ""
+        Public Property DocRegNo As String = ""
     End Class
 
 End Namespace

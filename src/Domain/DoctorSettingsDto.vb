@@ -1,10 +1,8 @@
-Imports System.Collections.Generic
-
 Namespace Cylaza.Mediware.CAS.Domain
 
     Public Class DoctorSettingsDto
-        Public Property DrConsultType As String
-        Public Property DirectOPDNumber As String
+        Public Property DrConsultType As String = ""
+        Public Property DirectOPDNumber As String = ""
     End Class
 
 End Namespace

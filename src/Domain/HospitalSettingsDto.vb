@@ -1,11 +1,9 @@
-Imports System.Collections.Generic
-
 Namespace Cylaza.Mediware.CAS.Domain
 
     Public Class HospitalSettingsDto
-        Public Property EmergencyPhoneNumber As String
-        Public Property CheckMedGen As String
-        Public Property chkGenericnameonly As String
+        Public Property EmergencyPhoneNumber As String = ""
+        Public Property CheckMedGen As Boolean
+        Public Property chkGenericnameonly As Boolean
     End Class
 
 End Namespace

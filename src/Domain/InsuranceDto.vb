@@ -1,10 +1,8 @@
-Imports System.Collections.Generic
-
 Namespace Cylaza.Mediware.CAS.Domain
 
     Public Class InsuranceDto
-        Public Property InsuranceMemberID As String
-        Public Property PolicyNumber As String
+        Public Property InsuranceMemberID As String = ""
+        Public Property PolicyNumber As String = ""
     End Class
 
 End Namespace

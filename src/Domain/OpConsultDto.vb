@@ -1,10 +1,8 @@
-Imports System.Collections.Generic
-
 Namespace Cylaza.Mediware.CAS.Domain
 
     Public Class OpConsultDto
-        Public Property ReviewDate As Object
-        Public Property SignAuthorized As String
+        Public Property ReviewDate As Date
+        Public Property SignAuthorized As String = ""
     End Class
 
 End Namespace

@@ -1,5 +1,3 @@
-Imports System.Collections.Generic
-
 Namespace Cylaza.Mediware.CAS.Domain
 
     Public Class PharmacyBLL
@@ -67,14 +65,21 @@ Namespace Cylaza.Mediware.CAS.Domain
             Return GetTable("SELECT phc_rndtype, phn_round FROM ph_counter WHERE hoc_code = @p1" &
                             " AND phc_code = COALESCE(NULLIF(@p0, ''), @p2)", phCounter, hoCode, phCode)
         End Function
-        Public Function GetMedicinePrescriptionDetails(ByVal drSlno As String) As DataTable
-            Throw New NotImplementedException("issue 9")
+        ''' <summary>The medicines of prescription quotedDrSlno, given as a quoted SQL literal ('12'), with the prescription's doctor, date and insurance.</summary>
+        Public Function GetMedicinePrescriptionDetails(ByVal quotedDrSlno As String) As DataTable
+            Dim slno As String = If(quotedDrSlno, "")
+            If slno.Length >= 2 AndAlso slno.StartsWith("'") AndAlso slno.EndsWith("'") Then slno = slno.Substring(1, slno.Length - 2).Replace("''", "'")
+            Return GetTable("SELECT p.do_code, p.drd_date, p.ins_slno, l.* FROM ph_prescription p" &
+                            " JOIN ph_prescriptiondetail l ON l.dr_slno = p.dr_slno WHERE p.dr_slno = @p0 ORDER BY l.lineno", slno)
         End Function
+        ''' <summary>The allergies of patient ptNo: a medicine (Meddesc), a generic (Gen_Desc) or another (Otherallergy).</summary>
         Public Function GetAllergeticMedicineDetails(ByVal ptNo As String) As DataTable
-            Throw New NotImplementedException("issue 9")
+            Return GetTable("SELECT * FROM pt_allergy WHERE pt_no = @p0 ORDER BY lineno", ptNo)
         End Function
+        ''' <summary>The other advice (Ptc_Otheradv) of the consultation of visit vscSlno.</summary>
         Public Function GetOtherAdvices(ByVal vscSlno As String, ByVal ptNo As String, ByVal doCode As String) As DataTable
-            Throw New NotImplementedException("issue 9")
+            Return GetTable("SELECT ptc_otheradv FROM op_consult WHERE vsc_slno = @p0 AND pt_no = @p1 AND do_code = @p2" &
+                            " AND ptc_otheradv <> ''", vscSlno, ptNo, doCode)
         End Function
     End Class
 
