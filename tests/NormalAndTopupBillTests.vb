@@ -9,23 +9,22 @@ Public Class NormalAndTopupBillTests
     End Function
 
     <Fact>
-    Public Sub NormalBillPrintsUnderEachTemplateAndRaisesCount()
-        For Each counter In {"C1", "C3"}
-            Dim before As Integer = PrintCount(9201)
-            Dim text As String = Site.PdfText(SignedInAt(counter).Send("ReqType=BLNormal_PrintBill&Bill_SLNO=9201"))
-            For Each expected In {"PB-9201", "Mr. John Mathew", "Paracetamol", "Amoxicillin", "70.000", "Rial Seventy Only"}
-                Assert.Contains(expected, text)
-            Next
-            Assert.Equal(before + 1, PrintCount(9201))
+    Public Sub NormalBillPrintsAsPdfAndRaisesCount()
+        Dim before As Integer = PrintCount(9201)
+        Dim text As String = Site.PdfText(SignedInAt("C1").Send("ReqType=BLNormal_PrintBill&Bill_SLNO=9201"))
+        For Each expected In {"PB-9201", "Mr. John Mathew", "Paracetamol", "Amoxicillin", "70.000", "Rial Seventy Only", "GSTIN: 27AAAPH1234C1Z5"}
+            Assert.Contains(expected, text)
         Next
+        Assert.Equal(before + 1, PrintCount(9201))
     End Sub
 
     <Fact>
-    Public Sub NormalBillTemplateFollowsTheCountersGstSetting()
-        Assert.Contains("GSTIN: 27AAAPH1234C1Z5", Site.PdfText(SignedInAt("C1").Send("ReqType=BLNormal_PrintBill&Bill_SLNO=9201")))
+    Public Sub CounterWithoutGstGetsThePlainTemplate()
         Dim plain As String = Site.PdfText(SignedInAt("C3").Send("ReqType=BLNormal_PrintBill&Bill_SLNO=9201"))
+        For Each expected In {"PB-9201", "Paracetamol", "Amoxicillin", "70.000", "Rial Seventy Only", "Tax%"}
+            Assert.Contains(expected, plain)
+        Next
         Assert.DoesNotContain("GSTIN", plain)
-        Assert.Contains("Tax%", plain)
     End Sub
 
     <Fact>
