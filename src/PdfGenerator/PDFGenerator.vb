@@ -4,8 +4,8 @@ Imports System.IO
 Namespace Cylaza.Mediware.PdfGenerator
 
     ''' <summary>
-    ''' Turns SourceHtmlString into a PDF with wkhtmltopdf (the WkHtmlToPdfPath setting, or the one
-    ''' on the PATH) and sends it to the browser. A failed conversion sends nothing and sets ErrorString.
+    ''' Turns SourceHtmlString into a PDF with the wkhtmltopdf on the PATH and sends it to the
+    ''' browser. A failed conversion sends nothing and sets ErrorString.
     ''' </summary>
     Public Class PDFGenerator
         Public Property SourceHtmlString As String = ""
@@ -46,9 +46,7 @@ Namespace Cylaza.Mediware.PdfGenerator
         Private Function ConvertHtml(ByVal landscape As Boolean) As Byte()
             ErrorString = ""
             Try
-                Dim exe As String = System.Configuration.ConfigurationManager.AppSettings("WkHtmlToPdfPath")
-                Dim info As New ProcessStartInfo(If(String.IsNullOrEmpty(exe), "wkhtmltopdf", exe),
-                    "--quiet --encoding utf-8" & If(landscape, " -O Landscape", "") & " - -")
+                Dim info As New ProcessStartInfo("wkhtmltopdf", "--quiet --encoding utf-8" & If(landscape, " -O Landscape", "") & " - -")
                 info.UseShellExecute = False
                 info.RedirectStandardInput = True
                 info.RedirectStandardOutput = True
