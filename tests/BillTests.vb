@@ -1,13 +1,6 @@
 Imports System.Net.Http
-Imports System.Security.Cryptography
-Imports System.Text
-Imports System.Text.RegularExpressions
 
 Public Class BillTests
-
-    Private Shared Function PrintCount(ByVal bill As Integer) As Integer
-        Return CInt(Site.Query("SELECT bmn_printcount FROM ph_bill WHERE bmc_slno = " & bill))
-    End Function
 
     Private Shared Sub SetPrintCount(ByVal bill As Integer, ByVal count As Integer)
         Site.Query("UPDATE ph_bill SET bmn_printcount = " & count & " WHERE bmc_slno = " & bill)
@@ -24,14 +17,14 @@ Public Class BillTests
         Next
         Assert.DoesNotContain("Duplicate Bill", text)
         Assert.DoesNotContain("CANCELLED", text)
-        Assert.Equal(1, PrintCount(9101))
+        Assert.Equal(1, Site.BillPrintCount(9101))
     End Sub
 
     <Fact>
     Public Sub ReprintIsDuplicateUnlessUserMayPrintOriginal()
         SetPrintCount(9101, 2)
         Assert.Contains("Duplicate Bill", Site.PdfText(New Site().Send("ReqType=BL_PrintBill&Bill_SLNO=9101")))
-        Assert.Equal(3, PrintCount(9101))
+        Assert.Equal(3, Site.BillPrintCount(9101))
         Dim allowed As New Site("HoCode=H1&UserName=Ravi&UserCode=U2&PHCode=C1")
         Assert.DoesNotContain("Duplicate Bill", Site.PdfText(allowed.Send("ReqType=BL_PrintBill&Bill_SLNO=9101")))
     End Sub
@@ -53,42 +46,31 @@ Public Class BillTests
 
     <Fact>
     Public Sub UnknownBillSendsNoPdfAndCountsNothing()
-        Dim before As Integer = PrintCount(9101)
+        Dim before As Integer = Site.BillPrintCount(9101)
         Dim response As HttpResponseMessage = New Site().Send("ReqType=BL_PrintBill&Bill_SLNO=9999")
         Assert.Null(Site.PdfText(response))
-        Assert.Equal(before, PrintCount(9101))
+        Assert.Equal(before, Site.BillPrintCount(9101))
     End Sub
-
-    Private Shared Function ApiSession(ByVal message As String) As String
-        Using hmac As New HMACSHA256(Encoding.UTF8.GetBytes("ElAPISession"))
-            Return BitConverter.ToString(hmac.ComputeHash(Encoding.UTF8.GetBytes(message))).Replace("-", "").ToLowerInvariant()
-        End Using
-    End Function
 
     <Fact>
     Public Sub ApiPrintsBillOnlyForTheRightSession()
         Dim caller As New Site("")
         Dim query As String = "ReqType=BL_PrintBillAPI&Bill_SLNO=9101&oucode=O1&HoCode=H1&Session="
-        Dim text As String = Site.PdfText(caller.Send(query & ApiSession("9101O1")))
+        Dim text As String = Site.PdfText(caller.Send(query & Site.ApiSession("9101O1")))
         Assert.Contains("PB-9101", text)
         Assert.Contains("Billed By: asha", text)
-        Dim refused As String = caller.Send(query & ApiSession("9102O1")).Content.ReadAsStringAsync().Result
+        Dim refused As String = caller.Send(query & Site.ApiSession("9102O1")).Content.ReadAsStringAsync().Result
         Assert.StartsWith("Authentication failed", refused)
-        Assert.Null(Site.PdfText(caller.Send("ReqType=BL_PrintBillAPI&Bill_SLNO=9101&oucode=O1&HoCode=H9&Session=" & ApiSession("9101O1"))))
+        Assert.Null(Site.PdfText(caller.Send("ReqType=BL_PrintBillAPI&Bill_SLNO=9101&oucode=O1&HoCode=H9&Session=" & Site.ApiSession("9101O1"))))
     End Sub
 
     <Fact>
     Public Sub PrintButtonPostbackRaisesCountAsWritten()
         Dim browser As New Site()
-        Dim page As String = browser.Page("ReqType=none")
-        Dim field = Function(name As String) Regex.Match(page, "id=""" & name & """ value=""([^""]*)""").Groups(1).Value
-        Dim postBack = Function(bill As String) browser.Send("ReqType=BL_PrintBill", New Dictionary(Of String, String) From {
-            {"__VIEWSTATE", field("__VIEWSTATE")}, {"__EVENTVALIDATION", field("__EVENTVALIDATION")},
-            {"__EVENTTARGET", "btPrint"}, {"__EVENTARGUMENT", ""}, {"hfbmcslno", bill}})
         SetPrintCount(9102, 4)
-        postBack("9102")
-        Assert.Equal(6, PrintCount(9102))
-        postBack("")
-        Assert.Equal(6, PrintCount(9102))
+        browser.ClickPrintButton("BL_PrintBill", "9102")
+        Assert.Equal(6, Site.BillPrintCount(9102))
+        browser.ClickPrintButton("BL_PrintBill", "")
+        Assert.Equal(6, Site.BillPrintCount(9102))
     End Sub
 End Class

@@ -2,10 +2,6 @@ Imports System.Text.RegularExpressions
 
 Public Class InsuredAndSettledBillTests
 
-    Private Shared Function PrintCount(ByVal bill As Integer) As Integer
-        Return CInt(Site.Query("SELECT bmn_printcount FROM ph_bill WHERE bmc_slno = " & bill))
-    End Function
-
     ''' <summary>The PDF's text with each run of spaces made one, so a label and its value read as one line.</summary>
     Private Shared Function Print(ByVal query As String) As String
         Dim text As String = Site.PdfText(New Site().Send(query))
@@ -15,13 +11,13 @@ Public Class InsuredAndSettledBillTests
 
     <Fact>
     Public Sub InsuredBillPrintsPatientInsurerItemsAndAmounts()
-        Dim before As Integer = PrintCount(9401)
+        Dim before As Integer = Site.BillPrintCount(9401)
         Dim text As String = Print("ReqType=BLIns_PrintBill&Bill_SLNO=9401")
         For Each expected In {"INSURANCE OP CREDIT BILL", "PB-9401", "Mr. John Mathew", "Star Health", "Gold Plan", "Corporate",
                               "Paracetamol", "Amoxicillin", "195.000", "78.000", "Rial Thirty Five Only", "Rial Two Hundred Thirty Nine Only"}
             Assert.Contains(expected, text)
         Next
-        Assert.Equal(before + 1, PrintCount(9401))
+        Assert.Equal(before + 1, Site.BillPrintCount(9401))
         Assert.Null(Site.PdfText(New Site().Send("ReqType=BLIns_PrintBill&Bill_SLNO=9999")))
     End Sub
 
@@ -37,14 +33,14 @@ Public Class InsuredAndSettledBillTests
 
     <Fact>
     Public Sub SettledBillsPrintSettledAndPendingAmounts()
-        Dim before As Integer = PrintCount(9402)
+        Dim before As Integer = Site.BillPrintCount(9402)
         Dim cash As String = Print("ReqType=BL_PrintSettledBill&Bill_SLNO=9402")
         For Each expected In {"SETTLED CASH BILL", "PB-9402", "Paracetamol", "Amoxicillin", "Payable: 273.000", "Settled Amount 273.000",
                               "Pending Amount 0.000", "Cash: 273.000", "Rial Two Hundred Seventy Three Only"}
             Assert.Contains(expected, cash)
         Next
         Assert.DoesNotContain("Star Health", cash)
-        Assert.Equal(before + 1, PrintCount(9402))
+        Assert.Equal(before + 1, Site.BillPrintCount(9402))
         Dim insured As String = Print("ReqType=BLIns_PrintSettledBill&Bill_SLNO=9401")
         For Each expected In {"SETTLED OP CREDIT BILL", "Star Health", "Paracetamol", "Amoxicillin", "Payable: 35.000",
                               "Settled Amount 20.000", "Pending Amount 15.000", "Claimed Amount: 239.000", "Rial Twenty Only"}

@@ -1,7 +1,3 @@
-Imports System.Security.Cryptography
-Imports System.Text
-Imports System.Text.RegularExpressions
-
 Public Class MedicineReturnTests
 
     Private Shared Function PrintCount(ByVal medReturn As Integer) As Integer
@@ -51,10 +47,7 @@ Public Class MedicineReturnTests
 
     <Fact>
     Public Sub ApiGivesReturnOnlyForTheRightSession()
-        Dim session As String
-        Using hmac As New HMACSHA256(Encoding.UTF8.GetBytes("ElAPISession"))
-            session = BitConverter.ToString(hmac.ComputeHash(Encoding.UTF8.GetBytes("9501"))).Replace("-", "").ToLowerInvariant()
-        End Using
+        Dim session As String = Site.ApiSession("9501")
         Dim caller As New Site("")
         Assert.Contains("MR-9501", Site.PdfText(caller.Send("ReqType=BL_PrintMedicineReturnAPI&MRCSLNO=9501&HoCode=H1&Session=" & session)))
         Dim refused = caller.Send("ReqType=BL_PrintMedicineReturnAPI&MRCSLNO=9501&HoCode=H1&Session=" & session.Substring(1))
@@ -63,13 +56,8 @@ Public Class MedicineReturnTests
 
     <Fact>
     Public Sub PrintButtonPostbackRaisesReturnCountAsWritten()
-        Dim browser As New Site()
-        Dim page As String = browser.Page("ReqType=none")
-        Dim field = Function(name As String) Regex.Match(page, "id=""" & name & """ value=""([^""]*)""").Groups(1).Value
         Site.Query("UPDATE ph_medreturn SET mrn_printcount = 1 WHERE mrc_slno = 9502")
-        browser.Send("ReqType=BL_PrintMedicineReturn", New Dictionary(Of String, String) From {
-            {"__VIEWSTATE", field("__VIEWSTATE")}, {"__EVENTVALIDATION", field("__EVENTVALIDATION")},
-            {"__EVENTTARGET", "btPrint"}, {"__EVENTARGUMENT", ""}, {"hfbmcslno", "9502"}})
+        Call New Site().ClickPrintButton("BL_PrintMedicineReturn", "9502")
         Assert.Equal(3, PrintCount(9502))
     End Sub
 End Class

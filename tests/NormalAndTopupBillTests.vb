@@ -1,21 +1,17 @@
 Public Class NormalAndTopupBillTests
 
-    Private Shared Function PrintCount(ByVal bill As Integer) As Integer
-        Return CInt(Site.Query("SELECT bmn_printcount FROM ph_bill WHERE bmc_slno = " & bill))
-    End Function
-
     Private Shared Function SignedInAt(ByVal counter As String) As Site
         Return New Site("HoCode=H1&UserName=Asha&UserCode=U1&PHOUTLET=Main Outlet&PHCode=" & counter)
     End Function
 
     <Fact>
     Public Sub NormalBillPrintsAsPdfAndRaisesCount()
-        Dim before As Integer = PrintCount(9201)
+        Dim before As Integer = Site.BillPrintCount(9201)
         Dim text As String = Site.PdfText(SignedInAt("C1").Send("ReqType=BLNormal_PrintBill&Bill_SLNO=9201"))
         For Each expected In {"PB-9201", "Mr. John Mathew", "Paracetamol", "Amoxicillin", "70.000", "Rial Seventy Only", "GSTIN: 27AAAPH1234C1Z5"}
             Assert.Contains(expected, text)
         Next
-        Assert.Equal(before + 1, PrintCount(9201))
+        Assert.Equal(before + 1, Site.BillPrintCount(9201))
     End Sub
 
     <Fact>
@@ -29,17 +25,17 @@ Public Class NormalAndTopupBillTests
 
     <Fact>
     Public Sub TopupBillShowsCreditColumnUnderTcAndCopayUnderOc()
-        Dim before As Integer = PrintCount(9301)
+        Dim before As Integer = Site.BillPrintCount(9301)
         Dim credit As String = Site.PdfText(SignedInAt("C4").Send("ReqType=BL_PrintTopBill&Bill_SLNO=9301&Type=TC"))
         For Each expected In {"9301", "CREDIT BILL - Apex Traders", "Paracetamol", "Amoxicillin", "Credit", "16.500", "43.500"}
             Assert.Contains(expected, credit)
         Next
         Assert.DoesNotContain("pay/Deduct", credit)
-        Assert.Equal(before + 1, PrintCount(9301))
+        Assert.Equal(before + 1, Site.BillPrintCount(9301))
         Dim copay As String = Site.PdfText(SignedInAt("C4").Send("ReqType=BL_PrintTopBill&Bill_SLNO=9301&Type=OC"))
         For Each expected In {"CREDIT BILL - Gulf Assurance", "pay/Deduct", "3.500", "6.500"}
             Assert.Contains(expected, copay)
         Next
-        Assert.Equal(before + 2, PrintCount(9301))
+        Assert.Equal(before + 2, Site.BillPrintCount(9301))
     End Sub
 End Class

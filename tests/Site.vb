@@ -2,6 +2,7 @@ Imports System.Diagnostics
 Imports System.IO
 Imports System.Net
 Imports System.Net.Http
+Imports System.Security.Cryptography
 Imports System.Text.RegularExpressions
 
 ''' <summary>A browser session on the running site: signs in through the stand-in, then asks for the print page.</summary>
@@ -24,6 +25,27 @@ Public Class Site
         Dim response As HttpResponseMessage = Send(query)
         Assert.Equal(HttpStatusCode.OK, response.StatusCode)
         Return response.Content.ReadAsStringAsync().Result
+    End Function
+
+    ''' <summary>Posts the page back as a click of btPrint would, with hfbmcslno holding slno.</summary>
+    Public Function ClickPrintButton(ByVal reqType As String, ByVal slno As String) As HttpResponseMessage
+        Dim html As String = Page("ReqType=none")
+        Dim field = Function(name As String) Regex.Match(html, "id=""" & name & """ value=""([^""]*)""").Groups(1).Value
+        Return Send("ReqType=" & reqType, New Dictionary(Of String, String) From {
+            {"__VIEWSTATE", field("__VIEWSTATE")}, {"__EVENTVALIDATION", field("__EVENTVALIDATION")},
+            {"__EVENTTARGET", "btPrint"}, {"__EVENTARGUMENT", ""}, {"hfbmcslno", slno}})
+    End Function
+
+    ''' <summary>The Session value that the API requests want for message: its HMAC-SHA256 under "ElAPISession", in hex.</summary>
+    Public Shared Function ApiSession(ByVal message As String) As String
+        Using hmac As New HMACSHA256(Text.Encoding.UTF8.GetBytes("ElAPISession"))
+            Return BitConverter.ToString(hmac.ComputeHash(Text.Encoding.UTF8.GetBytes(message))).Replace("-", "").ToLowerInvariant()
+        End Using
+    End Function
+
+    ''' <summary>The stored print count of bill slno.</summary>
+    Public Shared Function BillPrintCount(ByVal slno As Integer) As Integer
+        Return CInt(Query("SELECT bmn_printcount FROM ph_bill WHERE bmc_slno = " & slno))
     End Function
 
     ''' <summary>What the page put into PrintAreaDiv, trimmed.</summary>
