@@ -644,9 +644,9 @@ Partial Class Pharmacy_PrintPharmacy
                         intCopayFlag = 1
                         billSB.AppendLine("<td class='tdclass tdbottomborder'></td>")
                     End If
-                    If sMode = "TC" Then
+                    If strVat = "V" And sMode = "TC" Then
                         billSB.AppendLine("<td class='tdclass tdbottomborder'></td>")
-                    ElseIf sMode = "OC" Then
+                    ElseIf strVat = "V" And sMode = "OC" Then
                         billSB.AppendLine("<td class='tdclass tdbottomborder'></td>")
                     End If
 
@@ -1208,6 +1208,7 @@ Partial Class Pharmacy_PrintPharmacy
                         bd_cess = bd_cess + drPrev.Item("BMN_CESS")
                         bd_disc = bd_disc + drPrev.Item("detdisamt")
                         copayAmt = copayAmt + drPrev.Item("detcoamt")
+                        copay = drPrev.Item("BMN_COPAYDED_CREDIT")
 
                     Next
 

@@ -584,7 +584,7 @@ Partial Class Pharmacy_PrintPharmacy
                         HtmlTemplate = HtmlTemplate.Replace("[InsName]", "")
                     End If
                     Dim policyname As Object = IIf(IsDBNull(dtBilledDetails.Rows(0).Item("po_name")), "", dtBilledDetails.Rows(0).Item("po_name"))
-                    If (InsuranceName <> "") Then
+                    If (policyname <> "") Then
                         If (uppercase) Then
                             HtmlTemplate = HtmlTemplate.Replace("[PolicyName]", StrConv(dtBilledDetails.Rows(0).Item("po_name").ToString(), VbStrConv.Uppercase))
                         Else

@@ -458,7 +458,7 @@ Partial Class Pharmacy_PrintPharmacy
 
 
                     schemeName = IIf(IsDBNull(dtBill.Rows(0)("po_name")), "", dtBill.Rows(0)("po_name"))
-                    If saminsname <> "" Then
+                    If schemeName <> "" Then
                         If UpperCase Then
                             tempstr = tempstr.Replace("[PolicyName]", StrConv(dtBill.Rows(0)("po_name").ToString(), vbUpperCase))
                         Else

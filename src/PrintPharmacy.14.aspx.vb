@@ -23,14 +23,14 @@ Partial Class Pharmacy_PrintPharmacy
                     Dim bmcslno As String = hfbmcslno.Value.ToString
                     cnt = MedReturnbll.GetPrintCount(bmcslno)
                     cnt = cnt + 1
-                    MedReturnbll.UpdateBillForPrint(bmcslno, cnt + 1)
+                    MedReturnbll.UpdateBillForPrint(bmcslno, cnt)
                 Else
                     Dim phbll As New Cylaza.Mediware.CAS.Domain.PharmacyBLL
                     Dim cnt As Integer = 0
                     Dim bmcslno As String = hfbmcslno.Value.ToString
                     cnt = phbll.GetPrintCount(bmcslno)
                     cnt = cnt + 1
-                    phbll.UpdateBillForPrint(bmcslno, cnt + 1)
+                    phbll.UpdateBillForPrint(bmcslno, cnt)
                 End If
             End If
         Catch ex As Exception

@@ -315,9 +315,9 @@ Partial Public Class Pharmacy_PrintPharmacy
                 HtmlString = HtmlString.Replace("[UserName]", Server.HtmlEncode(Session("UserName").ToString()))
 
                 Dim strRpFormat As String
-                ' The amount in words is always built from RPN_FINALRTPTPAYABLE, in the currency
-                ' and coin names read above.
-                strRpFormat = _genfun.NumberToWords(table.Rows(0).Item("RPN_FINALRTPTPAYABLE"), Convert.ToInt32(decimalCount), currente, coinname, "")
+                ' The amount in words is built from the payable printed above (0 for a complimentary
+                ' bill), in the currency and coin names read above.
+                strRpFormat = _genfun.NumberToWords(IIf(CACR = "M", 0, table.Rows(0).Item("RPN_FINALRTPTPAYABLE")), Convert.ToInt32(decimalCount), currente, coinname, "")
 
                 HtmlString = HtmlString.Replace("[rupees]", strRpFormat.ToString)
                 If claimedAmount > 0 Then

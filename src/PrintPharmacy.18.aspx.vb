@@ -12,7 +12,7 @@ Partial Class Pharmacy_PrintPharmacy
             Using MemoryStream As New MemoryStream(bytes)
                 ' Non-image bytes make Image.FromStream throw ArgumentException; null bytes throw
                 ' ArgumentNullException, also caught. Other exceptions reach the caller.
-                Image.FromStream(MemoryStream)
+                Image.FromStream(MemoryStream).Dispose()
             End Using
         Catch ex As ArgumentException
             objGenFunction.AddToLogFile("Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")

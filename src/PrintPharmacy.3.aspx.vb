@@ -530,7 +530,7 @@ Partial Class Pharmacy_PrintPharmacy
                 End If
 
 
-                If Not IsNothing(dtParam1.Rows(0)("CURRANCY")) Then
+                If Not IsDBNull(dtParam1.Rows(0)("CURRANCY")) Then
                     strPrint = strPrint.Replace("[currency]", dtParam1.Rows(0)("CURRANCY"))
                 Else
                     strPrint = strPrint.Replace("[currency]", "")
@@ -926,14 +926,14 @@ Partial Class Pharmacy_PrintPharmacy
                 TotTax = totTaxamt + totextrachrge
                 strPrint = strPrint.Replace("[GstAmt]", FormatNumber(TotTax, decimalCount, , , TriState.UseDefault))
                 strPrint = strPrint.Replace("[Discount]", FormatNumber(totdisamt, decimalCount, , , TriState.UseDefault))
-                ' With the NetwithTax marker, tamount already contains totalch, so it is
-                ' subtracted first. Claim = net − (non-insured + copayment) + extra charges, plus
+                ' With the NetwithTax marker, tamount already contains totalch and totalcr, so both
+                ' are subtracted first. Claim = net − (non-insured + copayment) + extra charges, plus
                 ' cess for "R". Example without the marker: 1000 − (300 + 50) + 10 = 660.
                 If strPrint.IndexOf("<!--[NetwithTax=Y]-->") > 0 Then
                     If dtMeBa.Rows(0)("Bmc_Cacr").ToString = "R" Then
-                        ClaimAmount = FormatNumber((tamount - totTaxamt) - (totalclaimamount + copayment) + totextrachrge + totcessamt, decimalCount, , , TriState.UseDefault)
+                        ClaimAmount = FormatNumber((tamount - totTaxamt - totextrachrge) - (totalclaimamount + copayment) + totextrachrge + totcessamt, decimalCount, , , TriState.UseDefault)
                     Else
-                        ClaimAmount = FormatNumber((tamount - totTaxamt) - (totalclaimamount + copayment) + totextrachrge, decimalCount, , , TriState.UseDefault)
+                        ClaimAmount = FormatNumber((tamount - totTaxamt - totextrachrge) - (totalclaimamount + copayment) + totextrachrge, decimalCount, , , TriState.UseDefault)
                     End If
 
                 Else
@@ -1001,6 +1001,8 @@ Partial Class Pharmacy_PrintPharmacy
 
                         If Not System.IO.File.Exists(strFileName) Then
                             fs = System.IO.File.Create(strFileName)
+                        Else
+                            fs = System.IO.File.Open(strFileName, System.IO.FileMode.Append)
                         End If
                         Dim w As New StreamWriter(fs)
                         w.Write(strPrint)

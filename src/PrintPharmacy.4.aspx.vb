@@ -186,12 +186,12 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                 Else
                     strlstrHTML = strlstrHTML.Replace("[Customer]", "")
-                    strlstrHTML = strlstrHTML.Replace("Customer", "")
                     strlstrHTML = strlstrHTML.Replace("[CustomerAddress1]", "")
                     strlstrHTML = strlstrHTML.Replace("[CustomerAddress2]", "")
                     strlstrHTML = strlstrHTML.Replace("[CustomerAddress3]", "")
                     strlstrHTML = strlstrHTML.Replace("[CustomerAddress4]", "")
                     strlstrHTML = strlstrHTML.Replace("[CustomerGST]", "")
+                    strlstrHTML = strlstrHTML.Replace("Customer", "")
                 End If
 
                 strBillDetail = dtMedRet.Rows(0).Item("MRC_CACR").ToString
@@ -745,7 +745,7 @@ Partial Class Pharmacy_PrintPharmacy
                 strlstrHTML = strlstrHTML.Replace("[Outlet]", dtMedRet.Rows(0).Item("OUC_DESC").ToString)
                 Dim strGuamain As String
 
-                strGuamain = _genfun.NumberToWords(CDec(dtMedRet.Rows(0).Item("RPN_FINALRTPTPAYABLE")), decimalCount, strCurrency, strcoinnotation, strlowercase)
+                strGuamain = _genfun.NumberToWords(IIf(strBillDetail = "M", 0D, CDec(dtMedRet.Rows(0).Item("RPN_FINALRTPTPAYABLE"))), decimalCount, strCurrency, strcoinnotation, strlowercase)
                 strlstrHTML = strlstrHTML.Replace("[rupees]", strGuamain.ToString)
 
                 If decclaimsetAmt > 0 Then
@@ -784,6 +784,8 @@ Partial Class Pharmacy_PrintPharmacy
                         strErrorPath = Server.MapPath("../Errorlog/") & "PharmMedRet_" & Date.Now.ToString("dd-MM-yyyy hh-mm-ss") & ".html"
                         If Not File.Exists(strErrorPath) Then
                             oFs = File.Create(strErrorPath)
+                        Else
+                            oFs = File.Open(strErrorPath, FileMode.Append)
                         End If
 
                         osw = New StreamWriter(oFs)

@@ -15,7 +15,7 @@ Partial Class Pharmacy_PrintPharmacy
 
     ''' <summary>
     ''' Rounds a bill amount using the counter's PHC_RNDTYPE and PHN_ROUND settings; errors are
-    ''' logged.
+    ''' logged and the amount comes back unrounded.
     ''' </summary>
     Private Function GetRound(ByVal r_amount As String) As String
         Dim final_amt As String
@@ -75,6 +75,7 @@ Partial Class Pharmacy_PrintPharmacy
             ' Log Start
             _genfun.AddToLogFile("Method : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + Current.Request.RawUrl, ex)
             ' Log End
+            Return r_amount
         End Try
     End Function
 

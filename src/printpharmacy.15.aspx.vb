@@ -243,7 +243,7 @@ Partial Class Pharmacy_PrintPharmacy
             End If
             'Signature***
             If DoConsult.SignAuthorized = "Y" Then
-                html = html.Replace("[SignDoCode]", Request.Item("DoCode"))
+                html = html.Replace("[SignDoCode]", Server.HtmlEncode(Request.Item("DoCode")))
                 Dim ObjDocBll As New DoctorBLL
                 Dim signatureTable As New DataTable
                 Dim signatureText As New StringBuilder
@@ -259,7 +259,7 @@ Partial Class Pharmacy_PrintPharmacy
                                 Dim mstream As MemoryStream
                                 mstream = New MemoryStream(signImage)
                                 image = New HtmlImage
-                                imageStrBase64 = "data:image//png;base64," & Convert.ToBase64String(mstream.ToArray, 0, mstream.ToArray().Length)
+                                imageStrBase64 = "data:image/png;base64," & Convert.ToBase64String(mstream.ToArray, 0, mstream.ToArray().Length)
                                 image.Src = imageStrBase64
                                 signatureText.AppendLine("<img src='" & imageStrBase64 & "'  alt='' />")
                             End If

@@ -242,7 +242,7 @@ Partial Class Pharmacy_PrintPharmacy
 
                 End If
 
-                If Not IsNothing(dtgstin.Rows(0).Item("CURRANCY")) Then
+                If Not IsDBNull(dtgstin.Rows(0).Item("CURRANCY")) Then
                     Str_HtmlPrintString = Str_HtmlPrintString.Replace("[currency]", dtgstin.Rows(0).Item("CURRANCY"))
                 Else
                     Str_HtmlPrintString = Str_HtmlPrintString.Replace("[currency]", "")
@@ -462,6 +462,8 @@ Partial Class Pharmacy_PrintPharmacy
                         Dim strFileName As String = Server.MapPath("../Errorlog/") & "PharmMedRet_" & DateTime.Now.ToString("dd-MM-yyyy hh-mm-ss") & ".html"
                         If Not File.Exists(strFileName) Then
                             ObjFileStream = File.Create(strFileName)
+                        Else
+                            ObjFileStream = File.Open(strFileName, FileMode.Append)
                         End If
                         Dim ObjStreamWriter As StreamWriter
                         ObjStreamWriter = New StreamWriter(ObjFileStream)

@@ -399,6 +399,7 @@ Partial Class Pharmacy_PrintPharmacy
                     sb.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;padding-left: .25em;'></td>")
                     sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;padding-left: .25em;'></td>")
                     sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;padding-left: .25em;'></td>")
+                    sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;padding-left: .25em;'></td>")
                     sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;padding-left: .25em;font-weight:bold'>Total</td>")
                     sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;padding-left: .25em;font-weight:bold'>" & FormatNumber(tot_Disc, decimalCount) & "</td>")
                     If ((Copayment = 1)) Then
@@ -479,7 +480,7 @@ Partial Class Pharmacy_PrintPharmacy
                             str = str.Replace("[InsName]", "")
                         End If
                         Dim Poldesc As Object = IIf(IsDBNull(dt.Rows(0).Item("po_name")), "", dt.Rows(0).Item("po_name"))
-                        If incdesc <> "" Then
+                        If Poldesc <> "" Then
                             If uppercase Then
                                 str = str.Replace("[PolicyName]", StrConv(dt.Rows(0).Item("po_name").ToString, VbStrConv.Uppercase))
                             Else
@@ -562,6 +563,7 @@ Partial Class Pharmacy_PrintPharmacy
                     str = str.Replace("[]", "")
                     str = str.Replace("Pending Amount", "")
                     str = str.Replace("[Pending Amount]", "")
+                    str = str.Replace("[]", "")
                     str = str.Replace("[Counter]", dt.Rows(0).Item("OUC_DESC").ToString & "  " & dt.Rows(0).Item("PCC_DESC").ToString)
                     str = str.Replace("[Billother]", "")
                     str = str.Replace("[BillOtherAmt]", "")
@@ -833,10 +835,12 @@ Partial Class Pharmacy_PrintPharmacy
                     ' Remarks are filled only in the simple layout.
                     str = str.Replace("[Remarks]", dt.Rows(0).Item("BMC_REMARK").ToString)
                     ' The simple layout computes the claim differently: BMN_CREDIT plus the summed
-                    ' sale tax and cess of the printed rows. Example: a credit of 500, tax of 30
-                    ' and cess of 2 give 532. A bill with no credit but with tax therefore still
-                    ' shows a claim.
-                    Dim ClaimedAmount As Double = Convert.ToDecimal(dt.Rows(0).Item("BMN_CREDIT").ToString) + (tot_vat) + (Cess)
+                    ' sale tax and cess of the printed rows, and only when BMN_CREDIT is non-zero.
+                    ' Example: a credit of 500, tax of 30 and cess of 2 give 532.
+                    Dim ClaimedAmount As Double = 0.0
+                    If Convert.ToDecimal(dt.Rows(0).Item("BMN_CREDIT").ToString) <> 0 Then
+                        ClaimedAmount = Convert.ToDecimal(dt.Rows(0).Item("BMN_CREDIT").ToString) + (tot_vat) + (Cess)
+                    End If
                     If Convert.ToDecimal(ClaimedAmount) > 0 Then
                         str = str.Replace("[ClaimedAmount]", FormatNumber(ClaimedAmount, decimalCount))
                         Dim incdesc As Object = IIf(IsDBNull(dt.Rows(0).Item("inc_desc")), "", dt.Rows(0).Item("inc_desc"))
@@ -850,7 +854,7 @@ Partial Class Pharmacy_PrintPharmacy
                             str = str.Replace("[InsName]", "")
                         End If
                         Dim Poldesc As Object = IIf(IsDBNull(dt.Rows(0).Item("po_name")), "", dt.Rows(0).Item("po_name"))
-                        If incdesc <> "" Then
+                        If Poldesc <> "" Then
                             If uppercase Then
                                 str = str.Replace("[PolicyName]", StrConv(dt.Rows(0).Item("po_name").ToString, VbStrConv.Uppercase))
                             Else

@@ -18,7 +18,7 @@ Partial Class Pharmacy_PrintPharmacy
         sXml = ""
         Try
             intS = sHtml.IndexOf("<!--[PrintTableStart]")
-            If intS > 0 Then
+            If intS >= 0 Then
                 intE = sHtml.IndexOf("[PrintTableEnd]-->")
                 If intE <= 0 Then
                     Throw New Exception("PrintTable End not found")

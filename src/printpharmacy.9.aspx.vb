@@ -1130,12 +1130,12 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                 Else
                     strPrint = strPrint.Replace("[Customer]", "")
-                    strPrint = strPrint.Replace("Customer", "")
                     strPrint = strPrint.Replace("[CustomerAddress1]", "")
                     strPrint = strPrint.Replace("[CustomerAddress2]", "")
                     strPrint = strPrint.Replace("[CustomerAddress3]", "")
                     strPrint = strPrint.Replace("[CustomerAddress4]", "")
                     strPrint = strPrint.Replace("[CustomerGST]", "")
+                    strPrint = strPrint.Replace("Customer", "")
                     strPrint = strPrint.Replace("[:]", "")
                 End If
                 Dim customerGST As String = ""
@@ -1165,7 +1165,7 @@ Partial Class Pharmacy_PrintPharmacy
                         strPrint = strPrint.Replace("[InsName]", "")
                     End If
                     Dim policyname As Object = IIf(IsDBNull(Billdetails.Rows(0)("po_name")) = True, "", Billdetails.Rows(0)("po_name"))
-                    If inscomp <> "" Then
+                    If policyname <> "" Then
                         If uppercase Then
                             strPrint = strPrint.Replace("[PolicyName]", StrConv(Billdetails.Rows(0)("po_name").ToString(), vbUpperCase))
                         Else
@@ -1283,6 +1283,7 @@ Partial Class Pharmacy_PrintPharmacy
                 strPrint = strPrint.Replace("[]", "")
                 strPrint = strPrint.Replace("Pending Amount", "")
                 strPrint = strPrint.Replace("[Pending Amount]", "")
+                strPrint = strPrint.Replace("[]", "")
                 strPrint = strPrint.Replace("[Outlet]", Billdetails.Rows(0)("OUC_DESC").ToString())
                 strPrint = strPrint.Replace("[Counter]", Billdetails.Rows(0)("PCC_DESC").ToString())
                 strPrint = strPrint.Replace("[Billother]", "")

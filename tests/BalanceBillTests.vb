@@ -26,6 +26,8 @@ Public Class BalanceBillTests
         Assert.Equal("163.000", payable("C6"))
         Assert.Equal("162.500", payable("C7"))
         Assert.Equal("163.000", payable("C8"))
+        Dim noCounter As String = Site.PdfText(New Site("HoCode=H1&UserName=Asha&UserCode=U1&PHCode=C1").Send("ReqType=BL_PrintMedicineReturnBalance&bmcSlno=9601&mrcslno=9601"))
+        Assert.Equal("162.740", Regex.Match(Regex.Replace(noCounter, "[ \t]+", " "), "Payable ([0-9.,]+)").Groups(1).Value)
     End Sub
 
     <Fact>

@@ -15,6 +15,15 @@ Public Class MedicineReturnTests
             Assert.Contains(expected, text)
         Next
         Assert.Equal(before + 1, PrintCount(9501))
+        Assert.DoesNotContain("Address1", text)
+    End Sub
+
+    <Fact>
+    Public Sub ComplimentaryReturnPaysZeroInFiguresAndWords()
+        Dim text As String = Site.PdfText(New Site().Send("ReqType=BL_PrintMedicineReturn&MRCSLNO=9505"))
+        Assert.Contains("COMPLIMENTARY BILL", text)
+        Assert.Contains("Rial Zero Only", text)
+        Assert.DoesNotContain("Rial Eight Only", text)
     End Sub
 
     <Fact>
@@ -47,17 +56,19 @@ Public Class MedicineReturnTests
 
     <Fact>
     Public Sub ApiGivesReturnOnlyForTheRightSession()
-        Dim session As String = Site.ApiSession("9501")
+        Dim session As String = Site.ApiSession("9501H1")
         Dim caller As New Site("")
         Assert.Contains("MR-9501", Site.PdfText(caller.Send("ReqType=BL_PrintMedicineReturnAPI&MRCSLNO=9501&HoCode=H1&Session=" & session)))
         Dim refused = caller.Send("ReqType=BL_PrintMedicineReturnAPI&MRCSLNO=9501&HoCode=H1&Session=" & session.Substring(1))
         Assert.StartsWith("Authentication failed", refused.Content.ReadAsStringAsync().Result)
+        Dim otherHospital = caller.Send("ReqType=BL_PrintMedicineReturnAPI&MRCSLNO=9501&HoCode=H2&Session=" & session)
+        Assert.StartsWith("Authentication failed", otherHospital.Content.ReadAsStringAsync().Result)
     End Sub
 
     <Fact>
-    Public Sub PrintButtonPostbackRaisesReturnCountAsWritten()
+    Public Sub PrintButtonPostbackRaisesReturnCountByOne()
         Site.Query("UPDATE ph_medreturn SET mrn_printcount = 1 WHERE mrc_slno = 9502")
         Call New Site().ClickPrintButton("BL_PrintMedicineReturn", "9502")
-        Assert.Equal(3, PrintCount(9502))
+        Assert.Equal(2, PrintCount(9502))
     End Sub
 End Class

@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+
 Public Class NormalAndTopupBillTests
 
     Private Shared Function SignedInAt(ByVal counter As String) As Site
@@ -12,6 +14,21 @@ Public Class NormalAndTopupBillTests
             Assert.Contains(expected, text)
         Next
         Assert.Equal(before + 1, Site.BillPrintCount(9201))
+    End Sub
+
+    <Fact>
+    Public Sub GstTotalsStandUnderTheirHeaders()
+        Dim lines As String() = Site.PdfText(SignedInAt("C1").Send("ReqType=BLNormal_PrintBill&Bill_SLNO=9201")).Split(ChrW(10))
+        Dim header As String = lines.First(Function(l) l.Contains(" Rate ") AndAlso l.Contains("Discount"))
+        Dim totals As String = lines.First(Function(l) l.Contains("Total ") AndAlso l.Contains("70.000"))
+        Assert.InRange(totals.IndexOf("Total"), header.IndexOf("Rate") - 2, header.IndexOf("Rate") + 2)
+    End Sub
+
+    <Fact>
+    Public Sub CashBillInThePlainLayoutClaimsNothing()
+        Dim plain As String = Regex.Replace(Site.PdfText(SignedInAt("C3").Send("ReqType=BLNormal_PrintBill&Bill_SLNO=9402")), "[ \t]+", " ")
+        Assert.Contains("PB-9402", plain)
+        Assert.Contains("Claimed Amount 0.000", plain)
     End Sub
 
     <Fact>
@@ -37,5 +54,12 @@ Public Class NormalAndTopupBillTests
             Assert.Contains(expected, copay)
         Next
         Assert.Equal(before + 2, Site.BillPrintCount(9301))
+    End Sub
+
+    <Fact>
+    Public Sub TopupBillWithoutTaxLayoutBillsTheCopayToTheOtherInsurer()
+        Dim plain As String = Regex.Replace(Site.PdfText(SignedInAt("C3").Send("ReqType=BL_PrintTopBill&Bill_SLNO=9301&Type=TC")), "[ \t]+", " ")
+        Assert.Contains("Billed to Other Insurance10.000", plain)
+        Assert.Contains("Claimed 10.000", plain)
     End Sub
 End Class

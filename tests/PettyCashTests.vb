@@ -20,4 +20,17 @@ Public Class PettyCashTests
     Public Sub UnknownVoucherLeavesPrintAreaEmpty()
         Assert.Equal("", Site.PrintArea(New Site().Page("ReqType=PH_PettyCash&pccSlno=9999")))
     End Sub
+
+    <Fact>
+    Public Sub PageRendersAfterTheSessionExpired()
+        Assert.Equal("", Site.PrintArea(New Site("").Page("ReqType=PH_PettyCash&pccSlno=9001")))
+    End Sub
+
+    <Fact>
+    Public Sub PageScriptCarriesSessionNamesAsStrings()
+        Dim html As String = New Site("HoCode=H1&UserName=O'Brien&UserCode=U1&PHCode=C1&PHOUTLET=Joe's Outlet").Page("ReqType=PH_PettyCash&pccSlno=9001")
+        Assert.Contains("UserName = 'O\u0027Brien';", html)
+        Assert.Contains("CounterName = 'Joe\u0027s Outlet';", html)
+        Assert.DoesNotContain("O'Brien';", html)
+    End Sub
 End Class

@@ -16,10 +16,16 @@ Public Class PrescriptionTests
 
     <Fact>
     Public Sub SignedConsultationShowsOnlyARealSignatureImage()
-        Assert.Contains("<img src='data:image//png;base64,iVBORw0KGgo", Site.PrintArea(New Site().Page(Visit1)))
+        Assert.Contains("<img src='data:image/png;base64,iVBORw0KGgo", Site.PrintArea(New Site().Page(Visit1)))
         Dim unsigned As String = Site.PrintArea(New Site().Page(Visit2))
         Assert.Contains("Dr. Arun Rao", unsigned)
         Assert.DoesNotContain("<img", unsigned)
+    End Sub
+
+    <Fact>
+    Public Sub SigningDoctorCodeIsShownAsText()
+        Dim area As String = Site.PrintArea(New Site().Page("ReqType=PH_Prescription&Pt_No=P1&Vsc_Slno=V1&Do_Code=D1&Dr_Slno=7001&DoCode=R%26D"))
+        Assert.Contains("<div>R&amp;D</div>", area)
     End Sub
 
     <Fact>

@@ -25,6 +25,8 @@ INSERT INTO app_user VALUES ('U1', 'asha', 'Asha Menon'), ('U2', 'ravi', 'Ravi K
 DELETE FROM user_menu WHERE usc_code IN ('U1', 'U2');
 INSERT INTO user_menu VALUES ('U2', 'PB', 'S', 'ALLOW_ORIGINAL_BILL_PRINT');
 INSERT INTO portal_settings VALUES ('H1', 'U1') ON CONFLICT (hoc_code) DO NOTHING;
+INSERT INTO hospital (hoc_code, hoc_name) VALUES ('H2', 'Second Hospital') ON CONFLICT (hoc_code) DO NOTHING;
+INSERT INTO portal_settings VALUES ('H2', 'U2') ON CONFLICT (hoc_code) DO NOTHING;
 UPDATE ph_counter SET hoc_code = 'H1', phd_dldate = 'DL-20/21-778', mhc_gst = 'Y', mhc_gstin = '27AAAPH1234C1Z5',
     mhc_b2bbillprint = 'N', ouc_desc = 'OP Pharmacy', pcc_desc = 'Counter 1', phc_tinnumber = 'TIN-55' WHERE phc_code = 'C1';
 INSERT INTO ph_counter (phc_code, hoc_code, phc_name, mhc_gst, mhc_gstin, mhc_b2bbillprint, ouc_desc, pcc_desc)
@@ -85,16 +87,17 @@ INSERT INTO ph_medreturn (mrc_slno, mr_no, mrd_date, bmc_slno, mrc_cacr, phc_cod
            (9502, 'MR-9502', '2026-12-12 17:20:00', 9102, 'C', 'C2', 'U1', 28, 28);
 INSERT INTO ph_medreturndetail (mrc_slno, bdn_lineno, retqty, detlmrnamount)
     SELECT r, l, q, a FROM (VALUES (1, 4, 8.0), (2, 2, 20.0)) AS v(l, q, a), (VALUES (9501), (9502)) AS returns(r);
--- 9503 returns from an IP bill, 9504 is an IGST return.
+-- 9503 returns from an IP bill, 9504 is an IGST return, 9505 a complimentary return.
 INSERT INTO ph_bill (bmc_slno, bm_no, bmc_cacr, bmc_ipop, bdc_no, nsc_desc, bmd_date, pt_no, doc_code, phc_code, usc_code, bmn_gramt)
     VALUES (9103, 'PB-9103', 'I', 'IP', 'BED-7', 'Ward A', '2026-12-11 09:05:00', 'P1', 'D1', 'C1', 'U1', 20);
 INSERT INTO ph_billdetail (bmc_slno, bdn_lineno, it_code, itc_desc, genericname, itc_batchno, itd_expdate, bdn_qty, itn_mrp)
     VALUES (9103, 1, 'IT1', 'Paracetamol', 'Acetaminophen', 'B-771', '2027-08-31', 10, 2.0);
 INSERT INTO ph_medreturn (mrc_slno, mr_no, mrd_date, bmc_slno, mrc_cacr, mrc_igstbill, phc_code, usc_code, mrn_gramt, rpn_finalrtptpayable)
     VALUES (9503, 'MR-9503', '2026-12-12 18:00:00', 9103, 'I', 'N', 'C1', 'U1', 4, 4),
-           (9504, 'MR-9504', '2026-12-12 18:30:00', 9101, 'C', 'Y', 'C1', 'U1', 8, 8);
+           (9504, 'MR-9504', '2026-12-12 18:30:00', 9101, 'C', 'Y', 'C1', 'U1', 8, 8),
+           (9505, 'MR-9505', '2026-12-12 19:00:00', 9101, 'M', 'N', 'C1', 'U1', 8, 8);
 INSERT INTO ph_medreturndetail (mrc_slno, bdn_lineno, retqty, detlmrnamount, mrn_igstper, mrn_igstamt)
-    VALUES (9503, 1, 2, 4.0, 0, 0), (9504, 1, 4, 8.0, 12, 0.96);
+    VALUES (9503, 1, 2, 4.0, 0, 0), (9504, 1, 4, 8.0, 12, 0.96), (9505, 1, 4, 8.0, 0, 0);
 
 -- Balance bills: 9601 had its first item returned by 9601, 9602 had everything returned by 9602.
 -- Counters C5 to C8 round the payable: nearest to 0.50, up to 0.50, down to 0.50, nearest to 1.00.
