@@ -6,6 +6,11 @@ Public Class NormalAndTopupBillTests
         Return New Site("HoCode=H1&UserName=Asha&UserCode=U1&PHOUTLET=Main Outlet&PHCode=" & counter)
     End Function
 
+    ''' <summary>The PDF's text at counter, with each run of spaces made one.</summary>
+    Private Shared Function PlainText(ByVal counter As String, ByVal query As String) As String
+        Return Regex.Replace(Site.PdfText(SignedInAt(counter).Send(query)), "[ \t]+", " ")
+    End Function
+
     <Fact>
     Public Sub NormalBillPrintsAsPdfAndRaisesCount()
         Dim before As Integer = Site.BillPrintCount(9201)
@@ -26,7 +31,7 @@ Public Class NormalAndTopupBillTests
 
     <Fact>
     Public Sub CashBillInThePlainLayoutClaimsNothing()
-        Dim plain As String = Regex.Replace(Site.PdfText(SignedInAt("C3").Send("ReqType=BLNormal_PrintBill&Bill_SLNO=9402")), "[ \t]+", " ")
+        Dim plain As String = PlainText("C3", "ReqType=BLNormal_PrintBill&Bill_SLNO=9402")
         Assert.Contains("PB-9402", plain)
         Assert.Contains("Claimed Amount 0.000", plain)
     End Sub
@@ -58,7 +63,7 @@ Public Class NormalAndTopupBillTests
 
     <Fact>
     Public Sub TopupBillWithoutTaxLayoutBillsTheCopayToTheOtherInsurer()
-        Dim plain As String = Regex.Replace(Site.PdfText(SignedInAt("C3").Send("ReqType=BL_PrintTopBill&Bill_SLNO=9301&Type=TC")), "[ \t]+", " ")
+        Dim plain As String = PlainText("C3", "ReqType=BL_PrintTopBill&Bill_SLNO=9301&Type=TC")
         Assert.Contains("Billed to Other Insurance10.000", plain)
         Assert.Contains("Claimed 10.000", plain)
     End Sub
