@@ -315,32 +315,32 @@ Partial Class Pharmacy_PrintPharmacy
                     sbprodlist.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & r("ITC_BATCHNO") & "</td>")
                     ' Qty and loose are joined as text, not added. Qty 2 with loose 5 shows "2.5",
                     ' and qty 2 with loose 12 shows "2.12".
-                    sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("BDN_QTY") & "." & r("BDN_LOOSE"), CInt(decimalCount)) & "</td>") 'total quantity(qty.loose)
-                    sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("detdisamt"), CInt(decimalCount)) & "</td>")
+                    sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("BDN_QTY") & "." & r("BDN_LOOSE"), decimalCount) & "</td>") 'total quantity(qty.loose)
+                    sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("detdisamt"), decimalCount) & "</td>")
                     If copayFlag = 1 Then
-                        sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("detcoamt"), CInt(decimalCount)) & "</td>")
+                        sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("detcoamt"), decimalCount) & "</td>")
                     End If
-                    sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("ITN_MRP"), CInt(decimalCount)) & "</td>")
+                    sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("ITN_MRP"), decimalCount) & "</td>")
 
                     If gstFlag = "V" Then
                         sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & IIf(r("TXN_SALPER").ToString() <> "", r("TXN_SALPER"), "0") & "</td>")
-                        sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("BMN_SALETAX"), CInt(decimalCount)) & "</td>")
+                        sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("BMN_SALETAX"), decimalCount) & "</td>")
                     ElseIf gstFlag = "Y" Then
                         sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("BDN_CGSTPER"), 2) & "</td>")
-                        sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("BDN_CGSTAMT"), CInt(decimalCount), , , TriState.False) & "</td>")
+                        sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("BDN_CGSTAMT"), decimalCount, , , TriState.False) & "</td>")
                         sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(r("BDN_SGSTPER"), 2) & "</td>")
-                        sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;;'>" & FormatNumber(r("BDN_SGSTAMT"), CInt(decimalCount), , , TriState.False) & "</td>")
+                        sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;;'>" & FormatNumber(r("BDN_SGSTAMT"), decimalCount, , , TriState.False) & "</td>")
                     End If
 
                     ' The line price depends on how MRP is quoted. "N" is per unit times qty. "B"
                     ' divides MRP by pack and strip, so MRP 600, pack 5, strip 10, qty 3 gives 36.
                     ' Any other type divides by strip only, so MRP 120, strip 10, qty 3 gives 36.
                     If r("itc_mrpType") = "N" Then
-                        totMrp = FormatNumber((Convert.ToDouble(r("ITN_MRP")) * (Convert.ToDouble(r("BDN_QTY")))), CInt(decimalCount))
+                        totMrp = FormatNumber((Convert.ToDouble(r("ITN_MRP")) * (Convert.ToDouble(r("BDN_QTY")))), decimalCount)
                     ElseIf r("itc_mrpType") = "B" Then
-                        totMrp = FormatNumber((Convert.ToDouble(r("ITN_MRP")) / Convert.ToDouble(r("ITN_PACK")) / Convert.ToDouble(r("ITN_STRIP")) * (Convert.ToDouble(r("BDN_QTY").ToString()))), CInt(decimalCount))
+                        totMrp = FormatNumber((Convert.ToDouble(r("ITN_MRP")) / Convert.ToDouble(r("ITN_PACK")) / Convert.ToDouble(r("ITN_STRIP")) * (Convert.ToDouble(r("BDN_QTY").ToString()))), decimalCount)
                     Else
-                        totMrp = FormatNumber((Convert.ToDouble(r("ITN_MRP")) / Convert.ToDouble(r("ITN_STRIP")) * (Convert.ToDouble(r("BDN_QTY").ToString()))), CInt(decimalCount))
+                        totMrp = FormatNumber((Convert.ToDouble(r("ITN_MRP")) / Convert.ToDouble(r("ITN_STRIP")) * (Convert.ToDouble(r("BDN_QTY").ToString()))), decimalCount)
                     End If
 
 
@@ -362,11 +362,11 @@ Partial Class Pharmacy_PrintPharmacy
 
 
                         If r("itc_mrpType") = "N" Then
-                            TotBrk = FormatNumber((Convert.ToDouble(r("ITN_MRP") / breakableQty) * (Convert.ToDouble(r("BDN_LOOSE")))), CInt(decimalCount))
+                            TotBrk = FormatNumber((Convert.ToDouble(r("ITN_MRP") / breakableQty) * (Convert.ToDouble(r("BDN_LOOSE")))), decimalCount)
                         ElseIf r("itc_mrpType") = "B" Then
-                            TotBrk = FormatNumber((Convert.ToDouble(r("ITN_MRP")) / Convert.ToDouble(r("ITN_PACK")) / Convert.ToDouble(r("ITN_STRIP")) / breakableQty * (Convert.ToDouble(r("BDN_LOOSE").ToString()))), CInt(decimalCount))
+                            TotBrk = FormatNumber((Convert.ToDouble(r("ITN_MRP")) / Convert.ToDouble(r("ITN_PACK")) / Convert.ToDouble(r("ITN_STRIP")) / breakableQty * (Convert.ToDouble(r("BDN_LOOSE").ToString()))), decimalCount)
                         Else
-                            TotBrk = FormatNumber((Convert.ToDouble(r("ITN_MRP")) / Convert.ToDouble(r("ITN_STRIP")) * (Convert.ToDouble(r("BDN_LOOSE").ToString())) / breakableQty), CInt(decimalCount))
+                            TotBrk = FormatNumber((Convert.ToDouble(r("ITN_MRP")) / Convert.ToDouble(r("ITN_STRIP")) * (Convert.ToDouble(r("BDN_LOOSE").ToString())) / breakableQty), decimalCount)
 
                         End If
                     Else
@@ -386,7 +386,7 @@ Partial Class Pharmacy_PrintPharmacy
                         totAmt = Convert.ToDecimal(totMrp) + Convert.ToDecimal(TotBrk) + Convert.ToDouble(r("BMN_SALETAX")) - Convert.ToDouble(r("detdisamt"))
                     End If
 
-                    sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(totAmt, CInt(decimalCount)) & "</td>")
+                    sbprodlist.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(totAmt, decimalCount) & "</td>")
                     ' The running totals always subtract the discount, whatever
                     ' insSeparateBillPrint says, so they can differ from the sum of the printed
                     ' line amounts.
@@ -408,36 +408,36 @@ Partial Class Pharmacy_PrintPharmacy
 
                 Dim nonInsAmt As Decimal = 0
 
-                nonInsAmt = FormatNumber(Convert.ToDecimal(dtBill.Rows(0)("noninsured").ToString()), CInt(decimalCount))
+                nonInsAmt = FormatNumber(Convert.ToDecimal(dtBill.Rows(0)("noninsured").ToString()), decimalCount)
 
 
                 If Convert.ToDouble(discounttot) > 0 Then
-                    tempstr = tempstr.Replace("[Discount]", FormatNumber(discounttot, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[Discount]", FormatNumber(discounttot, decimalCount))
                 Else
-                    tempstr = tempstr.Replace("[Discount]", FormatNumber(0, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[Discount]", FormatNumber(0, decimalCount))
                 End If
-                tempstr = tempstr.Replace("[gross]", FormatNumber(dtBill.Rows(0)("BMN_GRAMT").ToString(), CInt(decimalCount)))
+                tempstr = tempstr.Replace("[gross]", FormatNumber(dtBill.Rows(0)("BMN_GRAMT").ToString(), decimalCount))
                 If Convert.ToDecimal(actvatgamount) > 0 Then
-                    tempstr = tempstr.Replace("[Vat]", FormatNumber(actvatgamount, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[Vat]", FormatNumber(actvatgamount, decimalCount))
                 Else
-                    tempstr = tempstr.Replace("[Vat]", FormatNumber(0, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[Vat]", FormatNumber(0, decimalCount))
                 End If
                 If Convert.ToDecimal(cessamt) > 0 Then
-                    tempstr = tempstr.Replace("[Cess]", FormatNumber(cessamt, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[Cess]", FormatNumber(cessamt, decimalCount))
                 Else
-                    tempstr = tempstr.Replace("[Cess]", FormatNumber(0, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[Cess]", FormatNumber(0, decimalCount))
                 End If
                 If Convert.ToDecimal(copayTot) > 0 Then
-                    tempstr = tempstr.Replace("[CopaymentAnt]", FormatNumber(copayTot, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[CopaymentAnt]", FormatNumber(copayTot, decimalCount))
                 Else
-                    tempstr = tempstr.Replace("[CopaymentAnt]", FormatNumber(0, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[CopaymentAnt]", FormatNumber(0, decimalCount))
                 End If
                 Dim creditamount As Double
                 ' The claimed amount is the credit plus total tax plus cess. For example, credit
                 ' 500, tax 20 and cess 5 gives 525.
                 creditamount = Convert.ToDecimal(dtBill.Rows(0)("BMN_CREDIT").ToString()) + actvatgamount + cessamt
                 If Convert.ToDecimal(creditamount) > 0 Then
-                    tempstr = tempstr.Replace("[ClaimedAmount]", FormatNumber(creditamount, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[ClaimedAmount]", FormatNumber(creditamount, decimalCount))
                     Dim saminsname As Object
                     Dim schemeName As Object
                     Dim subschemeName As Object
@@ -480,36 +480,36 @@ Partial Class Pharmacy_PrintPharmacy
                         tempstr = tempstr.Replace("[SchemeName]", "")
                     End If
                 Else
-                    tempstr = tempstr.Replace("[ClaimedAmount]", FormatNumber(0, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[ClaimedAmount]", FormatNumber(0, decimalCount))
                     tempstr = tempstr.Replace("[SchemeName]", "")
                     tempstr = tempstr.Replace("[PolicyName]", "")
                     tempstr = tempstr.Replace("[InsName]", "")
                 End If
-                tempstr = tempstr.Replace("[Vat]", FormatNumber(actvatgamount, CInt(decimalCount)))
-                tempstr = tempstr.Replace("[Cess]", FormatNumber(cessamt, CInt(decimalCount)))
+                tempstr = tempstr.Replace("[Vat]", FormatNumber(actvatgamount, decimalCount))
+                tempstr = tempstr.Replace("[Cess]", FormatNumber(cessamt, decimalCount))
                 Dim actNetTot As String
 
                 ' The act-net amount is gross minus discount, for example 1000 - 50 = 950. The net
                 ' amount below also adds tax, giving 1000 + 30 - 50 = 980. Cess is in neither
                 ' figure.
-                actNetTot = FormatNumber(((Convert.ToDecimal(dtBill.Rows(0)("BMN_GRAMT").ToString())) - discounttot), CInt(decimalCount))
+                actNetTot = FormatNumber(((Convert.ToDecimal(dtBill.Rows(0)("BMN_GRAMT").ToString())) - discounttot), decimalCount)
 
-                tempstr = tempstr.Replace("[ActNet Amount]", FormatNumber(Math.Round(Convert.ToDecimal(actNetTot), CInt(decimalCount))))
+                tempstr = tempstr.Replace("[ActNet Amount]", FormatNumber(Math.Round(Convert.ToDecimal(actNetTot), decimalCount)))
 
 
                 Dim credittottals As Decimal
                 Dim credittot As String
 
 
-                credittot = FormatNumber(((Convert.ToDecimal(dtBill.Rows(0)("BMN_GRAMT").ToString())) + actvatgamount - Convert.ToDouble(discounttot)), CInt(decimalCount))
-                credittottals = Math.Round(Convert.ToDecimal(credittot), CInt(decimalCount))
+                credittot = FormatNumber(((Convert.ToDecimal(dtBill.Rows(0)("BMN_GRAMT").ToString())) + actvatgamount - Convert.ToDouble(discounttot)), decimalCount)
+                credittottals = Math.Round(Convert.ToDecimal(credittot), decimalCount)
 
-                tempstr = tempstr.Replace("[Net Amount]", FormatNumber(credittottals, CInt(decimalCount)))
+                tempstr = tempstr.Replace("[Net Amount]", FormatNumber(credittottals, decimalCount))
 
                 If nonInsAmt > 0 Then
-                    tempstr = tempstr.Replace("[noninsamt]", FormatNumber(nonInsAmt, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[noninsamt]", FormatNumber(nonInsAmt, decimalCount))
                 Else
-                    tempstr = tempstr.Replace("[noninsamt]", FormatNumber(0, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[noninsamt]", FormatNumber(0, decimalCount))
                 End If
 
                 Dim parAmount As Double = 0.0
@@ -517,23 +517,23 @@ Partial Class Pharmacy_PrintPharmacy
                 ' labels. "Settled Amount" is a substring of the placeholder, so stripping the
                 ' label first would leave "[]" in the bill.
                 If (cacr = "R" Or cacr = "M") Then
-                    tempstr = tempstr.Replace("[Payable Amount]", FormatNumber(0, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[Payable Amount]", FormatNumber(0, decimalCount))
                     tempstr = tempstr.Replace("[Settled Amount]", "")
                     tempstr = tempstr.Replace("[Pending Amount]", "")
                     tempstr = tempstr.Replace("Settled Amount", "")
                     tempstr = tempstr.Replace("Pending Amount", "")
                 Else
 
-                    tempstr = tempstr.Replace("[Payable Amount]", FormatNumber(Convert.ToDecimal(dtBill.Rows(0)("RPN_PTPAYABLE").ToString()), CInt(decimalCount)))
-                    tempstr = tempstr.Replace("[Settled Amount]", FormatNumber(Convert.ToDecimal(dtBill.Rows(0)("arnamount").ToString()), CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[Payable Amount]", FormatNumber(Convert.ToDecimal(dtBill.Rows(0)("RPN_PTPAYABLE").ToString()), decimalCount))
+                    tempstr = tempstr.Replace("[Settled Amount]", FormatNumber(Convert.ToDecimal(dtBill.Rows(0)("arnamount").ToString()), decimalCount))
                     ' The pending amount is payable minus settled, floored at zero. For example,
                     ' payable 300 and settled 200 gives 100, while settled 350 gives 0.
                     If Convert.ToDouble(dtBill.Rows(0)("RPN_PTPAYABLE").ToString()) < Convert.ToDouble(dtBill.Rows(0)("arnamount").ToString()) Then
-                        parAmount = FormatNumber(0, CInt(decimalCount))
+                        parAmount = FormatNumber(0, decimalCount)
                     Else
                         parAmount = Convert.ToDouble(dtBill.Rows(0)("RPN_PTPAYABLE").ToString()) - Convert.ToDouble(dtBill.Rows(0)("arnamount").ToString())
                     End If
-                    tempstr = tempstr.Replace("[Pending Amount]", FormatNumber(parAmount, CInt(decimalCount)))
+                    tempstr = tempstr.Replace("[Pending Amount]", FormatNumber(parAmount, decimalCount))
                 End If
 
                 Dim cashamount As Decimal = 0
@@ -542,7 +542,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' the patient payable. "M" forces it to zero afterwards. The amount in words is
                 ' built from this figure.
                 If (cacr = "O") Then
-                    cashamount = FormatNumber(Convert.ToDecimal(dtBill.Rows(0)("arnamount").ToString()), CInt(decimalCount))
+                    cashamount = FormatNumber(Convert.ToDecimal(dtBill.Rows(0)("arnamount").ToString()), decimalCount)
                 Else
                     cashamount = Convert.ToDecimal(dtBill.Rows(0)("RPN_PTPAYABLE").ToString())
                 End If
@@ -551,14 +551,14 @@ Partial Class Pharmacy_PrintPharmacy
                     cashamount = 0
                 End If
 
-                tempstr = tempstr.Replace("[Cash]", FormatNumber(cashamount, CInt(decimalCount)))
+                tempstr = tempstr.Replace("[Cash]", FormatNumber(cashamount, decimalCount))
 
-                tempstr = tempstr.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(dtBill.Rows(0)("BMN_ADVAMOUNT")), "0.00", dtBill.Rows(0)("BMN_ADVAMOUNT")), CInt(decimalCount)))
+                tempstr = tempstr.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(dtBill.Rows(0)("BMN_ADVAMOUNT")), "0.00", dtBill.Rows(0)("BMN_ADVAMOUNT")), decimalCount))
 
                 tempstr = tempstr.Replace("[Outlet]", Session("PHOUTLET").ToString())
                 tempstr = tempstr.Replace("[PrintDate]", System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt"))
                 tempstr = tempstr.Replace("[UserName]", Session("UserName").ToString())
-                Dim strr As String = _genfun.NumberToWords(cashamount, CInt(decimalCount), currencyName, coinNotation, "")
+                Dim strr As String = _genfun.NumberToWords(cashamount, decimalCount, currencyName, coinNotation, "")
                 tempstr = tempstr.Replace("[rupees]", strr.ToString())
 
                 ' String.Replace is case-sensitive and replaces every occurrence. "Rupees :" is
@@ -566,7 +566,7 @@ Partial Class Pharmacy_PrintPharmacy
                 If (creditamount > 0) Then
 
                     Dim str1 As String
-                    str1 = _genfun.NumberToWords(CDec(creditamount), CInt(decimalCount), currencyName, coinNotation, "")
+                    str1 = _genfun.NumberToWords(CDec(creditamount), decimalCount, currencyName, coinNotation, "")
                     tempstr = tempstr.Replace("[Crupees]", str1.ToString())
                 Else
                     tempstr = tempstr.Replace("Rupees :", "")

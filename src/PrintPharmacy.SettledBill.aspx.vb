@@ -382,37 +382,37 @@ Partial Class Pharmacy_PrintPharmacy
                     ' Quantity and loose count are joined into one text number and then formatted.
                     ' For example, qty 2 and loose 5 give "2.5", shown as 2.50 with 2 decimals,
                     ' and loose 12 gives 2.12.
-                    Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("BDN_QTY") & "." & detRow("BDN_LOOSE"), CInt(decimalCount), , , ) & "</td>")
-                    Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("detdisamt"), CInt(decimalCount), , , ) & "</td>")
+                    Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("BDN_QTY") & "." & detRow("BDN_LOOSE"), decimalCount, , , ) & "</td>")
+                    Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("detdisamt"), decimalCount, , , ) & "</td>")
 
                     If Ifoc = 1 Then
-                        Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("detcoamt"), CInt(decimalCount), , , ) & "</td>")
+                        Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("detcoamt"), decimalCount, , , ) & "</td>")
                     End If
 
-                    Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("ITN_MRP"), CInt(decimalCount), , , ) & "</td>")
+                    Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("ITN_MRP"), decimalCount, , , ) & "</td>")
 
                     If (GSTFLAG = "V") Then
                         Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & IIf(detRow("TXN_SALPER").ToString() <> "", detRow("TXN_SALPER"), "0") & "</td>")
-                        Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("BMN_SALETAX"), CInt(decimalCount), , , ) & "</td>")
+                        Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("BMN_SALETAX"), decimalCount, , , ) & "</td>")
                     ElseIf (GSTFLAG = "Y") Then
                         Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("BDN_CGSTPER"), 2, , , ) & "</td>")
-                        Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("BDN_CGSTAMT"), CInt(decimalCount), , , TriState.False) & "</td>")
+                        Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("BDN_CGSTAMT"), decimalCount, , , TriState.False) & "</td>")
                         Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("BDN_SGSTPER"), 2, , , ) & "</td>")
-                        Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;;'>" & FormatNumber(detRow("BDN_SGSTAMT"), CInt(decimalCount), , , TriState.False) & "</td>")
+                        Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;;'>" & FormatNumber(detRow("BDN_SGSTAMT"), decimalCount, , , TriState.False) & "</td>")
                     End If
 
                     'code for calculate MRP based on brk qty
                     If (detRow("itc_mrpType") = "N") Then
                         ' With mrpType "N" the MRP is per unit, so it is multiplied by qty
                         ' directly. Any type other than "N" or "B" divides the MRP by strip only.
-                        unitPriceStr = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) * Convert.ToDouble(detRow("BDN_QTY")), CInt(decimalCount), , , )
+                        unitPriceStr = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) * Convert.ToDouble(detRow("BDN_QTY")), decimalCount, , , )
                     ElseIf (detRow("itc_mrpType") = "B") Then
 
                         ' Pack-based price: MRP / pack / strip * qty. For example, MRP 120, pack
                         ' 2, strip 10 and qty 3 give 120/2/10*3 = 18.00.
-                        unitPriceStr = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) / Convert.ToDouble(detRow("ITN_PACK")) / Convert.ToDouble(detRow("ITN_STRIP")) * Convert.ToDouble(detRow("BDN_QTY").ToString()), CInt(decimalCount), , , )
+                        unitPriceStr = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) / Convert.ToDouble(detRow("ITN_PACK")) / Convert.ToDouble(detRow("ITN_STRIP")) * Convert.ToDouble(detRow("BDN_QTY").ToString()), decimalCount, , , )
                     Else
-                        unitPriceStr = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) / Convert.ToDouble(detRow("ITN_STRIP")) * Convert.ToDouble(detRow("BDN_QTY").ToString()), CInt(decimalCount), , , )
+                        unitPriceStr = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) / Convert.ToDouble(detRow("ITN_STRIP")) * Convert.ToDouble(detRow("BDN_QTY").ToString()), decimalCount, , , )
                     End If
 
                     'code for brk mrp calculation
@@ -433,11 +433,11 @@ Partial Class Pharmacy_PrintPharmacy
                     ' loose 4 give 50/10*4 = 20.00.
                     If (detRow("BDN_LOOSE") <> "0" And detRow("PBC_ITC_BREAKABLE") = "Y") Then
                         If (detRow("itc_mrpType") = "N") Then
-                            loosemrp = FormatNumber(Convert.ToDouble(detRow("ITN_MRP") / brkqty) * Convert.ToDouble(detRow("BDN_LOOSE")), CInt(decimalCount), , , )
+                            loosemrp = FormatNumber(Convert.ToDouble(detRow("ITN_MRP") / brkqty) * Convert.ToDouble(detRow("BDN_LOOSE")), decimalCount, , , )
                         ElseIf (detRow("itc_mrpType") = "B") Then
-                            loosemrp = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) / Convert.ToDouble(detRow("ITN_PACK")) / Convert.ToDouble(detRow("ITN_STRIP")) / brkqty * Convert.ToDouble(detRow("BDN_LOOSE").ToString()), CInt(decimalCount), , , )
+                            loosemrp = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) / Convert.ToDouble(detRow("ITN_PACK")) / Convert.ToDouble(detRow("ITN_STRIP")) / brkqty * Convert.ToDouble(detRow("BDN_LOOSE").ToString()), decimalCount, , , )
                         Else
-                            loosemrp = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) / Convert.ToDouble(detRow("ITN_STRIP")) * Convert.ToDouble(detRow("BDN_LOOSE").ToString()) / brkqty, CInt(decimalCount), , , )
+                            loosemrp = FormatNumber(Convert.ToDouble(detRow("ITN_MRP")) / Convert.ToDouble(detRow("ITN_STRIP")) * Convert.ToDouble(detRow("BDN_LOOSE").ToString()) / brkqty, decimalCount, , , )
                         End If
                     Else
                         loosemrp = 0
@@ -454,7 +454,7 @@ Partial Class Pharmacy_PrintPharmacy
                         subTotal = Convert.ToDecimal(unitPriceStr) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(detRow("BMN_SALETAX")) - Convert.ToDouble(detRow("detdisamt"))
                     End If
 
-                    Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(subTotal, CInt(decimalCount), , , ) & "</td>")
+                    Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(subTotal, decimalCount, , , ) & "</td>")
                     totalTotalAmout = totalTotalAmout + ((Convert.ToDecimal(unitPriceStr) + Convert.ToDecimal(loosemrp)) + Convert.ToDouble(detRow("BMN_SALETAX"))) - Convert.ToDouble(detRow("detdisamt"))
 
                     Sb.AppendLine("</tr>")
@@ -500,13 +500,13 @@ Partial Class Pharmacy_PrintPharmacy
                 ' The non-insured total is summed over all rows. Val turns an empty or null sum
                 ' into 0 before it is formatted.
                 noninsAmount = Val(dtBilledDetails.Compute("sum(noninsured)", "") & "")
-                noninsAmount = FormatNumber(noninsAmount, CInt(decimalCount), , , )
+                noninsAmount = FormatNumber(noninsAmount, decimalCount, , , )
 
 
                 If CDbl(totalDiscount) > 0 Then
-                    HtmlTemplate = HtmlTemplate.Replace("[Discount]", FormatNumber(totalDiscount, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Discount]", FormatNumber(totalDiscount, decimalCount, , , ))
                 Else
-                    HtmlTemplate = HtmlTemplate.Replace("[Discount]", FormatNumber(0, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Discount]", FormatNumber(0, decimalCount, , , ))
                 End If
 
                 Dim gstAmount As Double = cgst + sgst
@@ -515,9 +515,9 @@ Partial Class Pharmacy_PrintPharmacy
                 ' IIf, so "V" means VAT here too and a DBNull value counts as non-"V".
                 If (GSTNO <> "V") Then
                     If (gstAmount <> 0.0) Then
-                        HtmlTemplate = HtmlTemplate.Replace("[GSTAmt]", FormatNumber(gstAmount, CInt(decimalCount), , , TriState.False))
+                        HtmlTemplate = HtmlTemplate.Replace("[GSTAmt]", FormatNumber(gstAmount, decimalCount, , , TriState.False))
                     Else
-                        HtmlTemplate = HtmlTemplate.Replace("[GSTAmt]", FormatNumber(0, CInt(decimalCount), , , TriState.False))
+                        HtmlTemplate = HtmlTemplate.Replace("[GSTAmt]", FormatNumber(0, decimalCount, , , TriState.False))
                     End If
                     HtmlTemplate = HtmlTemplate.Replace("[TaxAmt]", "")
                     ' This removes the literal "Tax Amount" everywhere in the page, including the
@@ -532,30 +532,30 @@ Partial Class Pharmacy_PrintPharmacy
                 End If
 
                 If (GSTNO = "V") Then
-                    HtmlTemplate = HtmlTemplate.Replace("[TaxAmt]", FormatNumber(vat, CInt(decimalCount), , , TriState.False))
+                    HtmlTemplate = HtmlTemplate.Replace("[TaxAmt]", FormatNumber(vat, decimalCount, , , TriState.False))
                     HtmlTemplate = HtmlTemplate.Replace("[GSTAmt]", "")
                     HtmlTemplate = HtmlTemplate.Replace("GST", "")
                 End If
 
-                HtmlTemplate = HtmlTemplate.Replace("[gross]", FormatNumber(dtBilledDetails.Rows(0).Item("BMN_GRAMT").ToString(), CInt(decimalCount), , , ))
+                HtmlTemplate = HtmlTemplate.Replace("[gross]", FormatNumber(dtBilledDetails.Rows(0).Item("BMN_GRAMT").ToString(), decimalCount, , , ))
 
                 If CDec(GSTTotal) > 0 Then
-                    HtmlTemplate = HtmlTemplate.Replace("[Vat]", FormatNumber(GSTTotal, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Vat]", FormatNumber(GSTTotal, decimalCount, , , ))
                 Else
-                    HtmlTemplate = HtmlTemplate.Replace("[Vat]", FormatNumber(0, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Vat]", FormatNumber(0, decimalCount, , , ))
                 End If
 
                 If CDec(detTaxAmt) > 0 Then
-                    HtmlTemplate = HtmlTemplate.Replace("[Cess]", FormatNumber(detTaxAmt, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Cess]", FormatNumber(detTaxAmt, decimalCount, , , ))
                 Else
-                    HtmlTemplate = HtmlTemplate.Replace("[Cess]", FormatNumber(0, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Cess]", FormatNumber(0, decimalCount, , , ))
                 End If
 
                 ''''added for copayment
                 If CDec(detcoamt) > 0 Then
-                    HtmlTemplate = HtmlTemplate.Replace("[CopaymentAnt]", FormatNumber(detcoamt, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[CopaymentAnt]", FormatNumber(detcoamt, decimalCount, , , ))
                 Else
-                    HtmlTemplate = HtmlTemplate.Replace("[CopaymentAnt]", FormatNumber(0, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[CopaymentAnt]", FormatNumber(0, decimalCount, , , ))
                 End If
 
                 'End of Copayment
@@ -572,7 +572,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' Insurance, policy and scheme names are filled only when a positive claim exists;
                 ' otherwise all three placeholders are cleared.
                 If CDec(ClaimedAmount) > 0 Then
-                    HtmlTemplate = HtmlTemplate.Replace("[ClaimedAmount]", FormatNumber(ClaimedAmount, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[ClaimedAmount]", FormatNumber(ClaimedAmount, decimalCount, , , ))
                     Dim InsuranceName As Object = IIf(IsDBNull(dtBilledDetails.Rows(0).Item("inc_desc")), "", dtBilledDetails.Rows(0).Item("inc_desc"))
                     If (InsuranceName <> "") Then
                         If (uppercase) Then
@@ -604,34 +604,34 @@ Partial Class Pharmacy_PrintPharmacy
                         HtmlTemplate = HtmlTemplate.Replace("[SchemeName]", "")
                     End If
                 Else
-                    HtmlTemplate = HtmlTemplate.Replace("[ClaimedAmount]", FormatNumber(0, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[ClaimedAmount]", FormatNumber(0, decimalCount, , , ))
                     HtmlTemplate = HtmlTemplate.Replace("[SchemeName]", "")
                     HtmlTemplate = HtmlTemplate.Replace("[PolicyName]", "")
                     HtmlTemplate = HtmlTemplate.Replace("[InsName]", "")
                 End If
                 HtmlTemplate = HtmlTemplate.Replace("[Counter]", dtBilledDetails.Rows(0).Item("OUC_DESC").ToString() & "  " & dtBilledDetails.Rows(0).Item("PCC_DESC").ToString())
-                HtmlTemplate = HtmlTemplate.Replace("[Vat]", FormatNumber(GSTTotal, CInt(decimalCount), , , ))
-                HtmlTemplate = HtmlTemplate.Replace("[Cess]", FormatNumber(detTaxAmt, CInt(decimalCount), , , ))
+                HtmlTemplate = HtmlTemplate.Replace("[Vat]", FormatNumber(GSTTotal, decimalCount, , , ))
+                HtmlTemplate = HtmlTemplate.Replace("[Cess]", FormatNumber(detTaxAmt, decimalCount, , , ))
 
                 ' Net before tax is gross minus the summed line discounts, without tax.
-                ActNetAmount = FormatNumber(System.Convert.ToDecimal(dtBilledDetails.Rows(0).Item("BMN_GRAMT").ToString()) - totalDiscount, CInt(decimalCount), , , )
+                ActNetAmount = FormatNumber(System.Convert.ToDecimal(dtBilledDetails.Rows(0).Item("BMN_GRAMT").ToString()) - totalDiscount, decimalCount, , , )
 
 
-                HtmlTemplate = HtmlTemplate.Replace("[ActNet Amount]", FormatNumber(ActNetAmount, CInt(decimalCount), , , ))
+                HtmlTemplate = HtmlTemplate.Replace("[ActNet Amount]", FormatNumber(ActNetAmount, decimalCount, , , ))
 
                 ' Net amount is gross plus summed sale tax minus summed discount, rounded to
                 ' decimalCount digits. For example, gross 1000, tax 50 and discount 30 give
                 ' 1020.00.
-                con = FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("BMN_GRAMT").ToString()) + GSTTotal - totalDiscount, CInt(decimalCount), , , )
-                renAmount = Math.Round(Convert.ToDecimal(con), CInt(decimalCount))
+                con = FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("BMN_GRAMT").ToString()) + GSTTotal - totalDiscount, decimalCount, , , )
+                renAmount = Math.Round(Convert.ToDecimal(con), decimalCount)
 
 
-                HtmlTemplate = HtmlTemplate.Replace("[Net Amount]", FormatNumber(renAmount, CInt(decimalCount), , , ))
+                HtmlTemplate = HtmlTemplate.Replace("[Net Amount]", FormatNumber(renAmount, decimalCount, , , ))
 
                 If CDec(noninsAmount) > 0 Then
-                    HtmlTemplate = HtmlTemplate.Replace("[noninsamt]", FormatNumber(noninsAmount, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[noninsamt]", FormatNumber(noninsAmount, decimalCount, , , ))
                 Else
-                    HtmlTemplate = HtmlTemplate.Replace("[noninsamt]", FormatNumber(0, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[noninsamt]", FormatNumber(0, decimalCount, , , ))
                 End If
 
                 Dim pendingAmt As Decimal = 0.0
@@ -641,7 +641,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' settled and pending lines from the page.
                 If (patientType = "R" Or patientType = "M") Then
 
-                    HtmlTemplate = HtmlTemplate.Replace("[Payable Amount]", FormatNumber(0, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Payable Amount]", FormatNumber(0, decimalCount, , , ))
                     HtmlTemplate = HtmlTemplate.Replace("Settled Amount", "")
                     HtmlTemplate = HtmlTemplate.Replace("[Settled Amount]", "")
                     ' The literal label is removed before the placeholder, which turns "[Settled
@@ -655,12 +655,12 @@ Partial Class Pharmacy_PrintPharmacy
                     HtmlTemplate = HtmlTemplate.Replace("[]", "")
                 Else
 
-                    HtmlTemplate = HtmlTemplate.Replace("[Payable Amount]", FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("RPN_FINALPTPAYABLE").ToString()), CInt(decimalCount), , , ))
-                    HtmlTemplate = HtmlTemplate.Replace("[Settled Amount]", FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("arnamount").ToString()), CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Payable Amount]", FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("RPN_FINALPTPAYABLE").ToString()), decimalCount, , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Settled Amount]", FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("arnamount").ToString()), decimalCount, , , ))
                     ' Pending amount is final patient payable minus the settled amount. For
                     ' example, 800 payable with 500 settled gives 300.
                     pendingAmt = Convert.ToDouble(dtBilledDetails.Rows(0).Item("RPN_FINALPTPAYABLE").ToString()) - Convert.ToDouble(dtBilledDetails.Rows(0).Item("arnamount").ToString())
-                    HtmlTemplate = HtmlTemplate.Replace("[Pending Amount]", FormatNumber(pendingAmt, CInt(decimalCount), , , ))
+                    HtmlTemplate = HtmlTemplate.Replace("[Pending Amount]", FormatNumber(pendingAmt, decimalCount, , , ))
                 End If
 
 
@@ -670,7 +670,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' RPN_PTPAYABLE, and complimentary bills force it to 0. This cash figure is what
                 ' gets written out in words for [rupees].
                 If (patientType = "O") Then
-                    cash = FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("arnamount").ToString()), CInt(decimalCount), , , )
+                    cash = FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("arnamount").ToString()), decimalCount, , , )
                 Else
                     cash = dtBilledDetails.Rows(0).Item("RPN_PTPAYABLE").ToString()
                 End If
@@ -679,11 +679,11 @@ Partial Class Pharmacy_PrintPharmacy
                     cash = 0.0
                 End If
 
-                HtmlTemplate = HtmlTemplate.Replace("[Cash]", FormatNumber(cash, CInt(decimalCount), , , ))
+                HtmlTemplate = HtmlTemplate.Replace("[Cash]", FormatNumber(cash, decimalCount, , , ))
 
 
                 ''Added for Advance amount
-                HtmlTemplate = HtmlTemplate.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(dtBilledDetails.Rows(0).Item("BMN_ADVAMOUNT")), "0.00", dtBilledDetails.Rows(0).Item("BMN_ADVAMOUNT")), CInt(decimalCount), , , ))
+                HtmlTemplate = HtmlTemplate.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(dtBilledDetails.Rows(0).Item("BMN_ADVAMOUNT")), "0.00", dtBilledDetails.Rows(0).Item("BMN_ADVAMOUNT")), decimalCount, , , ))
                 ''Ended
                 HtmlTemplate = HtmlTemplate.Replace("[Outlet]", Session("PHOUTLET").ToString())
                 ' The print time is server time on a 12-hour clock with AM/PM.
@@ -692,13 +692,13 @@ Partial Class Pharmacy_PrintPharmacy
 
                 Dim disCount As String
                 Dim Name As String
-                Name = _genfun.NumberToWords(cash, CInt(decimalCount), strCurrency, strCoinnotation, "")
+                Name = _genfun.NumberToWords(cash, decimalCount, strCurrency, strCoinnotation, "")
                 HtmlTemplate = HtmlTemplate.Replace("[rupees]", Name.ToString())
                 ' Claim words are printed only for a positive claim. Otherwise the "Rupees :" and
                 ' "Crupees :" labels are stripped along with the placeholder.
                 If ClaimedAmount > 0 Then
 
-                    disCount = _genfun.NumberToWords(ClaimedAmount, CInt(decimalCount), strCurrency, strCoinnotation, "")
+                    disCount = _genfun.NumberToWords(ClaimedAmount, decimalCount, strCurrency, strCoinnotation, "")
                     HtmlTemplate = HtmlTemplate.Replace("[Crupees]", disCount.ToString())
                 Else
 

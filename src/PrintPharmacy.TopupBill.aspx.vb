@@ -445,27 +445,27 @@ Partial Class Pharmacy_PrintPharmacy
 
                         billSB.AppendLine("<td style='text-align:center;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("BDN_QTY"), 0) & "</td>") '5%
                         billSB.AppendLine("<td style='text-align:center;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("BDN_LOOSE"), 0) & "</td>") '5%
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("ITN_MRP"), CInt(decimalCount)) & "</td>") '7%
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("detdisamt"), CInt(decimalCount)) & "</td>") '8%
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("ITN_MRP"), decimalCount) & "</td>") '7%
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("detdisamt"), decimalCount) & "</td>") '8%
 
                         If intCopayFlag = 1 Then
-                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("detcoamt"), CInt(decimalCount)) & "</td>") '7%
+                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("detcoamt"), decimalCount) & "</td>") '7%
                         End If
 
                         If strVat = "V" Then
                             If sMode = "TC" Then
-                                billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(drPrev.Item("cramt"), CInt(decimalCount)) & "</th>")
+                                billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(drPrev.Item("cramt"), decimalCount) & "</th>")
                             ElseIf sMode = "OC" Then
-                                billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(drPrev.Item("detcoamt"), CInt(decimalCount)) & "</th>")
+                                billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(drPrev.Item("detcoamt"), decimalCount) & "</th>")
                             End If
 
                         End If
 
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("TAXABLEAMT"), CInt(decimalCount)) & "</td>")
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("TAXABLEAMT"), decimalCount) & "</td>")
 
                         If strVat = "V" Then
-                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("TXN_SALPER"), CInt(decimalCount)) & "</td>")
-                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("bmn_saletax"), CInt(decimalCount)) & "</td>")
+                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("TXN_SALPER"), decimalCount) & "</td>")
+                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("bmn_saletax"), decimalCount) & "</td>")
                         End If
 
                         If strVat <> "V" Then
@@ -495,10 +495,10 @@ Partial Class Pharmacy_PrintPharmacy
                             End If
 
                             billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(cgstpercent, 2) & "</td>")
-                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("BDN_CGSTAMT"), CInt(decimalCount)) & "</td>")
+                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("BDN_CGSTAMT"), decimalCount) & "</td>")
 
                             billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(sgstpercent, 2) & "</td>")
-                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;;'>" & FormatNumber(drPrev.Item("BDN_SGSTAMT"), CInt(decimalCount)) & "</td>")
+                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;;'>" & FormatNumber(drPrev.Item("BDN_SGSTAMT"), decimalCount) & "</td>")
 
 
                         End If
@@ -510,11 +510,11 @@ Partial Class Pharmacy_PrintPharmacy
                         ' string already rounded to decimalCount, so the totals below add rounded
                         ' values.
                         If drPrev.Item("itc_mrpType") = "N" Then
-                            qtymrp = FormatNumber(drPrev.Item("ITN_MRP") * drPrev.Item("BDN_QTY"), CInt(decimalCount))
+                            qtymrp = FormatNumber(drPrev.Item("ITN_MRP") * drPrev.Item("BDN_QTY"), decimalCount)
                         ElseIf drPrev.Item("itc_mrpType") = "B" Then
-                            qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_PACK") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_QTY").ToString, CInt(decimalCount))
+                            qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_PACK") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_QTY").ToString, decimalCount)
                         Else
-                            qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_QTY").ToString, CInt(decimalCount))
+                            qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_QTY").ToString, decimalCount)
                         End If
 
                         Dim breakqty As Integer = 0
@@ -534,11 +534,11 @@ Partial Class Pharmacy_PrintPharmacy
                         ' non-breakable item adds 0 even when it has a loose count.
                         If drPrev.Item("BDN_LOOSE") <> "0" And drPrev.Item("PBC_ITC_BREAKABLE") = "Y" Then
                             If drPrev.Item("itc_mrpType") = "N" Then
-                                loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / breakqty * drPrev.Item("BDN_LOOSE"), CInt(decimalCount))
+                                loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / breakqty * drPrev.Item("BDN_LOOSE"), decimalCount)
                             ElseIf drPrev.Item("itc_mrpType") = "B" Then
-                                loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_PACK") / drPrev.Item("ITN_STRIP") / breakqty * drPrev.Item("BDN_LOOSE").ToString, CInt(decimalCount))
+                                loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_PACK") / drPrev.Item("ITN_STRIP") / breakqty * drPrev.Item("BDN_LOOSE").ToString, decimalCount)
                             Else
-                                loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_LOOSE").ToString / breakqty, CInt(decimalCount))
+                                loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_LOOSE").ToString / breakqty, decimalCount)
                             End If
                         Else
                             loosemrp = 0
@@ -594,34 +594,34 @@ Partial Class Pharmacy_PrintPharmacy
                     billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'></td>") '8%
                     billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'></td>") '8%
                     billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'></td>") '8%
-                    billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(bd_disc, CInt(decimalCount)) & "</td>") '7%
+                    billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(bd_disc, decimalCount) & "</td>") '7%
 
                     If intCopayFlag = 1 Then
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(copayAmt, CInt(decimalCount)) & "</td>") '7%
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(copayAmt, decimalCount) & "</td>") '7%
                     End If
 
 
                     If strVat = "V" Then
                         If sMode = "TC" Then
-                            billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(cramt, CInt(decimalCount)) & "</th>")
+                            billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(cramt, decimalCount) & "</th>")
                         ElseIf sMode = "OC" Then
-                            billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(copayAmt, CInt(decimalCount)) & "</th>")
+                            billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(copayAmt, decimalCount) & "</th>")
                         End If
                     End If
 
                     ' The taxable total is summed from the rows, not taken from the bill header.
-                    billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(total, CInt(decimalCount)) & "</td>") '7% 80%
+                    billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(total, decimalCount) & "</td>") '7% 80%
 
                     If strVat = "V" Then
 
                         billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'></td>")
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(vattotal, CInt(decimalCount)) & "</td>") '6%
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(vattotal, decimalCount) & "</td>") '6%
                     End If
                     If strVat <> "V" Then
                         billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'></td>")  ' 5%
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(insgstamt, CInt(decimalCount)) & "</td>")  ' 5%
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(insgstamt, decimalCount) & "</td>")  ' 5%
                         billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'></td>")  '  5%
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(insgstcgts, CInt(decimalCount)) & "</td>") '6% 
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;font-weight:bold'>" & FormatNumber(insgstcgts, decimalCount) & "</td>") '6% 
 
                     End If
                     billSB.AppendLine("</tr>")
@@ -677,23 +677,23 @@ Partial Class Pharmacy_PrintPharmacy
 
                     ' The non-insured amount is rounded to decimalCount through a formatted string
                     ' before it is compared below.
-                    rupees = CDec(FormatNumber(CDec(billdetails.Rows(0).Item("noninsured").ToString()), CInt(decimalCount)))
+                    rupees = CDec(FormatNumber(CDec(billdetails.Rows(0).Item("noninsured").ToString()), decimalCount))
 
                     If bd_disc > 0 Then
 
-                        contentsplit = contentsplit.Replace("[Discount]", FormatNumber(bd_disc, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[Discount]", FormatNumber(bd_disc, decimalCount))
 
                     Else
-                        contentsplit = contentsplit.Replace("[Discount]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[Discount]", FormatNumber(0, decimalCount))
 
                     End If
 
                     If strVat <> "V" Then
                         If totalIGST <> 0 Then
-                            contentsplit = contentsplit.Replace("[GSTAmt]", FormatNumber(totalIGST, CInt(decimalCount)))
+                            contentsplit = contentsplit.Replace("[GSTAmt]", FormatNumber(totalIGST, decimalCount))
                         Else
 
-                            contentsplit = contentsplit.Replace("[GSTAmt]", FormatNumber(0, CInt(decimalCount)))
+                            contentsplit = contentsplit.Replace("[GSTAmt]", FormatNumber(0, decimalCount))
                         End If
 
                         contentsplit = contentsplit.Replace("[TaxAmt]", "")
@@ -710,7 +710,7 @@ Partial Class Pharmacy_PrintPharmacy
 
 
                     If strVat = "V" Then
-                        contentsplit = contentsplit.Replace("[TaxAmt]", FormatNumber(vattotal, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[TaxAmt]", FormatNumber(vattotal, decimalCount))
                         contentsplit = contentsplit.Replace("[GSTAmt]", "")
                         contentsplit = contentsplit.Replace("GST", "")
 
@@ -718,14 +718,14 @@ Partial Class Pharmacy_PrintPharmacy
 
                     ' Gross comes from the bill header, not from the item rows, so it can differ
                     ' from the row sums.
-                    contentsplit = contentsplit.Replace("[gross]", FormatNumber(billdetails.Rows(0).Item("BMN_GRAMT").ToString, CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[gross]", FormatNumber(billdetails.Rows(0).Item("BMN_GRAMT").ToString, decimalCount))
 
                     If CDec(copayAmt) > 0 Then
 
-                        contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(copayAmt, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(copayAmt, decimalCount))
 
                     Else
-                        contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(0, decimalCount))
 
                     End If
 
@@ -772,18 +772,18 @@ Partial Class Pharmacy_PrintPharmacy
                     ' billed-to-other line shows copay and incvalue keeps the credit.
                     If sMode = "TC" Then
                         contentsplit = contentsplit.Replace("[Billother]", "Billed to Other Insurance")
-                        contentsplit = contentsplit.Replace("[BillOtherAmt]", FormatNumber(incvalue, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[BillOtherAmt]", FormatNumber(incvalue, decimalCount))
                         incvalue = CDbl(copay)
                     Else
                         contentsplit = contentsplit.Replace("[Billother]", "Billed to Other Insurance")
-                        contentsplit = contentsplit.Replace("[BillOtherAmt]", FormatNumber(copay, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[BillOtherAmt]", FormatNumber(copay, decimalCount))
                     End If
                     ' A positive claimed value fills insurer, policy and scheme. Otherwise those
                     ' placeholders and their labels are blanked, so no empty insurance block
                     ' prints.
                     If CDec(incvalue) > 0 Then
 
-                        contentsplit = contentsplit.Replace("[ClaimedAmount]", FormatNumber(incvalue, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[ClaimedAmount]", FormatNumber(incvalue, decimalCount))
 
                         Dim inc As Object = IIf(IsDBNull(billdetails.Rows(0).Item("inc_desc")), "", billdetails.Rows(0).Item("inc_desc"))
 
@@ -827,7 +827,7 @@ Partial Class Pharmacy_PrintPharmacy
                         End If
 
                     Else
-                        contentsplit = contentsplit.Replace("[ClaimedAmount]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[ClaimedAmount]", FormatNumber(0, decimalCount))
                         contentsplit = contentsplit.Replace("[SchemeName]", "")
                         contentsplit = contentsplit.Replace("[PolicyName]", "")
                         contentsplit = contentsplit.Replace("[InsName]", "")
@@ -840,38 +840,38 @@ Partial Class Pharmacy_PrintPharmacy
                         contentsplit = contentsplit.Replace("Policy No.", "")
                     End If
 
-                    contentsplit = contentsplit.Replace("[Vat]", FormatNumber(llVatTotAmt, CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[Vat]", FormatNumber(llVatTotAmt, decimalCount))
 
                     Dim actnetamt As String = ""
                     ' Net before tax is gross minus discount: gross 500.00 with discount 20.00
                     ' gives 480.00.
-                    actnetamt = FormatNumber(CDec(billdetails.Rows(0).Item("BMN_GRAMT").ToString) - bd_disc, CInt(decimalCount))
+                    actnetamt = FormatNumber(CDec(billdetails.Rows(0).Item("BMN_GRAMT").ToString) - bd_disc, decimalCount)
 
-                    contentsplit = contentsplit.Replace("[ActNet Amount]", FormatNumber(System.Math.Round(CDec(actnetamt), CInt(decimalCount)), CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[ActNet Amount]", FormatNumber(System.Math.Round(CDec(actnetamt), decimalCount), decimalCount))
 
                     Dim netvatamt As String = ""
                     ' The net amount adds the summed sales tax: 500.00 + 24.00 − 20.00 gives
                     ' 504.00. FormatNumber has already rounded it, so the Round below only
                     ' re-applies the same digits.
-                    netvatamt = FormatNumber(CDec(billdetails.Rows(0).Item("BMN_GRAMT").ToString) + llVatTotAmt - bd_disc, CInt(decimalCount))
+                    netvatamt = FormatNumber(CDec(billdetails.Rows(0).Item("BMN_GRAMT").ToString) + llVatTotAmt - bd_disc, decimalCount)
                     Dim netamt As Decimal = 0
                     netamt = CDec(netvatamt)
 
 
-                    netamt = System.Math.Round(netamt, CInt(decimalCount))
+                    netamt = System.Math.Round(netamt, decimalCount)
 
-                    contentsplit = contentsplit.Replace("[Net Amount]", FormatNumber(netamt, CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[Net Amount]", FormatNumber(netamt, decimalCount))
 
 
                     If rupees > 0 Then
-                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(rupees, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(rupees, decimalCount))
                     Else
-                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(0, decimalCount))
                     End If
 
                     ' This layout prints the final patient payable; the other layout uses
                     ' RPN_PTPAYABLE for this field.
-                    contentsplit = contentsplit.Replace("[Payable Amount]", FormatNumber(CDec(billdetails.Rows(0).Item("RPN_FINALPTPAYABLE").ToString), CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[Payable Amount]", FormatNumber(CDec(billdetails.Rows(0).Item("RPN_FINALPTPAYABLE").ToString), decimalCount))
 
                     'SCREEN CTRL SHOP MEDICINE, - REMOVE CASH
                     Dim nCash As Decimal = 0
@@ -881,11 +881,11 @@ Partial Class Pharmacy_PrintPharmacy
                     If billtype = "M" Then
                         nCash = 0
                     End If
-                    contentsplit = contentsplit.Replace("[Cash]", FormatNumber(nCash, CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[Cash]", FormatNumber(nCash, decimalCount))
 
                     ' The placeholder spelling "[Adavnce Amount]" is kept as it stands. A null
                     ' advance prints as zero.
-                    contentsplit = contentsplit.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(billdetails.Rows(0).Item("BMN_ADVAMOUNT")), "0.00", billdetails.Rows(0).Item("BMN_ADVAMOUNT")), CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(billdetails.Rows(0).Item("BMN_ADVAMOUNT")), "0.00", billdetails.Rows(0).Item("BMN_ADVAMOUNT")), decimalCount))
 
                     ' Without an outlet in session, the "[Outlet]" placeholder stays on the page.
                     If Not IsNothing(Session("PHOUTLET")) Then
@@ -901,7 +901,7 @@ Partial Class Pharmacy_PrintPharmacy
                     ' complimentary bills leave it blank.
                     If nCash > 0 Then
                         Dim strrupees As String = ""
-                        strrupees = _genfun.NumberToWords(nCash, CInt(decimalCount), strcurr, straa)
+                        strrupees = _genfun.NumberToWords(nCash, decimalCount, strcurr, straa)
                         contentsplit = contentsplit.Replace("[rupees]", strrupees.ToString)
                     Else
                         contentsplit = contentsplit.Replace("[rupees]", "")
@@ -911,7 +911,7 @@ Partial Class Pharmacy_PrintPharmacy
                     ' both word labels and the placeholder are removed.
                     If incvalue > 0 Then
                         Dim strrupees As String = ""
-                        strrupees = _genfun.NumberToWords(incvalue, CInt(decimalCount), strcurr, straa)
+                        strrupees = _genfun.NumberToWords(incvalue, decimalCount, strcurr, straa)
                         contentsplit = contentsplit.Replace("[Crupees]", strrupees.ToString)
                     Else
                         contentsplit = contentsplit.Replace("Rupees :", "")
@@ -1142,31 +1142,31 @@ Partial Class Pharmacy_PrintPharmacy
                         ' 5 gives "3.5", printed as "3.50" with 2 decimals. Loose 12 gives "3.12".
                         ' The figure pairs the two counts for display and is not a decimal
                         ' quantity.
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("BDN_QTY") & "." & drPrev.Item("BDN_LOOSE"), CInt(decimalCount)) & "</td>")
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("detdisamt"), CInt(decimalCount)) & "</td>")
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("BDN_QTY") & "." & drPrev.Item("BDN_LOOSE"), decimalCount) & "</td>")
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("detdisamt"), decimalCount) & "</td>")
 
                         If intCopayFlag = 1 Then
-                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("detcoamt"), CInt(decimalCount)) & "</td>")
+                            billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("detcoamt"), decimalCount) & "</td>")
                         End If
 
                         If sMode = "TC" Then
-                            billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(drPrev.Item("cramt"), CInt(decimalCount)) & "</th>")
+                            billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(drPrev.Item("cramt"), decimalCount) & "</th>")
                         ElseIf sMode = "OC" Then
-                            billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(drPrev.Item("detcoamt"), CInt(decimalCount)) & "</th>")
+                            billSB.AppendLine("<th style='padding-top: 1px; padding-bottom: 2px;text-align:right'>" & FormatNumber(drPrev.Item("detcoamt"), decimalCount) & "</th>")
                         End If
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("ITN_MRP"), CInt(decimalCount)) & "</td>")
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("ITN_MRP"), decimalCount) & "</td>")
                         ' The tax rate prints as stored; an empty value prints "0".
                         billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & IIf((drPrev.Item("TXN_SALPER").ToString <> ""), drPrev.Item("TXN_SALPER"), "0") & "</td>")
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("BMN_SALETAX"), CInt(decimalCount)) & "</td>")
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drPrev.Item("BMN_SALETAX"), decimalCount) & "</td>")
                         ' In this layout the names are swapped: loosemrp holds the whole-unit
                         ' value and qtymrp holds the loose value. The row total adds both, so the
                         ' swap does not change the amount.
                         If drPrev.Item("itc_mrpType") = "N" Then
-                            loosemrp = FormatNumber(drPrev.Item("ITN_MRP") * drPrev.Item("BDN_QTY"), CInt(decimalCount))
+                            loosemrp = FormatNumber(drPrev.Item("ITN_MRP") * drPrev.Item("BDN_QTY"), decimalCount)
                         ElseIf drPrev.Item("itc_mrpType") = "B" Then
-                            loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_PACK") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_QTY").ToString, CInt(decimalCount))
+                            loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_PACK") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_QTY").ToString, decimalCount)
                         Else
-                            loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_QTY").ToString, CInt(decimalCount))
+                            loosemrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_QTY").ToString, decimalCount)
                         End If
 
                         Dim breakqty As Integer = 0
@@ -1178,11 +1178,11 @@ Partial Class Pharmacy_PrintPharmacy
 
                         If drPrev.Item("BDN_LOOSE") <> "0" And drPrev.Item("PBC_ITC_BREAKABLE") = "Y" Then
                             If drPrev.Item("itc_mrpType") = "N" Then
-                                qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / breakqty * drPrev.Item("BDN_LOOSE"), CInt(decimalCount))
+                                qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / breakqty * drPrev.Item("BDN_LOOSE"), decimalCount)
                             ElseIf drPrev.Item("itc_mrpType") = "B" Then
-                                qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_PACK") / drPrev.Item("ITN_STRIP") / breakqty * drPrev.Item("BDN_LOOSE").ToString, CInt(decimalCount))
+                                qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_PACK") / drPrev.Item("ITN_STRIP") / breakqty * drPrev.Item("BDN_LOOSE").ToString, decimalCount)
                             Else
-                                qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_LOOSE").ToString / breakqty, CInt(decimalCount))
+                                qtymrp = FormatNumber(drPrev.Item("ITN_MRP") / drPrev.Item("ITN_STRIP") * drPrev.Item("BDN_LOOSE").ToString / breakqty, decimalCount)
                             End If
                         Else
                             qtymrp = 0
@@ -1196,7 +1196,7 @@ Partial Class Pharmacy_PrintPharmacy
                             TOTAL_AMT = CDec(CDec(loosemrp) + CDec(qtymrp) + CDec(drPrev.Item("BMN_SALETAX")) - CDec(drPrev.Item("detdisamt")))
                         End If
 
-                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(TOTAL_AMT, CInt(decimalCount)) & "</td>")
+                        billSB.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(TOTAL_AMT, decimalCount) & "</td>")
                         ableamount = ableamount + CDec(CDec(loosemrp) + CDec(qtymrp) + CDec(drPrev.Item("BMN_SALETAX")) - CDec(drPrev.Item("detdisamt")))
 
 
@@ -1249,37 +1249,37 @@ Partial Class Pharmacy_PrintPharmacy
                     contentsplit = contentsplit.Replace("[item List]", billSB.ToString)
                     ' The formatted string is converted back to Double, so the value compared
                     ' below is already rounded to decimalCount.
-                    rupees = FormatNumber(CDec(billdetails.Rows(0).Item("noninsured").ToString()), CInt(decimalCount))
+                    rupees = FormatNumber(CDec(billdetails.Rows(0).Item("noninsured").ToString()), decimalCount)
 
                     If bd_disc > 0 Then
 
-                        contentsplit = contentsplit.Replace("[Discount]", FormatNumber(bd_disc, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[Discount]", FormatNumber(bd_disc, decimalCount))
 
                     Else
-                        contentsplit = contentsplit.Replace("[Discount]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[Discount]", FormatNumber(0, decimalCount))
 
                     End If
-                    contentsplit = contentsplit.Replace("[gross]", FormatNumber(billdetails.Rows(0).Item("BMN_GRAMT").ToString, CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[gross]", FormatNumber(billdetails.Rows(0).Item("BMN_GRAMT").ToString, decimalCount))
                     ' Vat and cess print as 0 whenever their sums are not positive, which includes
                     ' negative sums.
                     If CDec(llVatTotAmt) > 0 Then
-                        contentsplit = contentsplit.Replace("[Vat]", FormatNumber(llVatTotAmt, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[Vat]", FormatNumber(llVatTotAmt, decimalCount))
                     Else
-                        contentsplit = contentsplit.Replace("[Vat]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[Vat]", FormatNumber(0, decimalCount))
                     End If
                     If CDec(bd_cess) > 0 Then
-                        contentsplit = contentsplit.Replace("[Cess]", FormatNumber(bd_cess, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[Cess]", FormatNumber(bd_cess, decimalCount))
                     Else
-                        contentsplit = contentsplit.Replace("[Cess]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[Cess]", FormatNumber(0, decimalCount))
                     End If
 
                     If CDec(copayAmt) > 0 Then
 
 
-                        contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(copayAmt, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(copayAmt, decimalCount))
 
                     Else
-                        contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(0, decimalCount))
                     End If
 
                     Dim incvalue As Double
@@ -1289,16 +1289,16 @@ Partial Class Pharmacy_PrintPharmacy
                     incvalue = CDec(billdetails.Rows(0).Item("BMN_CREDIT").ToString) + llVatTotAmt + bd_cess
                     If sMode = "TC" Then
                         contentsplit = contentsplit.Replace("[Billother]", "Billed to Other Insurance")
-                        contentsplit = contentsplit.Replace("[BillOtherAmt]", FormatNumber(copay, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[BillOtherAmt]", FormatNumber(copay, decimalCount))
                         incvalue = CDbl(copay)
                     Else
                         contentsplit = contentsplit.Replace("[Billother]", "Billed to Other Insurance")
-                        contentsplit = contentsplit.Replace("[BillOtherAmt]", FormatNumber(copay, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[BillOtherAmt]", FormatNumber(copay, decimalCount))
 
                     End If
                     If CDec(incvalue) > 0 Then
 
-                        contentsplit = contentsplit.Replace("[ClaimedAmount]", FormatNumber(incvalue, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[ClaimedAmount]", FormatNumber(incvalue, decimalCount))
 
                         Dim inc As Object = IIf(IsDBNull(billdetails.Rows(0).Item("inc_desc")), "", billdetails.Rows(0).Item("inc_desc"))
 
@@ -1327,38 +1327,38 @@ Partial Class Pharmacy_PrintPharmacy
                         End If
 
                     Else
-                        contentsplit = contentsplit.Replace("[ClaimedAmount]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[ClaimedAmount]", FormatNumber(0, decimalCount))
                         contentsplit = contentsplit.Replace("[SchemeName]", "")
                         contentsplit = contentsplit.Replace("[PolicyName]", "")
                         contentsplit = contentsplit.Replace("[InsName]", "")
                     End If
 
-                    contentsplit = contentsplit.Replace("[Vat]", FormatNumber(llVatTotAmt, CInt(decimalCount)))
-                    contentsplit = contentsplit.Replace("[Cess]", FormatNumber(bd_cess, CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[Vat]", FormatNumber(llVatTotAmt, decimalCount))
+                    contentsplit = contentsplit.Replace("[Cess]", FormatNumber(bd_cess, decimalCount))
 
                     Dim actnetamt As String = ""
-                    actnetamt = FormatNumber(CDec(billdetails.Rows(0).Item("BMN_GRAMT").ToString) - bd_disc, CInt(decimalCount))
+                    actnetamt = FormatNumber(CDec(billdetails.Rows(0).Item("BMN_GRAMT").ToString) - bd_disc, decimalCount)
 
                     ' With -1 digits, FormatNumber uses the regional default number of decimals
                     ' instead of decimalCount.
-                    contentsplit = contentsplit.Replace("[ActNet Amount]", FormatNumber(System.Math.Round(CDec(actnetamt), CInt(decimalCount)), -1))
+                    contentsplit = contentsplit.Replace("[ActNet Amount]", FormatNumber(System.Math.Round(CDec(actnetamt), decimalCount), -1))
 
                     Dim netvatamt As String = ""
-                    netvatamt = FormatNumber(CDec(billdetails.Rows(0).Item("BMN_GRAMT").ToString) + llVatTotAmt - bd_disc, CInt(decimalCount))
+                    netvatamt = FormatNumber(CDec(billdetails.Rows(0).Item("BMN_GRAMT").ToString) + llVatTotAmt - bd_disc, decimalCount)
                     Dim netamt As Decimal = 0
                     netamt = CDec(netvatamt)
-                    netamt = System.Math.Round(netamt, CInt(decimalCount))
-                    contentsplit = contentsplit.Replace("[Net Amount]", FormatNumber(netamt, CInt(decimalCount)))
+                    netamt = System.Math.Round(netamt, decimalCount)
+                    contentsplit = contentsplit.Replace("[Net Amount]", FormatNumber(netamt, decimalCount))
 
                     If rupees > 0 Then
-                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(rupees, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(rupees, decimalCount))
                     Else
-                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(0, CInt(decimalCount)))
+                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(0, decimalCount))
                     End If
 
                     ' This layout prints RPN_PTPAYABLE, while the cash figure below uses
                     ' RPN_FINALPTPAYABLE.
-                    contentsplit = contentsplit.Replace("[Payable Amount]", FormatNumber(CDec(billdetails.Rows(0).Item("RPN_PTPAYABLE").ToString), CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[Payable Amount]", FormatNumber(CDec(billdetails.Rows(0).Item("RPN_PTPAYABLE").ToString), decimalCount))
 
                     'SCREEN CTRL SHOP MEDICINE, - REMOVE CASH
                     Dim nCash As Decimal = 0
@@ -1366,9 +1366,9 @@ Partial Class Pharmacy_PrintPharmacy
                     If billtype = "M" Then
                         nCash = 0
                     End If
-                    contentsplit = contentsplit.Replace("[Cash]", FormatNumber(nCash, CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[Cash]", FormatNumber(nCash, decimalCount))
 
-                    contentsplit = contentsplit.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(billdetails.Rows(0).Item("BMN_ADVAMOUNT")), "0.00", billdetails.Rows(0).Item("BMN_ADVAMOUNT")), CInt(decimalCount)))
+                    contentsplit = contentsplit.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(billdetails.Rows(0).Item("BMN_ADVAMOUNT")), "0.00", billdetails.Rows(0).Item("BMN_ADVAMOUNT")), decimalCount))
 
                     If Not IsNothing(Session("PHOUTLET")) Then
                         contentsplit = contentsplit.Replace("[Outlet]", Session("PHOUTLET").ToString)
@@ -1380,12 +1380,12 @@ Partial Class Pharmacy_PrintPharmacy
                     Dim strrupees As String = ""
                     ' Unlike the tax layout, the words are always written here, even for zero
                     ' cash.
-                    strrupees = _genfun.NumberToWords(nCash, CInt(decimalCount), strcurr, straa)
+                    strrupees = _genfun.NumberToWords(nCash, decimalCount, strcurr, straa)
                     contentsplit = contentsplit.Replace("[rupees]", strrupees.ToString)
 
                     If incvalue > 0 Then
                         Dim Creditrupees As String = ""
-                        Creditrupees = _genfun.NumberToWords(CDec(incvalue), CInt(decimalCount), strcurr, straa)
+                        Creditrupees = _genfun.NumberToWords(CDec(incvalue), decimalCount, strcurr, straa)
                         contentsplit = contentsplit.Replace("[Crupees]", Creditrupees.ToString)
                     Else
                         contentsplit = contentsplit.Replace("Rupees :", "")
