@@ -19,7 +19,6 @@ Partial Class Pharmacy_PrintPharmacy
     ''' </summary>
     Private Function GetRound(ByVal r_amount As String) As String
         Dim final_amt As String
-        Dim final_paid_amount As String = "0.00"
         Try
             Dim objpharmacy As New PharmacyBLL
             Dim dtround As New Data.DataTable
@@ -69,7 +68,7 @@ Partial Class Pharmacy_PrintPharmacy
                         End If
                 End Select
             End If
-            final_amt = r_amount.ToString
+            final_amt = r_amount
             Return final_amt
         Catch ex As Exception
             ' Log Start

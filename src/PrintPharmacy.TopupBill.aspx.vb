@@ -12,7 +12,7 @@ Partial Class Pharmacy_PrintPharmacy
     Inherits System.Web.UI.Page
     Implements System.Web.SessionState.IRequiresSessionState
 
-#Region " Web Form Designer Generated Code "
+#Region "Print Topup Bill"
 
     ''' <summary>
     ''' Renders one bill as a PDF into the current response and then records the print. billslno
@@ -34,7 +34,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim billOption As Boolean
         Dim rupees As Double
         Dim copayAmt As Decimal
-        Dim SlSpace As Integer = 0
+        Dim slNo As Integer = 0
         Dim dtExcel As New DataTable
         Dim llVatTotAmt As Double = 0.0
         Dim bd_cess As Decimal
@@ -48,7 +48,7 @@ Partial Class Pharmacy_PrintPharmacy
 
         Dim dtcurrency As New DataTable
         Dim strcurr As String = ""
-        Dim straa As String = ""
+        Dim strcoin As String = ""
         Try
 
             ' Currency and coin names are used only by NumberToWords for the amounts in words.
@@ -57,7 +57,7 @@ Partial Class Pharmacy_PrintPharmacy
 
             If dtcurrency.Rows.Count > 0 Then
                 strcurr = dtcurrency.Rows(0).Item("CURRANCY") & ""
-                straa = dtcurrency.Rows(0).Item("COINNOTATION") & ""
+                strcoin = dtcurrency.Rows(0).Item("COINNOTATION") & ""
             End If
 
             ' The pharmacy code in session takes precedence over CAPHOuCode. An empty string
@@ -156,7 +156,6 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
 
                     Dim Token As Decimal = 0
-                    Token = CDec("0")
                     ' A null token counts as 0, and a zero token hides both the label and the
                     ' value.
                     Token = CDec(IIf(IsDBNull(billdetails.Rows(0).Item("BMN_BILLTOCKEN")) = True, 0, billdetails.Rows(0).Item("BMN_BILLTOCKEN")))
@@ -220,10 +219,10 @@ Partial Class Pharmacy_PrintPharmacy
                     ' marker. "dd/MM/yyyy hh:mm:ss AM" becomes "dd/MM/yyyy hh:mm  AM", with two
                     ' spaces. A value 11 to 21 characters long makes Substring throw, and the
                     ' outer Catch ends the print.
-                    iCount = billdetails.Rows(0).Item("BMD_DATE").ToString.ToString.Length()
+                    iCount = billdetails.Rows(0).Item("BMD_DATE").ToString.Length()
                     vBillDate = billdetails.Rows(0).Item("BMD_DATE").ToString
                     If iCount > 10 Then
-                        strDate = vBillDate.ToString.Substring(0, 16) & " " & vBillDate.ToString.Substring(19, 3)
+                        strDate = vBillDate.Substring(0, 16) & " " & vBillDate.Substring(19, 3)
                     Else
                         strDate = vBillDate
                     End If
@@ -240,15 +239,14 @@ Partial Class Pharmacy_PrintPharmacy
 
                     Dim objPharBll As New Cylaza.Mediware.CAS.Domain.PharmacyBLL
                     Dim dtUser As DataTable
-                    dtUser = New DataTable
                     Dim _MenuBLL As New Cylaza.Mediware.CAS.Domain.MenuBLL
-                    Dim BillLans As Boolean = False
+                    Dim allowOriginalPrint As Boolean = False
 
                     dtUser = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
                     If dtUser.Rows.Count > 0 Then
                         For i As Integer = 0 To dtUser.Rows.Count - 1
                             If dtUser.Rows(i).Item("CMENU_UNIQUEID").ToString = "ALLOW_ORIGINAL_BILL_PRINT" Then
-                                BillLans = True
+                                allowOriginalPrint = True
                             End If
                         Next
                     End If
@@ -258,10 +256,9 @@ Partial Class Pharmacy_PrintPharmacy
                     ' as a duplicate, unless the user holds the ALLOW_ORIGINAL_BILL_PRINT menu
                     ' entry.
                     printCount = objPharBll.GetPrintCount(billslno)
-                    Dim DuplicateBill As String = ""
 
                     If printCount > 1 Then
-                        If BillLans = False Then
+                        If allowOriginalPrint = False Then
                             contentsplit = contentsplit.Replace("[DuplicateBill]", "Duplicate Bill")
                         Else
                             contentsplit = contentsplit.Replace("[DuplicateBill]", "")
@@ -424,9 +421,9 @@ Partial Class Pharmacy_PrintPharmacy
                     For Each drPrev In billdetails.Select
                         Dim loosemrp As String = "0"
                         Dim qtymrp As String = "0"
-                        SlSpace += 1
+                        slNo += 1
                         billSB.AppendLine("<tr>")
-                        billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & SlSpace & "</td>")
+                        billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & slNo & "</td>")
                         If (strVat <> "V") Then
                             billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & drPrev.Item("MFC_ALIAS").ToString.Replace("&", " & ") & "</td>")
 
@@ -720,7 +717,7 @@ Partial Class Pharmacy_PrintPharmacy
                     ' from the row sums.
                     contentsplit = contentsplit.Replace("[gross]", FormatNumber(billdetails.Rows(0).Item("BMN_GRAMT").ToString, decimalCount))
 
-                    If CDec(copayAmt) > 0 Then
+                    If copayAmt > 0 Then
 
                         contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(copayAmt, decimalCount))
 
@@ -901,8 +898,8 @@ Partial Class Pharmacy_PrintPharmacy
                     ' complimentary bills leave it blank.
                     If nCash > 0 Then
                         Dim strrupees As String = ""
-                        strrupees = _genfun.NumberToWords(nCash, decimalCount, strcurr, straa)
-                        contentsplit = contentsplit.Replace("[rupees]", strrupees.ToString)
+                        strrupees = _genfun.NumberToWords(nCash, decimalCount, strcurr, strcoin)
+                        contentsplit = contentsplit.Replace("[rupees]", strrupees)
                     Else
                         contentsplit = contentsplit.Replace("[rupees]", "")
                     End If
@@ -911,8 +908,8 @@ Partial Class Pharmacy_PrintPharmacy
                     ' both word labels and the placeholder are removed.
                     If incvalue > 0 Then
                         Dim strrupees As String = ""
-                        strrupees = _genfun.NumberToWords(incvalue, decimalCount, strcurr, straa)
-                        contentsplit = contentsplit.Replace("[Crupees]", strrupees.ToString)
+                        strrupees = _genfun.NumberToWords(incvalue, decimalCount, strcurr, strcoin)
+                        contentsplit = contentsplit.Replace("[Crupees]", strrupees)
                     Else
                         contentsplit = contentsplit.Replace("Rupees :", "")
                         contentsplit = contentsplit.Replace("Crupees :", "")
@@ -930,23 +927,22 @@ Partial Class Pharmacy_PrintPharmacy
 
 
                     ' Create the object and Pass the Html Content as Argument
-                    Dim SysatroPDF As Cylaza.Mediware.PdfGenerator.PDFGenerator = New Cylaza.Mediware.PdfGenerator.PDFGenerator
-                    SysatroPDF.SourceHtmlString = contentsplit
+                    Dim pdfGen As Cylaza.Mediware.PdfGenerator.PDFGenerator = New Cylaza.Mediware.PdfGenerator.PDFGenerator
+                    pdfGen.SourceHtmlString = contentsplit
                     Dim strFileName As String = ""
                     ' The file name has one-second resolution, so two prints in the same second
                     ' get the same name.
                     strFileName = "RES_" & DateTime.Now.ToString("dd_MM_yy_HH_mm_ss") & ".pdf"
                     Response.ContentType = "application/pdf"
                     Response.AddHeader("content-disposition", "inline;filename=" & strFileName)
-                    Response.Write(SysatroPDF.GeneratePdfDocument(True))
+                    Response.Write(pdfGen.GeneratePdfDocument(True))
                     ' Generator errors are logged with the full HTML after the response body is
                     ' written, so the method carries on and still records the print.
-                    Dim errorStr As String = SysatroPDF.ErrorString
-                    If SysatroPDF.ErrorString <> "" Then
-                        _genfun.AddToLogFile("PrintPharmacy ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & SysatroPDF.ErrorString)
+                    If pdfGen.ErrorString <> "" Then
+                        _genfun.AddToLogFile("PrintPharmacy ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & pdfGen.ErrorString)
                         _genfun.AddToLogFile("PrintPharmacy ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Html Content: " & contentsplit)
                     End If
-                    SysatroPDF.DebugMode = False
+                    pdfGen.DebugMode = False
 
                     ' The count is re-read and incremented only after the PDF has been written,
                     ' even when the generator reported an error. An exception earlier in the
@@ -968,13 +964,12 @@ Partial Class Pharmacy_PrintPharmacy
                     contentsplit = contentsplit.Replace("[PatientName]", StrConv(billdetails.Rows(0).Item("SAC_ALIAS").ToString.Replace(".", "") & ". " & billdetails.Rows(0).Item("HOC_PTNAME").ToString, VbStrConv.ProperCase))
 
 
-                    Dim Token1 As Decimal = 0
-                    Token1 = CDec("0")
-                    Token1 = CDec(IIf(IsDBNull(billdetails.Rows(0).Item("BMN_BILLTOCKEN")) = True, 0, billdetails.Rows(0).Item("BMN_BILLTOCKEN")))
+                    Dim Token As Decimal = 0
+                    Token = CDec(IIf(IsDBNull(billdetails.Rows(0).Item("BMN_BILLTOCKEN")) = True, 0, billdetails.Rows(0).Item("BMN_BILLTOCKEN")))
 
                     ' Here a zero token removes the literal "Token No:" label instead of a "[Token
                     ' No]" placeholder.
-                    If Token1 = 0 Then
+                    If Token = 0 Then
                         contentsplit = contentsplit.Replace("Token No:", "")
                         contentsplit = contentsplit.Replace("[Token]", "")
                     Else
@@ -1009,10 +1004,10 @@ Partial Class Pharmacy_PrintPharmacy
                     Dim iCount As Integer
                     Dim strDate As String
                     Dim vBillDate As String
-                    iCount = billdetails.Rows(0).Item("BMD_DATE").ToString.ToString.Length()
+                    iCount = billdetails.Rows(0).Item("BMD_DATE").ToString.Length()
                     vBillDate = billdetails.Rows(0).Item("BMD_DATE").ToString
                     If iCount > 10 Then
-                        strDate = vBillDate.ToString.Substring(0, 16) & " " & vBillDate.ToString.Substring(19, 3)
+                        strDate = vBillDate.Substring(0, 16) & " " & vBillDate.Substring(19, 3)
                     Else
                         strDate = vBillDate
                     End If
@@ -1025,25 +1020,23 @@ Partial Class Pharmacy_PrintPharmacy
 
                     Dim objPharBll As New Cylaza.Mediware.CAS.Domain.PharmacyBLL
                     Dim dtUser As DataTable
-                    dtUser = New DataTable
                     Dim _MenuBLL As New Cylaza.Mediware.CAS.Domain.MenuBLL
-                    Dim BillLans As Boolean = False
+                    Dim allowOriginalPrint As Boolean = False
 
                     dtUser = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
                     If dtUser.Rows.Count > 0 Then
                         For i As Integer = 0 To dtUser.Rows.Count - 1
                             If dtUser.Rows(i).Item("CMENU_UNIQUEID").ToString = "ALLOW_ORIGINAL_BILL_PRINT" Then
-                                BillLans = True
+                                allowOriginalPrint = True
                             End If
                         Next
                     End If
 
                     Dim printCount As Integer = 0
                     printCount = objPharBll.GetPrintCount(billslno)
-                    Dim DuplicateBill As String = ""
 
                     If printCount > 1 Then
-                        If BillLans = False Then
+                        If allowOriginalPrint = False Then
                             contentsplit = contentsplit.Replace("[DuplicateBill]", "Duplicate Bill")
                         Else
                             contentsplit = contentsplit.Replace("[DuplicateBill]", "")
@@ -1131,9 +1124,9 @@ Partial Class Pharmacy_PrintPharmacy
                     For Each drPrev In billdetails.Select
                         Dim loosemrp As String = "0"
                         Dim qtymrp As String = "0"
-                        SlSpace += 1
+                        slNo += 1
                         billSB.AppendLine("<tr>")
-                        billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & SlSpace & "</td>")
+                        billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & slNo & "</td>")
                         billSB.AppendLine("<td style='width:20%;text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & drPrev.Item("ITC_DESC").ToString.Replace("<", "&lt;").Replace(">", "&gt;") & "</td>")
                         billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & drPrev.Item("ITD_EXPDATE") & "</td>")
                         billSB.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & drPrev.Item("INS_PHdtlAPPROVALCODE") & "</td>")
@@ -1267,13 +1260,13 @@ Partial Class Pharmacy_PrintPharmacy
                     Else
                         contentsplit = contentsplit.Replace("[Vat]", FormatNumber(0, decimalCount))
                     End If
-                    If CDec(bd_cess) > 0 Then
+                    If bd_cess > 0 Then
                         contentsplit = contentsplit.Replace("[Cess]", FormatNumber(bd_cess, decimalCount))
                     Else
                         contentsplit = contentsplit.Replace("[Cess]", FormatNumber(0, decimalCount))
                     End If
 
-                    If CDec(copayAmt) > 0 Then
+                    If copayAmt > 0 Then
 
 
                         contentsplit = contentsplit.Replace("[CopaymentAnt]", FormatNumber(copayAmt, decimalCount))
@@ -1380,13 +1373,13 @@ Partial Class Pharmacy_PrintPharmacy
                     Dim strrupees As String = ""
                     ' Unlike the tax layout, the words are always written here, even for zero
                     ' cash.
-                    strrupees = _genfun.NumberToWords(nCash, decimalCount, strcurr, straa)
-                    contentsplit = contentsplit.Replace("[rupees]", strrupees.ToString)
+                    strrupees = _genfun.NumberToWords(nCash, decimalCount, strcurr, strcoin)
+                    contentsplit = contentsplit.Replace("[rupees]", strrupees)
 
                     If incvalue > 0 Then
                         Dim Creditrupees As String = ""
-                        Creditrupees = _genfun.NumberToWords(CDec(incvalue), decimalCount, strcurr, straa)
-                        contentsplit = contentsplit.Replace("[Crupees]", Creditrupees.ToString)
+                        Creditrupees = _genfun.NumberToWords(CDec(incvalue), decimalCount, strcurr, strcoin)
+                        contentsplit = contentsplit.Replace("[Crupees]", Creditrupees)
                     Else
                         contentsplit = contentsplit.Replace("Rupees :", "")
                         contentsplit = contentsplit.Replace("Crupees :", "")
@@ -1404,19 +1397,18 @@ Partial Class Pharmacy_PrintPharmacy
 
 
                     ' Create the object and Pass the Html Content as Argument
-                    Dim SysatroPDF As Cylaza.Mediware.PdfGenerator.PDFGenerator = New Cylaza.Mediware.PdfGenerator.PDFGenerator
-                    SysatroPDF.SourceHtmlString = contentsplit
+                    Dim pdfGen As Cylaza.Mediware.PdfGenerator.PDFGenerator = New Cylaza.Mediware.PdfGenerator.PDFGenerator
+                    pdfGen.SourceHtmlString = contentsplit
                     Dim strFileName As String = ""
                     strFileName = "RES_" & DateTime.Now.ToString("dd_MM_yy_HH_mm_ss") & ".pdf"
                     Response.ContentType = "application/pdf"
                     Response.AddHeader("content-disposition", "inline;filename=" & strFileName)
-                    Response.Write(SysatroPDF.GeneratePdfDocument(True))
-                    Dim errorStr As String = SysatroPDF.ErrorString
-                    If SysatroPDF.ErrorString <> "" Then
-                        _genfun.AddToLogFile("PrintPharmacy ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & SysatroPDF.ErrorString)
+                    Response.Write(pdfGen.GeneratePdfDocument(True))
+                    If pdfGen.ErrorString <> "" Then
+                        _genfun.AddToLogFile("PrintPharmacy ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & pdfGen.ErrorString)
                         _genfun.AddToLogFile("PrintPharmacy ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Html Content: " & contentsplit)
                     End If
-                    SysatroPDF.DebugMode = False
+                    pdfGen.DebugMode = False
                     printCount = objPharBll.GetPrintCount(billslno)
                     objPharBll.UpdateBillForPrint(billslno, printCount + 1)
                 End If
