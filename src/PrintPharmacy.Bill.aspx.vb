@@ -24,7 +24,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim uomdt As DataTable
         Dim strPrint As String = ""
         Dim Printstring As New StringBuilder
-        Dim GrantTotlaAmount As Decimal
+        Dim GrandCessTotal As Decimal
         Dim Copayamt As Decimal
         Dim GrantDiscount As Decimal
         Dim copay As Integer
@@ -35,7 +35,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim reader As StreamReader
         Dim itemSubStr As PrintTable
         Dim PrintTables As PrintTableList
-        Dim returnflag As String
+        Dim b2bBillPrint As String
         'added for others
         Dim cur_str As String
         Dim coin_notation As String
@@ -44,7 +44,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim PharmacyName As String
         Dim vatamount As Double = 0
         Dim pbillprintcount As Integer
-        GrantTotlaAmount = 0
+        GrandCessTotal = 0
         GrantDiscount = 0
         termsCode = ""
         Copayamt = 0
@@ -58,7 +58,7 @@ Partial Class Pharmacy_PrintPharmacy
         itemSubStr = New PrintTable
         uomdt = New DataTable
         Printstring.Append("")
-        returnflag = "N"
+        b2bBillPrint = "N"
         PhRoomNo = ""
         PharmacyName = ""
         Try
@@ -83,8 +83,8 @@ Partial Class Pharmacy_PrintPharmacy
             If Paramdetails.Rows.Count > 0 Then
                 ' A DBNull setting counts as "N". Only "Y" sets charityType, and charityType keeps
                 ' the line discount out of each row's Amount further down.
-                Dim msocs As Object = IIf(IsDBNull(Paramdetails.Rows(0)("phc_insseparatebillprint")) = True, "N", Paramdetails.Rows(0)("phc_insseparatebillprint"))
-                If msocs = "Y" Then
+                Dim insSeparateBillPrint As Object = IIf(IsDBNull(Paramdetails.Rows(0)("phc_insseparatebillprint")) = True, "N", Paramdetails.Rows(0)("phc_insseparatebillprint"))
+                If insSeparateBillPrint = "Y" Then
                     charityType = True
                 Else
                     charityType = False
@@ -92,9 +92,9 @@ Partial Class Pharmacy_PrintPharmacy
                 GstFlag = Paramdetails.Rows(0)("MHC_GST").ToString
                 Dim vatnumber As Object = IIf(IsDBNull(Paramdetails.Rows(0)("MHC_GSTIN")) = True, "", Paramdetails.Rows(0)("MHC_GSTIN"))
                 spTitle.InnerText = ""
-                ' returnflag keeps its "N" default when there is no parameter row, which always
+                ' b2bBillPrint keeps its "N" default when there is no parameter row, which always
                 ' selects the standard template.
-                returnflag = Paramdetails.Rows(0)("mhc_B2BBillPrint").ToString
+                b2bBillPrint = Paramdetails.Rows(0)("mhc_B2BBillPrint").ToString
                 PhRoomNo = Paramdetails.Rows(0)("phc_add4").ToString
                 PharmacyName = Paramdetails.Rows(0)("PHC_NAME").ToString
             End If
@@ -103,16 +103,16 @@ Partial Class Pharmacy_PrintPharmacy
             ' the sort, return-item and lowercase options of that second fetch.
             Billdetails = BillingBLL.PB_BilledDetails(billslno, False, False, "")
 
-            Dim uomfilePath As String = String.Concat(Server.MapPath("~"), "\Html\")
+            Dim templatePath As String = String.Concat(Server.MapPath("~"), "\Html\")
             Dim fileName As String = "PharmacyBillNew.htm"
-            Dim CustomerGSTTYPE As String = ""
+            Dim CustomerGSTIN As String = ""
             If Billdetails.Rows.Count > 0 Then
-                CustomerGSTTYPE = Billdetails.Rows(0)("cuc_gstin").ToString()
+                CustomerGSTIN = Billdetails.Rows(0)("cuc_gstin").ToString()
             End If
             ' The B2B template is used only when B2B printing is on and the customer has a
             ' non-blank GSTIN. Every other case, including an empty result from the first fetch,
             ' uses PharmacyBillNew.htm.
-            If returnflag = "Y" And Not (CustomerGSTTYPE.Trim() = "") Then
+            If b2bBillPrint = "Y" And Not (CustomerGSTIN.Trim() = "") Then
                 fileName = "PharmacyBillB2B.html"
             Else
                 fileName = "PharmacyBillNew.htm"
@@ -120,8 +120,8 @@ Partial Class Pharmacy_PrintPharmacy
 
             ' Templates live in the Html folder under the application root. A missing file throws
             ' here, and the outer Catch ends the print with only a log entry.
-            Dim uomfileInfo As New System.IO.FileInfo(uomfilePath + fileName)
-            reader = uomfileInfo.OpenText()
+            Dim templateFileInfo As New System.IO.FileInfo(templatePath + fileName)
+            reader = templateFileInfo.OpenText()
             ' The template is HTML-decoded once as a whole, so the marker searches and every
             ' placeholder replacement below work on the decoded text.
             strPrint = Server.HtmlDecode(reader.ReadToEnd)
@@ -213,7 +213,7 @@ Partial Class Pharmacy_PrintPharmacy
                     strPrint = strPrint.Replace("[PatientName]", StrConv(String.Concat(Billdetails.Rows(0)("SAC_ALIAS").ToString().Replace(".", ""), ". ", Billdetails.Rows(0)("HOC_PTNAME").ToString()), vbProperCase))
                 End If
                 strPrint = strPrint.Replace("[contactno]", Billdetails.Rows(0)("BMC_MOBILENO").ToString())
-                Dim tokenno As Decimal = "0"
+                Dim tokenno As Decimal
                 ' A DBNull token counts as 0, and a zero token removes both the label and the
                 ' value placeholders.
                 tokenno = CDec(IIf(IsDBNull(Billdetails.Rows(0)("BMN_BILLTOCKEN")) = True, 0, Billdetails.Rows(0)("BMN_BILLTOCKEN")))
@@ -306,7 +306,7 @@ Partial Class Pharmacy_PrintPharmacy
                 strPrint = strPrint.Replace("[Bill No]", Billdetails.Rows(0)("BM_NO").ToString())
                 strPrint = strPrint.Replace("[Bill NoPrefix]", Billdetails.Rows(0)("BMC_billnoprefix").ToString())
                 Dim strLength As Int32
-                strLength = Billdetails.Rows(0)("BMD_DATE").ToString().ToString().Length()
+                strLength = Billdetails.Rows(0)("BMD_DATE").ToString().Length()
                 Dim strDate As String
                 strDate = Billdetails.Rows(0)("BMD_DATE").ToString()
                 Dim strTime As String
@@ -314,7 +314,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' For a value laid out as date, time with seconds and an AM/PM marker, this drops
                 ' the seconds. Any value 11 to 21 characters long makes Substring throw.
                 If strLength > 10 Then
-                    strTime = String.Concat(strDate.ToString().Substring(0, 16), " ", strDate.ToString().Substring(19, 3))
+                    strTime = String.Concat(strDate.Substring(0, 16), " ", strDate.Substring(19, 3))
                 Else
                     strTime = strDate
                 End If
@@ -579,7 +579,7 @@ Partial Class Pharmacy_PrintPharmacy
                 Dim cgst As Double = 0
                 Dim sgst As Double = 0
                 Dim tottaxamount As Double = 0
-                Dim gst As Double = 0
+                Dim GrandNetAmount As Double = 0
                 Dim GrandIgstTotal As Double = 0
                 Dim HSNCodeDetails As New List(Of String)
                 Dim catColSpan As Integer
@@ -964,25 +964,25 @@ Partial Class Pharmacy_PrintPharmacy
                         ' The lowercase template marker proper-cases the whole sub-detail line.
                         If lowercase = "Y" Then
                             'changed for 12126
-                            Printstring.AppendLine(String.Concat("<td colspan='", catColSpan, "' style='", itemSubStr.ItemDefaultCellStyle, "'>", StrConv(SummaryItemDetails.ToString(), vbProperCase), "</td>"))
+                            Printstring.AppendLine(String.Concat("<td colspan='", catColSpan, "' style='", itemSubStr.ItemDefaultCellStyle, "'>", StrConv(SummaryItemDetails, vbProperCase), "</td>"))
                         Else
                             'changed for 12126
-                            Printstring.AppendLine(String.Concat("<td colspan='", catColSpan, "' style='", itemSubStr.ItemDefaultCellStyle, "'>", SummaryItemDetails.ToString(), "</td>"))
+                            Printstring.AppendLine(String.Concat("<td colspan='", catColSpan, "' style='", itemSubStr.ItemDefaultCellStyle, "'>", SummaryItemDetails, "</td>"))
                         End If
                         Printstring.AppendLine("</tr>")
                     End If
 
                     ' These are running totals for the footer and the summary placeholders.
-                    ' vatamount and tottaxamount both add BMN_SALETAX, GrantTotlaAmount adds the
-                    ' line cess, and gst adds each row's Amount.
+                    ' vatamount and tottaxamount both add BMN_SALETAX, GrandCessTotal adds the
+                    ' line cess, and GrandNetAmount adds each row's Amount.
                     vatamount = vatamount + Convert.ToDouble(dr("BMN_SALETAX"))
-                    GrantTotlaAmount = GrantTotlaAmount + Convert.ToDouble(dr("BMN_CESS"))
+                    GrandCessTotal = GrandCessTotal + Convert.ToDouble(dr("BMN_CESS"))
                     GrantDiscount = GrantDiscount + Convert.ToDouble(dr("detdisamt"))
                     Copayamt = Copayamt + Convert.ToDouble(dr("detcoamt"))
                     cgst = cgst + Convert.ToDouble(dr("BDN_CGSTAMT"))
                     sgst = sgst + Convert.ToDouble(dr("BDN_SGSTAMT"))
                     tottaxamount = tottaxamount + Convert.ToDouble(dr("BMN_SALETAX"))
-                    gst = gst + Convert.ToDouble(netamount)
+                    GrandNetAmount = GrandNetAmount + Convert.ToDouble(netamount)
                     GrandTaxableAmount = GrandTaxableAmount + Convert.ToDouble(dr("TAXABLEAMT"))
                     GrandIgstTotal = GrandIgstTotal + Convert.ToDouble(dr("BDN_IGSTAMT"))
                 Next
@@ -1016,7 +1016,7 @@ Partial Class Pharmacy_PrintPharmacy
                                 Case "SGSTAmt"
                                     Printstring.AppendLine(String.Concat("<td style='", printField.FooterStyle, itemSubStr.FooterDefaultCellStyle, "'>", FormatNumber(sgst, decimalCount,,, TriState.False), "</td>"))
                                 Case "Amount"
-                                    Printstring.AppendLine(String.Concat("<td style='", printField.FooterStyle, itemSubStr.FooterDefaultCellStyle, "'>", FormatNumber(gst, decimalCount,,, TriState.False), "</td>"))
+                                    Printstring.AppendLine(String.Concat("<td style='", printField.FooterStyle, itemSubStr.FooterDefaultCellStyle, "'>", FormatNumber(GrandNetAmount, decimalCount,,, TriState.False), "</td>"))
                                 Case Else
                                     Printstring.AppendLine(String.Concat("<td style='", printField.FooterStyle, itemSubStr.FooterDefaultCellStyle, "'></td>"))
 
@@ -1076,7 +1076,7 @@ Partial Class Pharmacy_PrintPharmacy
 
 
                 strPrint = strPrint.Replace("[gross]", FormatNumber(Billdetails.Rows(0)("BMN_GRAMT").ToString(), decimalCount,,, TriState.False))
-                If Convert.ToDecimal(Copayamt) > 0 Then
+                If Copayamt > 0 Then
                     strPrint = strPrint.Replace("[CopaymentAnt]", FormatNumber(Copayamt, decimalCount,,, TriState.False))
                 Else
                     strPrint = strPrint.Replace("[CopaymentAnt]", FormatNumber(0, decimalCount,,, TriState.False))
@@ -1120,7 +1120,7 @@ Partial Class Pharmacy_PrintPharmacy
                         strPrint = strPrint.Replace("[CustomerAddress2]", gstcustomerdt.Rows(0)("CUC_ADD2").ToString())
                         strPrint = strPrint.Replace("[CustomerAddress3]", gstcustomerdt.Rows(0)("CUC_PHONE").ToString())
                         strPrint = strPrint.Replace("[CustomerAddress4]", gstcustomerdt.Rows(0)("CUC_EMAIL").ToString())
-                        strPrint = strPrint.Replace("[CustomerGST]", CustomerGSTTYPE)
+                        strPrint = strPrint.Replace("[CustomerGST]", CustomerGSTIN)
                     Else
                         strPrint = strPrint.Replace("[CustomerAddress1]", "")
                         strPrint = strPrint.Replace("[CustomerAddress2]", "")
@@ -1150,7 +1150,7 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                 End If
                 ' Insurance details print only when the claimed credit is positive. [PolicyName]
-                ' is filled whenever the insurer name is non-empty, whatever po_name holds.
+                ' is filled from po_name when it is non-empty.
                 If Convert.ToDecimal(ClaimedCreditamount) > 0 Then
                     strPrint = strPrint.Replace("[ClaimedAmount]", FormatNumber(ClaimedCreditamount, decimalCount,,, TriState.False))
                     Dim inscomp As Object = IIf(IsDBNull(Billdetails.Rows(0)("inc_desc")) = True, "", Billdetails.Rows(0)("inc_desc"))
@@ -1174,8 +1174,8 @@ Partial Class Pharmacy_PrintPharmacy
                     Else
                         strPrint = strPrint.Replace("[PolicyName]", "")
                     End If
-                    Dim schcode As Object = IIf(IsDBNull(Billdetails.Rows(0)("scc_desc")) = True, "", Billdetails.Rows(0)("scc_desc"))
-                    If schcode <> "" Then
+                    Dim schemename As Object = IIf(IsDBNull(Billdetails.Rows(0)("scc_desc")) = True, "", Billdetails.Rows(0)("scc_desc"))
+                    If schemename <> "" Then
                         If uppercase Then
                             strPrint = strPrint.Replace("[SchemeName]", StrConv(Billdetails.Rows(0)("scc_desc").ToString(), vbUpperCase))
                         Else
@@ -1203,20 +1203,20 @@ Partial Class Pharmacy_PrintPharmacy
                 Dim acutalNet As String
                 ' [ActNet Amount] = gross − discount, e.g. 1000 − 50 = 950.00 with two decimals.
                 acutalNet = FormatNumber(Convert.ToDecimal(Billdetails.Rows(0)("BMN_GRAMT").ToString()) - GrantDiscount, decimalCount,,, TriState.False)
-                strPrint = strPrint.Replace("[ActNet Amount]", FormatNumber(Math.Round(Convert.ToDecimal(acutalNet), CType(decimalCount, Integer)), decimalCount,,, TriState.False))
+                strPrint = strPrint.Replace("[ActNet Amount]", FormatNumber(Math.Round(Convert.ToDecimal(acutalNet), decimalCount), decimalCount,,, TriState.False))
                 Dim strNetamt As String
                 Dim Netamt As Decimal
                 ' [Net Amount] = gross + sale tax + cess − discount, e.g. 1000 + 60 + 5 − 50 =
                 ' 1015.00. It is built from the bill header gross and the row totals, not from the
-                ' row Amounts summed in gst.
-                strNetamt = FormatNumber(Convert.ToDecimal(Billdetails.Rows(0)("BMN_GRAMT").ToString()) + vatamount + CType(GrantTotlaAmount, Double) - CType(GrantDiscount, Double), decimalCount,,, TriState.False)
-                Netamt = Math.Round(Convert.ToDecimal(strNetamt), CType(decimalCount, Integer))
+                ' row Amounts summed in GrandNetAmount.
+                strNetamt = FormatNumber(Convert.ToDecimal(Billdetails.Rows(0)("BMN_GRAMT").ToString()) + vatamount + CType(GrandCessTotal, Double) - CType(GrantDiscount, Double), decimalCount,,, TriState.False)
+                Netamt = Math.Round(Convert.ToDecimal(strNetamt), decimalCount)
                 strPrint = strPrint.Replace("[Net Amount]", FormatNumber(Netamt, decimalCount,,, TriState.False))
 
                 strPrint = strPrint.Replace("[CGST]", FormatNumber(cgst, decimalCount,,, TriState.False))
                 strPrint = strPrint.Replace("[SGST]", FormatNumber(sgst, decimalCount,,, TriState.False))
-                strPrint = strPrint.Replace("[CESS]", FormatNumber(GrantTotlaAmount, decimalCount,,, TriState.False))
-                If Convert.ToDecimal(noninsuredvalue) > 0 Then
+                strPrint = strPrint.Replace("[CESS]", FormatNumber(GrandCessTotal, decimalCount,,, TriState.False))
+                If noninsuredvalue > 0 Then
                     strPrint = strPrint.Replace("[noninsamt]", FormatNumber(noninsuredvalue, decimalCount,,, TriState.False))
                 Else
                     strPrint = strPrint.Replace("[noninsamt]", FormatNumber(0, decimalCount,,, TriState.False))
@@ -1261,14 +1261,14 @@ Partial Class Pharmacy_PrintPharmacy
                 strPrint = strPrint.Replace("[User]", Billdetails.Rows(0)("USC_NAME").ToString())
                 If (cashval > 0) Then
                     Dim cashtot As String = _genfun.NumberToWords(cashval, decimalCount, cur_str, coin_notation, lowercase)
-                    strPrint = strPrint.Replace("[rupees]", cashtot.ToString())
+                    strPrint = strPrint.Replace("[rupees]", cashtot)
                 Else
                     strPrint = strPrint.Replace("[rupees]", "")
                 End If
 
                 If ClaimedCreditamount > 0 Then
                     Dim cashtotCr As String = _genfun.NumberToWords(ClaimedCreditamount, decimalCount, cur_str, coin_notation, lowercase)
-                    strPrint = strPrint.Replace("[Crupees]", cashtotCr.ToString())
+                    strPrint = strPrint.Replace("[Crupees]", cashtotCr)
                 Else
                     ' With no claimed credit, both the "Rupees :" and "Crupees :" labels are
                     ' removed, whether or not [rupees] was filled above.
