@@ -28,9 +28,9 @@ Partial Class Pharmacy_PrintPharmacy
         Dim str_Currency As String = ""
         Dim str_Currencycoinnotation As String = ""
         sb.Append("")
-        Dim Str_PrintNameGrossLine As String
+        Dim str_ClaimInWords As String
         Dim str_Payable As String
-        Dim todaysDate As String = ""
+        Dim cancelled As String = ""
         Dim StrPrintBilltype As String
 
         Dim DtUserInfo As DataTable
@@ -43,7 +43,7 @@ Partial Class Pharmacy_PrintPharmacy
 
         Try
 
-            Str_PrintNameGrossLine = ""
+            str_ClaimInWords = ""
 
             Dim obj As New OPBillBLL
             CurrencyDT = obj.GetCurrencyAsDt
@@ -84,25 +84,25 @@ Partial Class Pharmacy_PrintPharmacy
             PreamblDt = Medicinereturn.GetMedicineReturnBalanceDetails(bmcSlno, mrcslno, "")
 
             If PreamblDt.Rows.Count > 0 Then
-                todaysDate = ""
+                cancelled = ""
                 If PreamblDt.Rows(0).Item("BMC_CANCEL").ToString() = "Y" Then
-                    todaysDate = "CANCELLED"
+                    cancelled = "CANCELLED"
                 End If
 
                 ' Only these five codes fill [Billtype]. Any other code leaves the placeholder
                 ' text in the page. The CANCELLED suffix rides on the same label.
                 Select Case PreamblDt.Rows(0).Item("BMC_CACR").ToString()
                     Case "O"
-                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "OP CREDIT BILL  " & todaysDate)
+                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "OP CREDIT BILL  " & cancelled)
                     Case "C"
-                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "CASH BILL  " & todaysDate)
+                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "CASH BILL  " & cancelled)
 
                     Case "R"
-                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "CREDIT BILL  " & todaysDate)
+                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "CREDIT BILL  " & cancelled)
                     Case "M"
-                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "COMPLIMENTARY BILL  " & todaysDate)
+                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "COMPLIMENTARY BILL  " & cancelled)
                     Case "I"
-                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "IP CREDIT BILL  " & todaysDate)
+                        Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Billtype]", "IP CREDIT BILL  " & cancelled)
 
                 End Select
 
@@ -110,7 +110,7 @@ Partial Class Pharmacy_PrintPharmacy
                 DtUserInfo = New DataTable
                 objMenuBLL = New MenuBLL
 
-                Dim Str_AllowOriginalBillPrint As Boolean = False
+                Dim allowOriginalBillPrint As Boolean = False
 
                 DtUserInfo = objMenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
 
@@ -119,7 +119,7 @@ Partial Class Pharmacy_PrintPharmacy
                 If DtUserInfo.Rows.Count > 0 Then
                     For I = 0 To DtUserInfo.Rows.Count - 1
                         If DtUserInfo.Rows(I).Item("CMENU_UNIQUEID").ToString() = "ALLOW_ORIGINAL_BILL_PRINT" Then
-                            Str_AllowOriginalBillPrint = True
+                            allowOriginalBillPrint = True
                         End If
                     Next
                 End If
@@ -129,7 +129,7 @@ Partial Class Pharmacy_PrintPharmacy
                 Dim printcount As Integer = Medicinereturn.GetPrintCount(bmcSlno)
                 Dim BmCNo As String = ""
                 If printcount > 1 Then
-                    If Str_AllowOriginalBillPrint = False Then
+                    If allowOriginalBillPrint = False Then
                         Str_HtmlPrintString = Str_HtmlPrintString.Replace("[DuplicateBill]", "Duplicate Bill")
                     Else
                         Str_HtmlPrintString = Str_HtmlPrintString.Replace("[DuplicateBill]", "")
@@ -156,19 +156,19 @@ Partial Class Pharmacy_PrintPharmacy
                 ' example, 0 years and 5 months gives "5 M". Val turns non-numeric text into 0, so
                 ' that unit is skipped.
                 If Not IsDBNull(PreamblDt.Rows(0).Item("bmn_yearage")) Then
-                    If CDbl(Val(PreamblDt.Rows(0).Item("bmn_yearage"))) > 0 Then
+                    If Val(PreamblDt.Rows(0).Item("bmn_yearage")) > 0 Then
                         age = PreamblDt.Rows(0).Item("bmn_yearage") & " Y"
                     End If
                 End If
                 If Not IsDBNull(PreamblDt.Rows(0).Item("bmn_monthage")) And age = "" Then
-                    If CDbl(Val(PreamblDt.Rows(0).Item("bmn_monthage"))) > 0 Then
+                    If Val(PreamblDt.Rows(0).Item("bmn_monthage")) > 0 Then
                         age = PreamblDt.Rows(0).Item("bmn_monthage") & " M"
                     End If
                 End If
 
 
                 If Not IsDBNull(PreamblDt.Rows(0).Item("bmn_dayage")) And age = "" Then
-                    If CDbl(Val(PreamblDt.Rows(0).Item("bmn_dayage"))) > 0 Then
+                    If Val(PreamblDt.Rows(0).Item("bmn_dayage")) > 0 Then
                         age = PreamblDt.Rows(0).Item("bmn_dayage") & " D"
                     End If
                 End If
@@ -289,7 +289,7 @@ Partial Class Pharmacy_PrintPharmacy
                 Dim Totalamount As Decimal = Decimal.Zero
                 Dim Totaldiscount As Decimal = Decimal.Zero
                 Dim decMcotamt As Decimal = Decimal.Zero
-                Dim Decwaver As Decimal = Decimal.Zero
+                Dim decCopayment As Decimal = Decimal.Zero
                 Dim totalch As Decimal = Decimal.Zero
                 Dim totalcr As Decimal = Decimal.Zero
                 ' Every row is one item line. Header fields above are read from row 0 only.
@@ -309,35 +309,35 @@ Partial Class Pharmacy_PrintPharmacy
                     ' Rate is formatted with InvDecimal places, while the other money columns use
                     ' decimalCount.
                     sb.AppendLine("<td style='text-align:right; width: 5%;'>" & FormatNumber(dr("ITN_MRP"), Convert.ToInt32(InvDecimal), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
-                    sb.AppendLine("<td style='text-align:right; width: 6.5%;'>" & FormatNumber(dr("bmn_disamt"), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                    sb.AppendLine("<td style='text-align:right; width: 6.5%;'>" & FormatNumber(dr("bmn_disamt"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
 
                     ' MRP shows the original MRP when it is present and positive. Otherwise it
                     ' shows itemmrpwithtax.
                     If Not IsDBNull(dr("itn_originalmrp")) Then
                         If dr("itn_originalmrp") > 0 Then
-                            sb.AppendLine("<td style='white-space:nowrap; width: 5%;' align='right'>" & FormatNumber(dr("itn_originalmrp"), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                            sb.AppendLine("<td style='white-space:nowrap; width: 5%;' align='right'>" & FormatNumber(dr("itn_originalmrp"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
                         Else
-                            sb.AppendLine("<td style='white-space:nowrap; width: 5%;' align='right'>" & FormatNumber(dr("itemmrpwithtax"), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                            sb.AppendLine("<td style='white-space:nowrap; width: 5%;' align='right'>" & FormatNumber(dr("itemmrpwithtax"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
                         End If
 
                     Else
-                        sb.AppendLine("<td style='white-space:nowrap; width: 5%;' align='right'>" & FormatNumber(dr("itemmrpwithtax"), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                        sb.AppendLine("<td style='white-space:nowrap; width: 5%;' align='right'>" & FormatNumber(dr("itemmrpwithtax"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
                     End If
 
-                    sb.AppendLine("<td style='text-align:right; width: 6%;'>" & FormatNumber(dr("amount"), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                    sb.AppendLine("<td style='text-align:right; width: 6%;'>" & FormatNumber(dr("amount"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
 
 
                     If strGst = "V" Then
                         ' An empty tax rate prints as zero, formatted to the same decimal places.
-                        sb.AppendLine("<td style='text-align:right; width: 5%;'>" & IIf(dr("TXN_SALPER").ToString() <> "", FormatNumber(dr("TXN_SALPER"), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault), FormatNumber(0, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)) & "</td>")
-                        sb.AppendLine("<td style='text-align:right; width: 6%'>" & FormatNumber((dr("totalch") + dr("totalcr")), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                        sb.AppendLine("<td style='text-align:right; width: 5%;'>" & IIf(dr("TXN_SALPER").ToString() <> "", FormatNumber(dr("TXN_SALPER"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault), FormatNumber(0, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)) & "</td>")
+                        sb.AppendLine("<td style='text-align:right; width: 6%'>" & FormatNumber((dr("totalch") + dr("totalcr")), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
                     ElseIf strGst = "Y" Then
                         ' The CGST and SGST percentages always show two decimals, whatever
                         ' decimalCount is.
                         sb.AppendLine("<td style='text-align:right; width: 5%;'>" & FormatNumber(dr("BDN_CGSTPER"), 2, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
-                        sb.AppendLine("<td style='text-align:right; width: 5%;'>" & FormatNumber(dr("bdn_cgstamt"), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                        sb.AppendLine("<td style='text-align:right; width: 5%;'>" & FormatNumber(dr("bdn_cgstamt"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
                         sb.AppendLine("<td style='text-align:right; width: 5%;'>" & FormatNumber(dr("BDN_SGSTPER"), 2, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
-                        sb.AppendLine("<td style='text-align:right; width: 5%;'>" & FormatNumber(dr("bdn_sgstamt"), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                        sb.AppendLine("<td style='text-align:right; width: 5%;'>" & FormatNumber(dr("bdn_sgstamt"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
 
                     End If
 
@@ -360,7 +360,7 @@ Partial Class Pharmacy_PrintPharmacy
                     If dr("rpc_scheme") = "N" Then
                         decMcotamt = decMcotamt + Convert.ToDecimal(dr("AMOUNT"))
                     End If
-                    Decwaver = Decwaver + Convert.ToDecimal(dr("copayment"))
+                    decCopayment = decCopayment + Convert.ToDecimal(dr("copayment"))
 
                 Next
                 sb.AppendLine("        </tbody>")
@@ -370,15 +370,15 @@ Partial Class Pharmacy_PrintPharmacy
                 ' total under Amount. The tax cells after it must match the header layout chosen
                 ' by strGst.
                 sb.AppendLine("<td style='text-align:right;' colspan='11'>Total</td>")
-                sb.AppendLine("<td style='text-align:right;'>" & FormatNumber(Totalamount, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                sb.AppendLine("<td style='text-align:right;'>" & FormatNumber(Totalamount, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
 
                 If strGst = "Y" Then
                     sb.AppendLine("<td style='text-align:right;'></td>")
 
-                    sb.AppendLine("<td style='text-align:right;'>" & FormatNumber(TotalCGST, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                    sb.AppendLine("<td style='text-align:right;'>" & FormatNumber(TotalCGST, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
                     sb.AppendLine("<td style='text-align:right;'></td>")
 
-                    sb.AppendLine("<td style='text-align:right;'>" & FormatNumber(TotalSGST, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
+                    sb.AppendLine("<td style='text-align:right;'>" & FormatNumber(TotalSGST, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & "</td>")
                 ElseIf strGst = "V" Then
                     sb.AppendLine("<td style='text-align:right;' colspan = '2'></td>")
 
@@ -392,55 +392,54 @@ Partial Class Pharmacy_PrintPharmacy
                 ' A non-positive non-insurance sum prints as zero.
                 If decMcotamt > 0 Then
 
-                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[noninsamt]", FormatNumber(decMcotamt, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[noninsamt]", FormatNumber(decMcotamt, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 Else
-                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[noninsamt]", FormatNumber(0, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[noninsamt]", FormatNumber(0, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 End If
                 strPayMode = ""
                 If strPayMode = "M" Then
-                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Payable Amount]", FormatNumber(0, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Payable Amount]", FormatNumber(0, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 Else
 
                     ' Payable is the non-insurance amount plus copayment plus totalch. For
                     ' example, 100 + 20 + 5 = 125. It is rounded through FormatNumber so that the
                     ' words at [rupees] describe the printed figure.
-                    billableamt = FormatNumber(decMcotamt + Decwaver + totalch, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                    billableamt = FormatNumber(decMcotamt + decCopayment + totalch, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
 
-                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Payable Amount]", FormatNumber((decMcotamt + Decwaver + totalch), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Payable Amount]", FormatNumber((decMcotamt + decCopayment + totalch), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 End If
 
-                str_Payable = ""
-                str_Payable = _genfun.NumberToWords(billableamt, Convert.ToInt32(decimalCount), str_Currency, str_Currencycoinnotation, "")
-                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[rupees]", str_Payable.ToString())
+                str_Payable = _genfun.NumberToWords(billableamt, decimalCount, str_Currency, str_Currencycoinnotation, "")
+                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[rupees]", str_Payable)
                 ' Net is the sum of item amounts, and gross adds the discount back. For example,
                 ' 500 + 50 = 550.
                 Dim Dec_NetPayable As Decimal = Totalamount
 
 
-                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Net Amount]", FormatNumber(Dec_NetPayable, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Net Amount]", FormatNumber(Dec_NetPayable, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
 
-                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[gross]", FormatNumber((Dec_NetPayable + decdisctotal), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[gross]", FormatNumber((Dec_NetPayable + decdisctotal), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 ' The BMN_SALETAX sum built in the loop is overwritten here. The printed tax total
                 ' is totalch + totalcr, the same sum shown per row in the V layout.
                 decgsttotal = totalch + totalcr
-                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[GstAmt]", FormatNumber(decgsttotal, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
-                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Discount]", FormatNumber(decdisctotal, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[GstAmt]", FormatNumber(decgsttotal, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Discount]", FormatNumber(decdisctotal, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
 
                 ' The claim is net minus the non-insurance and copayment parts, plus totalcr. For
                 ' example, 500 - (100 + 20) + 5 = 385. It is rounded to decimalCount places first,
                 ' so the printed figure and its words match.
-                Dim decclaimamount As String = FormatNumber(Dec_NetPayable - (decMcotamt + Decwaver) + totalcr, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                Dim decclaimamount As String = FormatNumber(Dec_NetPayable - (decMcotamt + decCopayment) + totalcr, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
                 If Convert.ToDecimal(decclaimamount) > 0 Then
-                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[ClaimedAmount]", FormatNumber(decclaimamount, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[ClaimedAmount]", FormatNumber(decclaimamount, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 Else
-                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[ClaimedAmount]", FormatNumber(0, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[ClaimedAmount]", FormatNumber(0, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 End If
                 ' When there is nothing to claim, the words lines and their labels are removed
                 ' rather than printed empty.
                 If CDbl(decclaimamount) > 0 Then
 
-                    Str_PrintNameGrossLine = _genfun.NumberToWords(CDec(decclaimamount), Convert.ToInt32(decimalCount), str_Currency, str_Currencycoinnotation, "")
-                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Crupees]", Str_PrintNameGrossLine.ToString())
+                    str_ClaimInWords = _genfun.NumberToWords(CDec(decclaimamount), decimalCount, str_Currency, str_Currencycoinnotation, "")
+                    Str_HtmlPrintString = Str_HtmlPrintString.Replace("[Crupees]", str_ClaimInWords)
                 Else
                     Str_HtmlPrintString = Str_HtmlPrintString.Replace("Rupees :", "")
                     Str_HtmlPrintString = Str_HtmlPrintString.Replace("Crupees :", "")

@@ -64,14 +64,14 @@ Partial Class Pharmacy_PrintPharmacy
         Dim totcgstamt As Decimal = 0.00
         Dim totsgstamt As Decimal = 0.00
         Dim totcessamount As Decimal = 0.00
-        Dim totalclaimamount As Decimal = 0.00
+        Dim nonInsuredAmount As Decimal = 0.00
         Dim TotTax As Decimal = 0.00
         Dim totbalamt As Decimal = 0
         Dim decITSEXPDATE As String = ""
         Dim dtPharmacyPrint As DataTable
         Dim tableList As New PrintTableList
         Dim patientAddress As String = ""
-        Dim patientAddressFooter As String = ""
+        Dim pharmacyRoomNo As String = ""
         Dim table As New PrintTable
         Dim dtDuptemp As DataTable
         Dim dtPharmacyParamDetails As New DataTable
@@ -113,7 +113,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim strCGSTamt As String = ""
         Dim strSGSTamt As String = ""
         Dim strICSTAmt As String = ""
-        Dim digBillDate As DateTime
+        Dim expiryDate As DateTime
         Dim Lic20 As String = ""
         Dim Lic21 As String = ""
         Dim RegnNO As String = ""
@@ -274,7 +274,7 @@ Partial Class Pharmacy_PrintPharmacy
             dtPharmacyParamDetails = objHCBLL.GetParamDetails(Session("HoCode").ToString, Session("PHCode").ToString)
 
             gst = dtPharmacyParamDetails.Rows(0)("MHC_GST").ToString
-            patientAddressFooter = dtPharmacyParamDetails.Rows(0)("phc_add4").ToString
+            pharmacyRoomNo = dtPharmacyParamDetails.Rows(0)("phc_add4").ToString
             Company = dtPharmacyParamDetails.Rows(0)("PHC_NAME").ToString
 
 
@@ -348,8 +348,8 @@ Partial Class Pharmacy_PrintPharmacy
 
                 ' The bill-type label is keyed on BMC_CACR. A code outside these five leaves
                 ' [Billtype] in the output.
-                Dim pharmacyBmcIPOP As String = dtMeBa.Rows(0)("BMC_CACR").ToString
-                Select Case pharmacyBmcIPOP
+                Dim bmcCacr As String = dtMeBa.Rows(0)("BMC_CACR").ToString
+                Select Case bmcCacr
                     Case "O"
                         strPrint = strPrint.Replace("[Billtype]", "OP CREDIT BILL  " & cancelled)
                     Case "C"
@@ -369,7 +369,7 @@ Partial Class Pharmacy_PrintPharmacy
                 End Select
 
 
-                strPrint = strPrint.Replace("[PhRoomNo]", patientAddressFooter)
+                strPrint = strPrint.Replace("[PhRoomNo]", pharmacyRoomNo)
                 strPrint = strPrint.Replace("[PharmacyName]", Company)
 
 
@@ -539,7 +539,6 @@ Partial Class Pharmacy_PrintPharmacy
                 Dim grandtotamt As Decimal = 0.00
                 TotMedAmt = 0.0
                 totdisamt = 0.00
-                TotMedAmt = 0.00
 
                 totTaxamt = 0.00
                 totalcess = 0.00
@@ -549,14 +548,10 @@ Partial Class Pharmacy_PrintPharmacy
 
                 totalcgst = 0.00
                 totalsgst = 0.00
-                totalcess = 0.00
-                totalcgst = 0.00
                 totreturntopatcash = 0.00
                 totextrachrge = 0
 
                 medamount = 0.00
-                grandtotamt = 0.00
-                granTot = 0.00
 
                 sb.AppendLine("<table id='tblproList'  cellspacing='0' cellpadding='0' style='" & table.TableStyle & "'>")
                 sb.AppendLine("<thead>")
@@ -606,8 +601,8 @@ Partial Class Pharmacy_PrintPharmacy
                                 Case "ExpiryShort"
                                     ' ExpiryShort reads the expiry as dd/MM/yyyy and prints the
                                     ' month and a two-digit year.
-                                    _genfun.ConvertToDate(dr("ITD_EXPDATE"), digBillDate, "dd/MM/yyyy")
-                                    sb.AppendLine("<td style='" & field.ItemStyle & table.ItemDefaultCellStyle & "'>" & digBillDate.ToString("MM/yy", System.Globalization.CultureInfo.InvariantCulture) & "</td>")
+                                    _genfun.ConvertToDate(dr("ITD_EXPDATE"), expiryDate, "dd/MM/yyyy")
+                                    sb.AppendLine("<td style='" & field.ItemStyle & table.ItemDefaultCellStyle & "'>" & expiryDate.ToString("MM/yy", System.Globalization.CultureInfo.InvariantCulture) & "</td>")
                                 Case "Qty"
                                     ' FormatNumber's last argument controls digit grouping.
                                     ' TriState.False gives "1234.50"; TriState.UseDefault follows
@@ -841,7 +836,7 @@ Partial Class Pharmacy_PrintPharmacy
                     ' bill row. Appending "" turns a null rpc_scheme into empty text, so the
                     ' comparison does not fail.
                     If (dr("rpc_scheme") & "" = "N" Or dr("Bmc_Cacr") = "C") Then
-                        totalclaimamount = totalclaimamount + dr("AMOUNT")
+                        nonInsuredAmount = nonInsuredAmount + dr("AMOUNT")
                     End If
 
                 Next
@@ -880,11 +875,11 @@ Partial Class Pharmacy_PrintPharmacy
                 ' Only [Item List] is replaced, whichever layout was picked above.
                 strPrint = strPrint.Replace("[Item List]", sb.ToString)
 
-                Dim vatPrevRefRound As Decimal = 0.0
+                Dim roundedPayable As Decimal = 0.0
 
                 ' A zero or negative amount shows as 0.
-                If totalclaimamount > 0.00 Then
-                    strPrint = strPrint.Replace("[noninsamt]", FormatNumber(totalclaimamount, decimalCount, , , TriState.UseDefault))
+                If nonInsuredAmount > 0.00 Then
+                    strPrint = strPrint.Replace("[noninsamt]", FormatNumber(nonInsuredAmount, decimalCount, , , TriState.UseDefault))
                 Else
                     strPrint = strPrint.Replace("[noninsamt]", FormatNumber(0, decimalCount, , , TriState.UseDefault))
                 End If
@@ -894,22 +889,22 @@ Partial Class Pharmacy_PrintPharmacy
                 If phrmcysaletype = "M" Then
                     strPrint = strPrint.Replace("[Payable Amount]", FormatNumber(0, decimalCount, , , TriState.UseDefault))
                 ElseIf dtMeBa.Rows(0)("Bmc_Cacr").ToString = "R" Then
-                    vatPrevRefRound = FormatNumber(GetRound(totalclaimamount + copayment + totTaxamt), decimalCount, , , TriState.UseDefault)
-                    strPrint = strPrint.Replace("[Payable Amount]", FormatNumber(GetRound(totalclaimamount + copayment + totTaxamt), decimalCount, , , TriState.UseDefault))
+                    roundedPayable = FormatNumber(GetRound(nonInsuredAmount + copayment + totTaxamt), decimalCount, , , TriState.UseDefault)
+                    strPrint = strPrint.Replace("[Payable Amount]", FormatNumber(GetRound(nonInsuredAmount + copayment + totTaxamt), decimalCount, , , TriState.UseDefault))
 
 
                 Else
-                    vatPrevRefRound = FormatNumber(GetRound(totalclaimamount + copayment + totTaxamt + totcessamt), decimalCount, , , TriState.UseDefault)
-                    strPrint = strPrint.Replace("[Payable Amount]", FormatNumber(GetRound(totalclaimamount + copayment + totTaxamt + totcessamt), decimalCount, , , TriState.UseDefault))
+                    roundedPayable = FormatNumber(GetRound(nonInsuredAmount + copayment + totTaxamt + totcessamt), decimalCount, , , TriState.UseDefault)
+                    strPrint = strPrint.Replace("[Payable Amount]", FormatNumber(GetRound(nonInsuredAmount + copayment + totTaxamt + totcessamt), decimalCount, , , TriState.UseDefault))
 
                 End If
 
 
                 ' The words are built from the same rounded figure printed as [Payable Amount], so
                 ' figures and words agree.
-                Dim PayRnd As String = _genfun.NumberToWords(vatPrevRefRound, decimalCount, strcurr, strCoinNotation, lowerCaseEnable)
+                Dim PayRnd As String = _genfun.NumberToWords(roundedPayable, decimalCount, strcurr, strCoinNotation, lowerCaseEnable)
 
-                strPrint = strPrint.Replace("[rupees]", PayRnd.ToString)
+                strPrint = strPrint.Replace("[rupees]", PayRnd)
 
                 Dim tamount As Decimal = 0.00
 
@@ -931,16 +926,16 @@ Partial Class Pharmacy_PrintPharmacy
                 ' cess for "R". Example without the marker: 1000 − (300 + 50) + 10 = 660.
                 If strPrint.IndexOf("<!--[NetwithTax=Y]-->") > 0 Then
                     If dtMeBa.Rows(0)("Bmc_Cacr").ToString = "R" Then
-                        ClaimAmount = FormatNumber((tamount - totTaxamt - totextrachrge) - (totalclaimamount + copayment) + totextrachrge + totcessamt, decimalCount, , , TriState.UseDefault)
+                        ClaimAmount = FormatNumber((tamount - totTaxamt - totextrachrge) - (nonInsuredAmount + copayment) + totextrachrge + totcessamt, decimalCount, , , TriState.UseDefault)
                     Else
-                        ClaimAmount = FormatNumber((tamount - totTaxamt - totextrachrge) - (totalclaimamount + copayment) + totextrachrge, decimalCount, , , TriState.UseDefault)
+                        ClaimAmount = FormatNumber((tamount - totTaxamt - totextrachrge) - (nonInsuredAmount + copayment) + totextrachrge, decimalCount, , , TriState.UseDefault)
                     End If
 
                 Else
                     If dtMeBa.Rows(0)("Bmc_Cacr").ToString = "R" Then
-                        ClaimAmount = FormatNumber(tamount - (totalclaimamount + copayment) + totextrachrge + totcessamt, decimalCount, , , TriState.UseDefault)
+                        ClaimAmount = FormatNumber(tamount - (nonInsuredAmount + copayment) + totextrachrge + totcessamt, decimalCount, , , TriState.UseDefault)
                     Else
-                        ClaimAmount = FormatNumber(tamount - (totalclaimamount + copayment) + totextrachrge, decimalCount, , , TriState.UseDefault)
+                        ClaimAmount = FormatNumber(tamount - (nonInsuredAmount + copayment) + totextrachrge, decimalCount, , , TriState.UseDefault)
                     End If
 
                 End If
@@ -955,7 +950,7 @@ Partial Class Pharmacy_PrintPharmacy
                 If ClaimAmount > 0.0 Then
 
                     Dim rupees As String = _genfun.NumberToWords(ClaimAmount, decimalCount, strcurr, strCoinNotation, lowerCaseEnable)
-                    strPrint = strPrint.Replace("[Crupees]", rupees.ToString)
+                    strPrint = strPrint.Replace("[Crupees]", rupees)
                 Else
                     ' These Replace calls act on the whole template, so every "Rupees :" label
                     ' goes, not only the one beside the claim words.
