@@ -51,7 +51,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim decTotCopayamt As Decimal = 0.0
         Dim decNoninsuamount As Decimal
         Dim decTotNet As Decimal = 0.0
-        Dim decTotalbillamt As Double
+        Dim decClaimedAmt As Double
         Dim copayexists As Integer = 0
         Dim rowIndex As Integer = 0
         Dim strMRPper As String
@@ -122,7 +122,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' Dots are stripped from the title before ". " is added, so a title stored with or
                 ' without its dot prints the same way. The whole name is then put in proper case.
                 HTMLtext = HTMLtext.Replace("[PatientName]", StrConv(dtreqDetl.Rows(0).Item("SAC_ALIAS").ToString().Replace(".", "") + ". " + dtreqDetl.Rows(0).Item("HOC_PTNAME").ToString(), VbStrConv.ProperCase))
-                Dim tockenNo As Decimal = "0"
+                Dim tockenNo As Decimal = 0
                 ' A null token is treated as 0. A zero token removes both the label and its
                 ' placeholder, so no empty token line is printed.
                 tockenNo = IIf(IsDBNull(dtreqDetl.Rows(0).Item("BMN_BILLTOCKEN")) = True, 0, dtreqDetl.Rows(0).Item("BMN_BILLTOCKEN"))
@@ -158,7 +158,7 @@ Partial Class Pharmacy_PrintPharmacy
                 HTMLtext = HTMLtext.Replace("[Ptype]", dtreqDetl.Rows(0).Item("PTC_DESC").ToString())
                 HTMLtext = HTMLtext.Replace("[email]", "")
                 HTMLtext = HTMLtext.Replace("[Bill No]", dtreqDetl.Rows(0).Item("BM_NO").ToString())
-                Dim iLength As Integer = dtreqDetl.Rows(0).Item("BMD_DATE").ToString().ToString().Length
+                Dim iLength As Integer = dtreqDetl.Rows(0).Item("BMD_DATE").ToString().Length
                 Dim strCrDate As String = dtreqDetl.Rows(0).Item("BMD_DATE").ToString()
                 Dim strBillDate As String
                 If iLength > 10 Then
@@ -166,7 +166,7 @@ Partial Class Pharmacy_PrintPharmacy
                     ' the 3 characters starting at index 19. Such a string needs at least 22
                     ' characters, or Substring throws and the whole print falls into the Catch
                     ' with nothing written.
-                    strBillDate = strCrDate.ToString().Substring(0, 16) + " " + strCrDate.ToString().Substring(19, 3)
+                    strBillDate = strCrDate.Substring(0, 16) + " " + strCrDate.Substring(19, 3)
                 Else
                     strBillDate = strCrDate
                 End If
@@ -176,7 +176,7 @@ Partial Class Pharmacy_PrintPharmacy
                 Dim dtUserMenuData As DataTable = New DataTable
                 Dim objMenu As New MenuBLL
 
-                Dim pageFlag As Boolean = False
+                Dim allowOriginalPrint As Boolean = False
                 dtUserMenuData = objMenu.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
 
 
@@ -187,7 +187,7 @@ Partial Class Pharmacy_PrintPharmacy
                         ' Every menu row is checked, and any single match turns on original-bill
                         ' printing.
                         If dtUserMenuData.Rows(Item).Item("CMENU_UNIQUEID").ToString() = "ALLOW_ORIGINAL_BILL_PRINT" Then
-                            pageFlag = True
+                            allowOriginalPrint = True
                         End If
                     Next
 
@@ -200,7 +200,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' earlier prints. Users whose menu data holds ALLOW_ORIGINAL_BILL_PRINT never get
                 ' the Duplicate Bill label.
                 If intPrintCounts > 1 Then
-                    If pageFlag = False Then
+                    If allowOriginalPrint = False Then
                         HTMLtext = HTMLtext.Replace("[DuplicateBill]", "Duplicate Bill")
                     Else
                         HTMLtext = HTMLtext.Replace("[DuplicateBill]", "")
@@ -235,8 +235,8 @@ Partial Class Pharmacy_PrintPharmacy
                     HTMLtext = HTMLtext.Replace("[bed]", "")
                 End If
 
-                Dim strpatype As Object = IIf(IsDBNull(dtreqDetl.Rows(0).Item("DPC_DESC")) = True, "", dtreqDetl.Rows(0).Item("DPC_DESC"))
-                If strpatype = "" Then
+                Dim strDepartment As Object = IIf(IsDBNull(dtreqDetl.Rows(0).Item("DPC_DESC")) = True, "", dtreqDetl.Rows(0).Item("DPC_DESC"))
+                If strDepartment = "" Then
                     HTMLtext = HTMLtext.Replace(" Department :", "")
                     HTMLtext = HTMLtext.Replace("[department]", "")
                 Else
@@ -296,33 +296,33 @@ Partial Class Pharmacy_PrintPharmacy
 
                     ' Quantity and loose count are joined as text with a dot, not added. For
                     ' example, 3 full units and 12 loose units show as 3.12.
-                    strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("BDN_QTY") & "." & DtRow("BDN_LOOSE"), Convert.ToInt32(decimalCount)) + "</td>")
+                    strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("BDN_QTY") & "." & DtRow("BDN_LOOSE"), decimalCount) + "</td>")
 
-                    strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("detdisamt"), Convert.ToInt32(decimalCount)) + "</td>")
+                    strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("detdisamt"), decimalCount) + "</td>")
 
                     If copayexists = 1 Then
-                        strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("detcoamt"), Convert.ToInt32(decimalCount)) + "</td>")
+                        strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("detcoamt"), decimalCount) + "</td>")
                     End If
-                    strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("ITN_MRP"), Convert.ToInt32(decimalCount)) + "</td>")
+                    strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("ITN_MRP"), decimalCount) + "</td>")
                     If gstStatus = "V" Then
                         strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & IIf(DtRow("TXN_SALPER").ToString() <> "", DtRow("TXN_SALPER"), "0") & "</td>")
-                        strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("BMN_SALETAX"), Convert.ToInt32(decimalCount)) + "</td>")
+                        strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("BMN_SALETAX"), decimalCount) + "</td>")
                     ElseIf gstStatus = "Y" Then
                         strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("BDN_CGSTPER"), 2) + "</td>")
-                        strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("BDN_CGSTAMT"), Convert.ToInt32(decimalCount), , , TriState.False) + "</td>")
+                        strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("BDN_CGSTAMT"), decimalCount, , , TriState.False) + "</td>")
                         strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(DtRow("BDN_SGSTPER"), 2) + "</td>")
-                        strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;;'>" + FormatNumber(DtRow("BDN_SGSTAMT"), Convert.ToInt32(decimalCount), , , TriState.False) + "</td>")
+                        strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;;'>" + FormatNumber(DtRow("BDN_SGSTAMT"), decimalCount, , , TriState.False) + "</td>")
                     End If
                     If DtRow("itc_mrpType") = "N" Then
                         ' Full-unit value depends on the MRP type. N is MRP times quantity, B
                         ' divides MRP by pack and strip first, and any other type divides by strip
                         ' only. For example, with MRP 100, pack 2, strip 10 and quantity 3, N
                         ' gives 300, B gives 15 and the others give 30.
-                        strMRPper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) * Convert.ToDouble(DtRow("BDN_QTY")), Convert.ToInt32(decimalCount))
+                        strMRPper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) * Convert.ToDouble(DtRow("BDN_QTY")), decimalCount)
                     ElseIf DtRow("itc_mrpType") = "B" Then
-                        strMRPper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_PACK")) / Convert.ToDouble(DtRow("ITN_STRIP")) * Convert.ToDouble(DtRow("BDN_QTY").ToString()), Convert.ToInt32(decimalCount))
+                        strMRPper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_PACK")) / Convert.ToDouble(DtRow("ITN_STRIP")) * Convert.ToDouble(DtRow("BDN_QTY").ToString()), decimalCount)
                     Else
-                        strMRPper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_STRIP")) * Convert.ToDouble(DtRow("BDN_QTY").ToString()), Convert.ToInt32(decimalCount))
+                        strMRPper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_STRIP")) * Convert.ToDouble(DtRow("BDN_QTY").ToString()), decimalCount)
                     End If
                     Dim unitsqty As Integer = 0
                     ' A breakable item with a break quantity of zero or less is treated as 1 unit,
@@ -340,11 +340,11 @@ Partial Class Pharmacy_PrintPharmacy
                             ' The per-unit price is the pack price divided by the break quantity,
                             ' times the loose count. For example, MRP 100, break quantity 10 and 5
                             ' loose units give 50.
-                            strMRPwithdisper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP") / unitsqty) * Convert.ToDouble(DtRow("BDN_LOOSE")), Convert.ToInt32(decimalCount))
+                            strMRPwithdisper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP") / unitsqty) * Convert.ToDouble(DtRow("BDN_LOOSE")), decimalCount)
                         ElseIf DtRow("itc_mrpType") = "B" Then
-                            strMRPwithdisper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_PACK")) / Convert.ToDouble(DtRow("ITN_STRIP")) / unitsqty * Convert.ToDouble(DtRow("BDN_LOOSE").ToString()), Convert.ToInt32(decimalCount))
+                            strMRPwithdisper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_PACK")) / Convert.ToDouble(DtRow("ITN_STRIP")) / unitsqty * Convert.ToDouble(DtRow("BDN_LOOSE").ToString()), decimalCount)
                         Else
-                            strMRPwithdisper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_STRIP")) * Convert.ToDouble(DtRow("BDN_LOOSE").ToString()) / unitsqty, Convert.ToInt32(decimalCount))
+                            strMRPwithdisper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_STRIP")) * Convert.ToDouble(DtRow("BDN_LOOSE").ToString()) / unitsqty, decimalCount)
                         End If
                     Else
                         strMRPwithdisper = 0
@@ -360,7 +360,7 @@ Partial Class Pharmacy_PrintPharmacy
                         tot_amt = ((Convert.ToDecimal(strMRPper) + Convert.ToDecimal(strMRPwithdisper)) + Convert.ToDouble(DtRow("BMN_SALETAX"))) - Convert.ToDouble(DtRow("detdisamt"))
                     End If
 
-                    strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(tot_amt, Convert.ToInt32(decimalCount)) + "</td>")
+                    strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(tot_amt, decimalCount) + "</td>")
 
                     ' This running net always subtracts the row discount, whatever the separate
                     ' bill print setting is. It can therefore differ from the sum of the Amount
@@ -382,41 +382,41 @@ Partial Class Pharmacy_PrintPharmacy
                 End If
                 strTotalAmount.AppendLine("        </tbody></table>")
                 HTMLtext = HTMLtext.Replace("[item List]", strTotalAmount.ToString())
-                decNoninsuamount = FormatNumber(Convert.ToDecimal(dtreqDetl.Rows(0).Item("noninsured").ToString()), Convert.ToInt32(decimalCount))
+                decNoninsuamount = FormatNumber(Convert.ToDecimal(dtreqDetl.Rows(0).Item("noninsured").ToString()), decimalCount)
 
 
                 ' A total that is zero or negative prints as zero rather than as its own value.
                 If Convert.ToDouble(decTotDisamt) > 0 Then
-                    HTMLtext = HTMLtext.Replace("[Discount]", FormatNumber(decTotDisamt, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[Discount]", FormatNumber(decTotDisamt, decimalCount))
                 Else
-                    HTMLtext = HTMLtext.Replace("[Discount]", FormatNumber(0, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[Discount]", FormatNumber(0, decimalCount))
                 End If
 
-                HTMLtext = HTMLtext.Replace("[gross]", FormatNumber(dtreqDetl.Rows(0).Item("BMN_GRAMT").ToString(), Convert.ToInt32(decimalCount)))
+                HTMLtext = HTMLtext.Replace("[gross]", FormatNumber(dtreqDetl.Rows(0).Item("BMN_GRAMT").ToString(), decimalCount))
                 If Convert.ToDecimal(decTottaxamt) > 0 Then
-                    HTMLtext = HTMLtext.Replace("[Vat]", FormatNumber(decTottaxamt, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[Vat]", FormatNumber(decTottaxamt, decimalCount))
                 Else
-                    HTMLtext = HTMLtext.Replace("[Vat]", FormatNumber(0, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[Vat]", FormatNumber(0, decimalCount))
                 End If
                 If Convert.ToDecimal(decTotCessamt) > 0 Then
-                    HTMLtext = HTMLtext.Replace("[Cess]", FormatNumber(decTotCessamt, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[Cess]", FormatNumber(decTotCessamt, decimalCount))
                 Else
-                    HTMLtext = HTMLtext.Replace("[Cess]", FormatNumber(0, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[Cess]", FormatNumber(0, decimalCount))
                 End If
                 If Convert.ToDecimal(decTotCopayamt) > 0 Then
-                    HTMLtext = HTMLtext.Replace("[CopaymentAnt]", FormatNumber(decTotCopayamt, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[CopaymentAnt]", FormatNumber(decTotCopayamt, decimalCount))
                 Else
-                    HTMLtext = HTMLtext.Replace("[CopaymentAnt]", FormatNumber(0, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[CopaymentAnt]", FormatNumber(0, decimalCount))
                 End If
 
                 ' The claimed amount is the bill credit plus the summed tax and cess. For example,
                 ' credit 150, tax 9 and cess 1 give 160.
-                decTotalbillamt = Convert.ToDecimal(dtreqDetl.Rows(0).Item("BMN_CREDIT").ToString()) + decTottaxamt + decTotCessamt
+                decClaimedAmt = Convert.ToDecimal(dtreqDetl.Rows(0).Item("BMN_CREDIT").ToString()) + decTottaxamt + decTotCessamt
 
                 ' When the claimed amount is zero or less, the insurer, policy and scheme fields
                 ' print blank.
-                If Convert.ToDecimal(decTotalbillamt) > 0 Then
-                    HTMLtext = HTMLtext.Replace("[ClaimedAmount]", FormatNumber(decTotalbillamt, Convert.ToInt32(decimalCount)))
+                If Convert.ToDecimal(decClaimedAmt) > 0 Then
+                    HTMLtext = HTMLtext.Replace("[ClaimedAmount]", FormatNumber(decClaimedAmt, decimalCount))
 
                     Dim strinsuname As Object = IIf(IsDBNull(dtreqDetl.Rows(0).Item("inc_desc")) = True, "", dtreqDetl.Rows(0).Item("inc_desc"))
                     If strinsuname <> "" Then
@@ -439,40 +439,40 @@ Partial Class Pharmacy_PrintPharmacy
                         HTMLtext = HTMLtext.Replace("[SchemeName]", "")
                     End If
                 Else
-                    HTMLtext = HTMLtext.Replace("[ClaimedAmount]", FormatNumber(0, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[ClaimedAmount]", FormatNumber(0, decimalCount))
                     HTMLtext = HTMLtext.Replace("[SchemeName]", "")
                     HTMLtext = HTMLtext.Replace("[PolicyName]", "")
                     HTMLtext = HTMLtext.Replace("[InsName]", "")
                 End If
 
-                HTMLtext = HTMLtext.Replace("[Vat]", FormatNumber(decTottaxamt, Convert.ToInt32(decimalCount)))
-                HTMLtext = HTMLtext.Replace("[Cess]", FormatNumber(decTotCessamt, Convert.ToInt32(decimalCount)))
+                HTMLtext = HTMLtext.Replace("[Vat]", FormatNumber(decTottaxamt, decimalCount))
+                HTMLtext = HTMLtext.Replace("[Cess]", FormatNumber(decTotCessamt, decimalCount))
 
 
                 ' The actual net is gross minus the summed row discounts. For example, gross 200
                 ' and discount 20 give 180.
-                Dim gross As String = FormatNumber(Convert.ToDecimal(dtreqDetl.Rows(0).Item("BMN_GRAMT").ToString()) - decTotDisamt, Convert.ToInt32(decimalCount))
-                HTMLtext = HTMLtext.Replace("[ActNet Amount]", FormatNumber(Round(Convert.ToDecimal(gross), Convert.ToInt32(decimalCount))))
+                Dim actnetamt As String = FormatNumber(Convert.ToDecimal(dtreqDetl.Rows(0).Item("BMN_GRAMT").ToString()) - decTotDisamt, decimalCount)
+                HTMLtext = HTMLtext.Replace("[ActNet Amount]", FormatNumber(Round(Convert.ToDecimal(actnetamt), decimalCount)))
 
 
                 ' The net adds the summed tax back. With the same figures and tax 9 it comes to
                 ' 189.
-                Dim netamt As String = FormatNumber(Convert.ToDecimal(dtreqDetl.Rows(0).Item("BMN_GRAMT").ToString()) + decTottaxamt - decTotDisamt, Convert.ToInt32(decimalCount))
+                Dim netamt As String = FormatNumber(Convert.ToDecimal(dtreqDetl.Rows(0).Item("BMN_GRAMT").ToString()) + decTottaxamt - decTotDisamt, decimalCount)
                 ' Math.Round on a Decimal rounds a midpoint to the even digit by default.
-                Dim round_off_netamt As Decimal = Round(Convert.ToDecimal(netamt), Convert.ToInt32(decimalCount))
-                HTMLtext = HTMLtext.Replace("[Net Amount]", FormatNumber(round_off_netamt, Convert.ToInt32(decimalCount)))
+                Dim round_off_netamt As Decimal = Round(Convert.ToDecimal(netamt), decimalCount)
+                HTMLtext = HTMLtext.Replace("[Net Amount]", FormatNumber(round_off_netamt, decimalCount))
 
                 If decNoninsuamount > 0 Then
-                    HTMLtext = HTMLtext.Replace("[noninsamt]", FormatNumber(decNoninsuamount, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[noninsamt]", FormatNumber(decNoninsuamount, decimalCount))
                 Else
-                    HTMLtext = HTMLtext.Replace("[noninsamt]", FormatNumber(0, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[noninsamt]", FormatNumber(0, decimalCount))
                 End If
                 ' Complimentary bills, code M, always print a payable amount of zero and a cash
                 ' amount of zero, whatever RPN_PTPAYABLE holds.
                 If transCode = "M" Then
-                    HTMLtext = HTMLtext.Replace("[Payable Amount]", FormatNumber(0, Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[Payable Amount]", FormatNumber(0, decimalCount))
                 Else
-                    HTMLtext = HTMLtext.Replace("[Payable Amount]", FormatNumber(Convert.ToDecimal(dtreqDetl.Rows(0).Item("RPN_PTPAYABLE").ToString()), Convert.ToInt32(decimalCount)))
+                    HTMLtext = HTMLtext.Replace("[Payable Amount]", FormatNumber(Convert.ToDecimal(dtreqDetl.Rows(0).Item("RPN_PTPAYABLE").ToString()), decimalCount))
                 End If
 
                 Dim decPTPayableCash As Decimal = 0
@@ -482,21 +482,21 @@ Partial Class Pharmacy_PrintPharmacy
                     decPTPayableCash = dtreqDetl.Rows(0).Item("RPN_PTPAYABLE").ToString()
                 End If
                 If transCode = "M" Then decPTPayableCash = 0
-                HTMLtext = HTMLtext.Replace("[Cash]", FormatNumber(decPTPayableCash, Convert.ToInt32(decimalCount)))
+                HTMLtext = HTMLtext.Replace("[Cash]", FormatNumber(decPTPayableCash, decimalCount))
                 ' A null advance amount prints as zero.
-                HTMLtext = HTMLtext.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(dtreqDetl.Rows(0).Item("BMN_ADVAMOUNT")) = True, "0.00", dtreqDetl.Rows(0).Item("BMN_ADVAMOUNT")), Convert.ToInt32(decimalCount)))
+                HTMLtext = HTMLtext.Replace("[Adavnce Amount]", FormatNumber(IIf(IsDBNull(dtreqDetl.Rows(0).Item("BMN_ADVAMOUNT")) = True, "0.00", dtreqDetl.Rows(0).Item("BMN_ADVAMOUNT")), decimalCount))
                 HTMLtext = HTMLtext.Replace("[Outlet]", Session("PHOUTLET").ToString())
                 HTMLtext = HTMLtext.Replace("[PrintDate]", System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt"))
                 HTMLtext = HTMLtext.Replace("[UserName]", Session("UserName").ToString())
                 ' The amount in words follows the cash figure, so a complimentary bill reads as
                 ' zero.
-                strPay = _genfun.NumberToWords(decPTPayableCash, Convert.ToInt32(decimalCount), strCurrency, strcoin, "")
-                HTMLtext = HTMLtext.Replace("[rupees]", strPay.ToString())
+                strPay = _genfun.NumberToWords(decPTPayableCash, decimalCount, strCurrency, strcoin, "")
+                HTMLtext = HTMLtext.Replace("[rupees]", strPay)
                 ' With no positive claimed amount, the two words-in-amount labels are removed
                 ' along with the placeholder.
-                If decTotalbillamt > 0 Then
-                    Dim strPayableInsu As String = _genfun.NumberToWords(decTotalbillamt, Convert.ToInt32(decimalCount), strCurrency, strcoin, "")
-                    HTMLtext = HTMLtext.Replace("[Crupees]", strPayableInsu.ToString())
+                If decClaimedAmt > 0 Then
+                    Dim strPayableInsu As String = _genfun.NumberToWords(decClaimedAmt, decimalCount, strCurrency, strcoin, "")
+                    HTMLtext = HTMLtext.Replace("[Crupees]", strPayableInsu)
                 Else
                     HTMLtext = HTMLtext.Replace("Rupees :", "")
                     HTMLtext = HTMLtext.Replace("Crupees :", "")
@@ -521,8 +521,6 @@ Partial Class Pharmacy_PrintPharmacy
                 Response.AddHeader("content-disposition", "inline;filename=" & strFilepath)
                 Response.Write(objPdf.GeneratePdfDocument(True))
 
-                Dim strError As String
-                strError = objPdf.ErrorString
                 ' The response has already been written at this point. A generator error is only
                 ' logged, together with the full filled HTML.
                 If objPdf.ErrorString <> "" Then

@@ -18,7 +18,7 @@ Partial Class Pharmacy_PrintPharmacy
     Private Sub PrintNormalBill(ByVal billslno As String)
         Dim po As PharmacyBLL
         Dim lcsdt As New DataTable
-        Dim dt1 As New DataTable
+        Dim dtlicno As New DataTable
         Dim str As String = ""
         Dim count As Integer = 0
         po = New PharmacyBLL
@@ -36,7 +36,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim vatflag As Boolean = False
         Dim Copayment As Integer = Nothing
         Dim coamtper As Decimal = Nothing
-        Dim Drugcode As String = ""
+        Dim gstStatus As String = ""
         Dim currency As String = ""
         Dim dtcurr As DataTable
         Dim netTax As Double
@@ -64,8 +64,8 @@ Partial Class Pharmacy_PrintPharmacy
                 Else
                     vatflag = False
                 End If
-                Drugcode = dtCompGST.Rows(0).Item("MHC_GST").ToString
-                ' If no parameter row comes back, str stays empty and Drugcode stays empty. The
+                gstStatus = dtCompGST.Rows(0).Item("MHC_GST").ToString
+                ' If no parameter row comes back, str stays empty and gstStatus stays empty. The
                 ' simple layout then runs against an empty template.
                 If dtCompGST.Rows(0).Item("MHC_GST").ToString = "Y" Then
                     Dim info As New FileInfo(Server.MapPath("~") & "\Html\" & "PharmacyBillNew.htm")
@@ -83,12 +83,12 @@ Partial Class Pharmacy_PrintPharmacy
             End If
             _genfun.HospitalInformation(str, "")
             dt = po.PB_BilledDetails(billslno, False, False, "")
-            ' PHCode takes priority over CAPHOuCode. If neither is set, dt1 stays an empty table
+            ' PHCode takes priority over CAPHOuCode. If neither is set, dtlicno stays an empty table
             ' and "[Drug Lic No]" is left in the template.
             If Session("PHCode") <> Nothing Then
-                dt1 = po.GetDrugLICNo(Session("PHCode").ToString)
+                dtlicno = po.GetDrugLICNo(Session("PHCode").ToString)
             ElseIf Session("CAPHOuCode") <> Nothing Then
-                dt1 = po.GetDrugLICNo(Session("CAPHOuCode").ToString)
+                dtlicno = po.GetDrugLICNo(Session("CAPHOuCode").ToString)
             End If
             Dim uppercase As Boolean = False
             ' The template opts into uppercase output with this exact comment marker. Without it,
@@ -98,12 +98,12 @@ Partial Class Pharmacy_PrintPharmacy
             End If
             netTax = 0
             If dt.Rows.Count > 0 Then
-                If Drugcode = "Y" Then
+                If gstStatus = "Y" Then
                     ' Cnt keeps the bill type code. Its value "M" (complimentary) later clears the
                     ' cash amount.
                     Cnt = dt.Rows(0)("BMC_CACR")
-                    If dt1.Rows.Count > 0 Then
-                        str = str.Replace("[Drug Lic No]", dt1.Rows(0).Item("PHD_DLDATE").ToString)
+                    If dtlicno.Rows.Count > 0 Then
+                        str = str.Replace("[Drug Lic No]", dtlicno.Rows(0).Item("PHD_DLDATE").ToString)
                     End If
                     str = str.Replace("[Patient Id]", dt.Rows(0).Item("PT_NO").ToString)
                     If uppercase Then
@@ -111,7 +111,7 @@ Partial Class Pharmacy_PrintPharmacy
                     Else
                         str = str.Replace("[PatientName]", StrConv(dt.Rows(0).Item("SAC_ALIAS").ToString.Replace(".", "") & ". " & dt.Rows(0).Item("HOC_PTNAME").ToString, VbStrConv.ProperCase))
                     End If
-                    Dim biltoken As Decimal = CDec("0")
+                    Dim biltoken As Decimal = 0
                     ' A null token counts as 0, and a zero token blanks both the "Token No" label
                     ' and its value.
                     biltoken = IIf(IsDBNull(dt.Rows(0).Item("BMN_BILLTOCKEN")), 0, dt.Rows(0).Item("BMN_BILLTOCKEN"))
@@ -165,7 +165,7 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                     str = str.Replace("[email]", "")
                     str = str.Replace("[Bill No]", dt.Rows(0).Item("BM_NO").ToString)
-                    Dim dlen As Integer = dt.Rows(0).Item("BMD_DATE").ToString.ToString.Length
+                    Dim dlen As Integer = dt.Rows(0).Item("BMD_DATE").ToString.Length
                     Dim bmddate = dt.Rows(0).Item("BMD_DATE").ToString
                     Dim billdate As String
                     If dlen > 10 Then
@@ -174,7 +174,7 @@ Partial Class Pharmacy_PrintPharmacy
                         ' minutes and the AM/PM part and drops the seconds. A string 11 to 21
                         ' characters long makes Substring throw, and the outer handler then logs
                         ' the error instead of printing.
-                        billdate = bmddate.ToString.Substring(0, 16) & " " & bmddate.ToString.Substring(19, 3)
+                        billdate = bmddate.Substring(0, 16) & " " & bmddate.Substring(19, 3)
                     Else
                         billdate = bmddate
                     End If
@@ -188,12 +188,12 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                     Dim bll As New PharmacyBLL
                     Dim dtp As New DataTable
-                    Dim udd1 As New MenuBLL
+                    Dim objMenu As New MenuBLL
                     Dim showReprint As Boolean = False
                     ' The user's menu rights for the bill screen are scanned for
                     ' ALLOW_ORIGINAL_BILL_PRINT. Holding that right suppresses the duplicate mark
                     ' on reprints.
-                    dtp = udd1.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
+                    dtp = objMenu.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
                     If dtp.Rows.Count > 0 Then
                         For l = 0 To dtp.Rows.Count - 1
                             If dtp.Rows(l).Item("CMENU_UNIQUEID").ToString = "ALLOW_ORIGINAL_BILL_PRINT" Then
@@ -423,7 +423,7 @@ Partial Class Pharmacy_PrintPharmacy
                     Else
                         str = str.Replace("[Discount]", FormatNumber(0, decimalCount))
                     End If
-                    If Drugcode <> "V" Then
+                    If gstStatus <> "V" Then
                         If ttaxamt <> 0 Then
                             str = str.Replace("[GSTAmt]", FormatNumber(ttaxamt, decimalCount))
                         Else
@@ -437,7 +437,7 @@ Partial Class Pharmacy_PrintPharmacy
                         str = str.Replace("[GSTAmt]", "")
                         str = str.Replace("GST", "")
                     End If
-                    If Drugcode = "V" Then
+                    If gstStatus = "V" Then
                         str = str.Replace("[TaxAmt]", FormatNumber(netTax, decimalCount))
                         str = str.Replace("[GSTAmt]", "")
                         str = str.Replace("GST", "")
@@ -539,18 +539,18 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                     str = str.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt"))
                     str = str.Replace("[UserName]", Session("UserName").ToString)
-                    Dim Bankdetails As String = Nothing
+                    Dim cashInWords As String = Nothing
                     ' Amount in words is printed only for a positive cash amount. Zero or
                     ' complimentary bills leave it blank.
                     If netamount > 0 Then
-                        Bankdetails = _genfun.NumberToWords(netamount, decimalCount, currency, Rupees, "")
-                        str = str.Replace("[rupees]", Bankdetails.ToString)
+                        cashInWords = _genfun.NumberToWords(netamount, decimalCount, currency, Rupees, "")
+                        str = str.Replace("[rupees]", cashInWords)
                     Else
                         str = str.Replace("[rupees]", "")
                     End If
                     If bmncredit > 0.0 Then
                         Dim AmtCLa As String = _genfun.NumberToWords(CDec(bmncredit), decimalCount, currency, Rupees, "")
-                        str = str.Replace("[Crupees]", AmtCLa.ToString)
+                        str = str.Replace("[Crupees]", AmtCLa)
                     Else
                         ' With no claim, the claim-in-words line and its "Crupees :" label are
                         ' removed. The "Rupees :" label is also cut from the template.
@@ -578,7 +578,6 @@ Partial Class Pharmacy_PrintPharmacy
                     ' after this point still leaves the PDF with the client but skips the count
                     ' update.
                     Response.Write(pdfGen.GeneratePdfDocument(True))
-                    Dim err As String = pdfGen.ErrorString
                     ' The generator reports failure through ErrorString rather than an exception.
                     ' The log receives both the error and the full HTML that was sent to the
                     ' generator.
@@ -594,8 +593,8 @@ Partial Class Pharmacy_PrintPharmacy
                     po.UpdateBillForPrint(billslno, prtcnt + 1)
                 Else
                     Cnt = dt.Rows(0)("BMC_CACR")
-                    If dt1.Rows.Count > 0 Then
-                        str = str.Replace("[Drug Lic No]", dt1.Rows(0).Item("PHD_DLDATE").ToString)
+                    If dtlicno.Rows.Count > 0 Then
+                        str = str.Replace("[Drug Lic No]", dtlicno.Rows(0).Item("PHD_DLDATE").ToString)
                     End If
                     str = str.Replace("[Patient Id]", dt.Rows(0).Item("PT_NO").ToString)
                     If uppercase Then
@@ -603,7 +602,7 @@ Partial Class Pharmacy_PrintPharmacy
                     Else
                         str = str.Replace("[PatientName]", StrConv(dt.Rows(0).Item("SAC_ALIAS").ToString.Replace(".", "") & ". " & dt.Rows(0).Item("HOC_PTNAME").ToString, VbStrConv.ProperCase))
                     End If
-                    Dim biltoken As Decimal = CDec("0")
+                    Dim biltoken As Decimal = 0
                     biltoken = IIf(IsDBNull(dt.Rows(0).Item("BMN_BILLTOCKEN")), 0, dt.Rows(0).Item("BMN_BILLTOCKEN"))
                     If biltoken = 0.0 Then
                         str = str.Replace("Token No:", "")
@@ -647,11 +646,11 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                     str = str.Replace("[email]", "")
                     str = str.Replace("[Bill No]", dt.Rows(0).Item("BM_NO").ToString)
-                    Dim dlen As Integer = dt.Rows(0).Item("BMD_DATE").ToString.ToString.Length
+                    Dim dlen As Integer = dt.Rows(0).Item("BMD_DATE").ToString.Length
                     Dim bmddate = dt.Rows(0).Item("BMD_DATE").ToString
                     Dim billdate As String
                     If dlen > 10 Then
-                        billdate = bmddate.ToString.Substring(0, 16) & " " & bmddate.ToString.Substring(19, 3)
+                        billdate = bmddate.Substring(0, 16) & " " & bmddate.Substring(19, 3)
                     Else
                         billdate = bmddate
                     End If
@@ -665,9 +664,9 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                     Dim bll As New PharmacyBLL
                     Dim dtp As New DataTable
-                    Dim udd1 As New MenuBLL
+                    Dim objMenu As New MenuBLL
                     Dim showReprint As Boolean = False
-                    dtp = udd1.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
+                    dtp = objMenu.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
                     If dtp.Rows.Count > 0 Then
                         For l = 0 To dtp.Rows.Count - 1
                             If dtp.Rows(l).Item("CMENU_UNIQUEID").ToString = "ALLOW_ORIGINAL_BILL_PRINT" Then
@@ -917,11 +916,11 @@ Partial Class Pharmacy_PrintPharmacy
 
                     ' The simple layout converts the cash amount to words every time, including
                     ' zero.
-                    Dim Bankdetails As String = _genfun.NumberToWords(netamount, decimalCount, currency, Rupees, "")
-                    str = str.Replace("[rupees]", Bankdetails.ToString)
+                    Dim cashInWords As String = _genfun.NumberToWords(netamount, decimalCount, currency, Rupees, "")
+                    str = str.Replace("[rupees]", cashInWords)
                     If ClaimedAmount > 0 Then
                         Dim AmtCLa As String = _genfun.NumberToWords(CDec(ClaimedAmount), decimalCount, currency, Rupees, "")
-                        str = str.Replace("[Crupees]", AmtCLa.ToString)
+                        str = str.Replace("[Crupees]", AmtCLa)
                     Else
                         str = str.Replace("Rupees :", "")
                         str = str.Replace("Crupees :", "")
@@ -944,7 +943,6 @@ Partial Class Pharmacy_PrintPharmacy
                     Response.ContentType = "application/pdf"
                     Response.AddHeader("content-disposition", "inline;filename=" & getFilename)
                     Response.Write(pdfGen.GeneratePdfDocument(True))
-                    Dim err As String = pdfGen.ErrorString
                     If pdfGen.ErrorString <> "" Then
                         _genfun.AddToLogFile("PrintPharmacy ; Method Name : " & MethodBase.GetCurrentMethod().Name & ", Exception Name: " & pdfGen.ErrorString, Nothing, "", "")
                         _genfun.AddToLogFile("PrintPharmacy ; Method Name : " & MethodBase.GetCurrentMethod().Name & ", Html Content: " & str, Nothing, "", "")
