@@ -104,7 +104,7 @@ Partial Class Pharmacy_PrintPharmacy
                     tempstr = tempstr.Replace("[PatientName]", StrConv(dtBill.Rows(0)("SAC_ALIAS").ToString().Replace(".", "") & ". " & dtBill.Rows(0)("HOC_PTNAME").ToString(), VbStrConv.ProperCase))
                 End If
 
-                Dim tokenNo As Decimal = CDec("0")
+                Dim tokenNo As Decimal
                 ' A null token counts as 0. Then both the label and the placeholder are removed,
                 ' so no empty "Token No:" prints.
                 tokenNo = IIf(IsDBNull(dtBill.Rows(0)("BMN_BILLTOCKEN")), 0, dtBill.Rows(0)("BMN_BILLTOCKEN"))
@@ -156,7 +156,7 @@ Partial Class Pharmacy_PrintPharmacy
 
                 tempstr = tempstr.Replace("[email]", "")
                 tempstr = tempstr.Replace("[Bill No]", dtBill.Rows(0)("BM_NO").ToString)
-                Dim datelength As Integer = dtBill.Rows(0)("BMD_DATE").ToString().ToString().Length
+                Dim datelength As Integer = dtBill.Rows(0)("BMD_DATE").ToString().Length
                 Dim conDate As String = dtBill.Rows(0)("BMD_DATE").ToString()
                 Dim billDate As String
                 ' This keeps the first 16 characters and the 3 from index 19, dropping seconds but
@@ -164,7 +164,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' "dd/MM/yyyy hh:mm" followed by the marker. Lengths from 11 to 21 throw and end
                 ' in the catch block.
                 If datelength > 10 Then
-                    billDate = conDate.ToString().Substring(0, 16) & " " & conDate.ToString().Substring(19, 3)
+                    billDate = conDate.Substring(0, 16) & " " & conDate.Substring(19, 3)
                 Else
                     billDate = conDate
                 End If
@@ -422,12 +422,12 @@ Partial Class Pharmacy_PrintPharmacy
                 Else
                     tempstr = tempstr.Replace("[Vat]", FormatNumber(0, decimalCount))
                 End If
-                If Convert.ToDecimal(cessamt) > 0 Then
+                If cessamt > 0 Then
                     tempstr = tempstr.Replace("[Cess]", FormatNumber(cessamt, decimalCount))
                 Else
                     tempstr = tempstr.Replace("[Cess]", FormatNumber(0, decimalCount))
                 End If
-                If Convert.ToDecimal(copayTot) > 0 Then
+                If copayTot > 0 Then
                     tempstr = tempstr.Replace("[CopaymentAnt]", FormatNumber(copayTot, decimalCount))
                 Else
                     tempstr = tempstr.Replace("[CopaymentAnt]", FormatNumber(0, decimalCount))
@@ -439,8 +439,8 @@ Partial Class Pharmacy_PrintPharmacy
                 If Convert.ToDecimal(creditamount) > 0 Then
                     tempstr = tempstr.Replace("[ClaimedAmount]", FormatNumber(creditamount, decimalCount))
                     Dim saminsname As Object
+                    Dim policyName As Object
                     Dim schemeName As Object
-                    Dim subschemeName As Object
 
                     saminsname = IIf(IsDBNull(dtBill.Rows(0)("inc_desc")), "", dtBill.Rows(0)("inc_desc"))
                     ' Blank insurer names come through as "" because of the DBNull check.
@@ -457,8 +457,8 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
 
 
-                    schemeName = IIf(IsDBNull(dtBill.Rows(0)("po_name")), "", dtBill.Rows(0)("po_name"))
-                    If schemeName <> "" Then
+                    policyName = IIf(IsDBNull(dtBill.Rows(0)("po_name")), "", dtBill.Rows(0)("po_name"))
+                    If policyName <> "" Then
                         If UpperCase Then
                             tempstr = tempstr.Replace("[PolicyName]", StrConv(dtBill.Rows(0)("po_name").ToString(), vbUpperCase))
                         Else
@@ -469,8 +469,8 @@ Partial Class Pharmacy_PrintPharmacy
                         tempstr = tempstr.Replace("[PolicyName]", "")
                     End If
 
-                    subschemeName = IIf(IsDBNull(dtBill.Rows(0)("scc_desc")), "", dtBill.Rows(0)("scc_desc"))
-                    If subschemeName <> "" Then
+                    schemeName = IIf(IsDBNull(dtBill.Rows(0)("scc_desc")), "", dtBill.Rows(0)("scc_desc"))
+                    If schemeName <> "" Then
                         If UpperCase Then
                             tempstr = tempstr.Replace("[SchemeName]", StrConv(dtBill.Rows(0)("scc_desc").ToString(), vbUpperCase))
                         Else
@@ -558,16 +558,16 @@ Partial Class Pharmacy_PrintPharmacy
                 tempstr = tempstr.Replace("[Outlet]", Session("PHOUTLET").ToString())
                 tempstr = tempstr.Replace("[PrintDate]", System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt"))
                 tempstr = tempstr.Replace("[UserName]", Session("UserName").ToString())
-                Dim strr As String = _genfun.NumberToWords(cashamount, decimalCount, currencyName, coinNotation, "")
-                tempstr = tempstr.Replace("[rupees]", strr.ToString())
+                Dim cashInWords As String = _genfun.NumberToWords(cashamount, decimalCount, currencyName, coinNotation, "")
+                tempstr = tempstr.Replace("[rupees]", cashInWords)
 
                 ' String.Replace is case-sensitive and replaces every occurrence. "Rupees :" is
                 ' therefore removed wherever it appears, but it does not match inside "Crupees :".
                 If (creditamount > 0) Then
 
-                    Dim str1 As String
-                    str1 = _genfun.NumberToWords(CDec(creditamount), decimalCount, currencyName, coinNotation, "")
-                    tempstr = tempstr.Replace("[Crupees]", str1.ToString())
+                    Dim claimInWords As String
+                    claimInWords = _genfun.NumberToWords(CDec(creditamount), decimalCount, currencyName, coinNotation, "")
+                    tempstr = tempstr.Replace("[Crupees]", claimInWords)
                 Else
                     tempstr = tempstr.Replace("Rupees :", "")
                     tempstr = tempstr.Replace("Crupees :", "")
@@ -581,7 +581,6 @@ Partial Class Pharmacy_PrintPharmacy
                 Response.ContentType = "application/pdf"
                 Response.AddHeader("content-disposition", "inline;filename=" + filename)
                 Response.Write(pdfgen.GeneratePdfDocument(True))
-                Dim strError As String = pdfgen.ErrorString
                 ' The PDF has already been written at this point. On a generator error, the error
                 ' and the full HTML are logged.
                 If pdfgen.ErrorString <> "" Then

@@ -56,7 +56,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim total As Double = 0.0
         Dim sr2 As StreamReader
         Dim fs1 As FileInfo
-        Dim str1 As String
+        Dim htmlFolderPath As String
         Dim Currency As String = ""
         Dim CurrencyCoin As String = ""
         sb.Append("")
@@ -74,8 +74,8 @@ Partial Class Pharmacy_PrintPharmacy
 
 
             spTitle.InnerText = ""
-            str1 = Server.MapPath("~") + "\Html\"
-            fs1 = New System.IO.FileInfo(str1 + "OPPettyCash.htm")
+            htmlFolderPath = Server.MapPath("~") + "\Html\"
+            fs1 = New System.IO.FileInfo(htmlFolderPath + "OPPettyCash.htm")
             sr2 = fs1.OpenText
             ' The template is HTML-decoded before the placeholders are replaced. Each data value
             ' is then HTML-encoded, so record text cannot add markup to the voucher.
@@ -111,19 +111,19 @@ Partial Class Pharmacy_PrintPharmacy
                     sb.AppendLine("<td style='width:5px;text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & Server.HtmlEncode(Convert.ToString(dr("pcc_desc"))) & "</td>")
                     ' decimalCount sets the number of digits after the decimal point. A zero
                     ' amount prints as 0 with those digits.
-                    sb.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(IIf(Convert.ToDouble(dr("totamt")) <> 0, dr("totamt").ToString, 0), Convert.ToInt32(decimalCount)) & "</td>")
+                    sb.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(IIf(Convert.ToDouble(dr("totamt")) <> 0, dr("totamt").ToString, 0), decimalCount) & "</td>")
                     sb.AppendLine("</tr>")
                 Next
                 sb.AppendLine("        </tbody></table>")
                 content = content.Replace("[item List]", sb.ToString())
                 ' The total is the sum of the listed lines. A zero value still prints, formatted to
                 ' decimalCount places.
-                content = content.Replace("[Total]", FormatNumber(total, Convert.ToInt32(decimalCount)))
+                content = content.Replace("[Total]", FormatNumber(total, decimalCount))
                 content = content.Replace("[PrintDate]", Date.Today)
                 content = content.Replace("[user]", Server.HtmlEncode(Session("UserName").ToString))
                 content = content.Replace("[counter]", Server.HtmlEncode(dt.Rows(0)("PHC_NAME").ToString))
-                Dim words As String = _genfun.NumberToWords(CDec(total), Convert.ToInt32(decimalCount), Currency, CurrencyCoin, "")
-                content = content.Replace("[rupees]", Server.HtmlEncode(words.ToString()))
+                Dim words As String = _genfun.NumberToWords(CDec(total), decimalCount, Currency, CurrencyCoin, "")
+                content = content.Replace("[rupees]", Server.HtmlEncode(words))
                 PrintAreaDiv.InnerHtml = content
             End If
 

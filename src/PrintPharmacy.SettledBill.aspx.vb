@@ -32,9 +32,9 @@ Partial Class Pharmacy_PrintPharmacy
         Dim detTaxAmt As Decimal
         Dim detcoamt As Decimal
         Dim totalDiscount As Decimal
-        Dim Ifoc As Integer
+        Dim copayFlag As Integer
         Dim GSTNO As String
-        Dim gstDetailsFlag As Boolean
+        Dim insSeparateBillPrint As Boolean
         Dim totinsuredAmount As Double
         Dim detdisamt As Decimal
         Dim sno As Integer = 0
@@ -55,12 +55,12 @@ Partial Class Pharmacy_PrintPharmacy
         patientType = ""
         detdisamt = 0.0
         detcoamt = 0.0
-        gstDetailsFlag = False
+        insSeparateBillPrint = False
         objPharBLL = New PharmacyBLL
         strCurrency = ""
         strCoinnotation = ""
         GSTNO = ""
-        Ifoc = 0
+        copayFlag = 0
         Sb.Append("")
         Dim ObjPharmecyBll As PharmacyBLL
         Dim dtBilledDetailsCalc As DataTable
@@ -72,7 +72,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim cgst As Double
         Dim sgst As Double
         Dim vat As Double
-        Dim con As String
+        Dim netAmountText As String
         Dim renAmount As Decimal
         Try
             ' Only the first currency row is used. With no rows, both strings stay empty when they
@@ -105,11 +105,11 @@ Partial Class Pharmacy_PrintPharmacy
                 GSTNO = dtparam.Rows(0)("MHC_GST").ToString()
                 ' "Y" in phc_insseparatebillprint sets the flag that keeps the discount inside
                 ' each printed line amount.
-                Dim gstDetFlg As Object = IIf(IsDBNull(dtparam.Rows(0)("phc_insseparatebillprint")), "N", dtparam.Rows(0)("phc_insseparatebillprint"))
-                If gstDetFlg = "Y" Then
-                    gstDetailsFlag = True
+                Dim insSeparate As Object = IIf(IsDBNull(dtparam.Rows(0)("phc_insseparatebillprint")), "N", dtparam.Rows(0)("phc_insseparatebillprint"))
+                If insSeparate = "Y" Then
+                    insSeparateBillPrint = True
                 Else
-                    gstDetailsFlag = False
+                    insSeparateBillPrint = False
                 End If
 
             Else
@@ -150,7 +150,7 @@ Partial Class Pharmacy_PrintPharmacy
                 Else
                     HtmlTemplate = HtmlTemplate.Replace("[PatientName]", StrConv(dtBilledDetails.Rows(0).Item("SAC_ALIAS").ToString().Replace(".", "") & ". " & dtBilledDetails.Rows(0).Item("HOC_PTNAME").ToString(), VbStrConv.ProperCase))
                 End If
-                Dim billtok As Decimal = CDec("0")
+                Dim billtok As Decimal
 
                 ' A DBNull token counts as 0. Token 0 removes both the "Token No:" label and its
                 ' placeholder.
@@ -206,19 +206,19 @@ Partial Class Pharmacy_PrintPharmacy
                 HtmlTemplate = HtmlTemplate.Replace("[email]", "")
                 HtmlTemplate = HtmlTemplate.Replace("[Bill No]", dtBilledDetails.Rows(0).Item("BM_NO").ToString())
 
-                Dim datlen As Integer = dtBilledDetails.Rows(0).Item("BMD_DATE").ToString().ToString().Length
-                Dim abc As String
+                Dim datlen As Integer = dtBilledDetails.Rows(0).Item("BMD_DATE").ToString().Length
+                Dim billDateText As String
                 Dim billDate As String
-                abc = dtBilledDetails.Rows(0).Item("BMD_DATE").ToString()
+                billDateText = dtBilledDetails.Rows(0).Item("BMD_DATE").ToString()
 
                 If (datlen > 10) Then
                     ' This keeps the first 16 characters (date and hours:minutes) plus the 3
                     ' characters from index 19 (the space and AM/PM), which drops the seconds. A
                     ' string longer than 10 but shorter than 22 characters makes Substring throw,
                     ' so the Catch logs it and no PDF is written.
-                    billDate = abc.ToString().Substring(0, 16) + " " + abc.ToString().Substring(19, 3)
+                    billDate = billDateText.Substring(0, 16) + " " + billDateText.Substring(19, 3)
                 Else
-                    billDate = abc
+                    billDate = billDateText
                 End If
 
                 HtmlTemplate = HtmlTemplate.Replace("[Bill Date]", billDate)
@@ -332,9 +332,9 @@ Partial Class Pharmacy_PrintPharmacy
                 Sb.AppendLine("        <th align='right' style='padding-top: .5em; padding-bottom: .5em;'>Discount</th>")
                 ''Added for copay
                 If Convert.ToDouble(dtBilledDetails.Rows(0).Item("RPN_TOTCOPAYMENT")) > 0 Then
-                    ' Ifoc remembers that the CoPay header was added, so every row adds a matching
+                    ' copayFlag remembers that the CoPay header was added, so every row adds a matching
                     ' CoPay cell.
-                    Ifoc = 1
+                    copayFlag = 1
                     Sb.AppendLine("        <th align='right' style='padding-top: .5em; padding-bottom: .5em;'>CoPay</th>")
                 End If
                 ''Ended
@@ -385,7 +385,7 @@ Partial Class Pharmacy_PrintPharmacy
                     Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("BDN_QTY") & "." & detRow("BDN_LOOSE"), decimalCount, , , ) & "</td>")
                     Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("detdisamt"), decimalCount, , , ) & "</td>")
 
-                    If Ifoc = 1 Then
+                    If copayFlag = 1 Then
                         Sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(detRow("detcoamt"), decimalCount, , , ) & "</td>")
                     End If
 
@@ -448,7 +448,7 @@ Partial Class Pharmacy_PrintPharmacy
 
                     ' When the separate insurance print flag is on, the printed line amount leaves
                     ' the discount in. The running totals below always subtract it.
-                    If (gstDetailsFlag) Then
+                    If (insSeparateBillPrint) Then
                         subTotal = Convert.ToDecimal(unitPriceStr) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(detRow("BMN_SALETAX"))
                     Else
                         subTotal = Convert.ToDecimal(unitPriceStr) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(detRow("BMN_SALETAX")) - Convert.ToDouble(detRow("detdisamt"))
@@ -545,14 +545,14 @@ Partial Class Pharmacy_PrintPharmacy
                     HtmlTemplate = HtmlTemplate.Replace("[Vat]", FormatNumber(0, decimalCount, , , ))
                 End If
 
-                If CDec(detTaxAmt) > 0 Then
+                If detTaxAmt > 0 Then
                     HtmlTemplate = HtmlTemplate.Replace("[Cess]", FormatNumber(detTaxAmt, decimalCount, , , ))
                 Else
                     HtmlTemplate = HtmlTemplate.Replace("[Cess]", FormatNumber(0, decimalCount, , , ))
                 End If
 
                 ''''added for copayment
-                If CDec(detcoamt) > 0 Then
+                If detcoamt > 0 Then
                     HtmlTemplate = HtmlTemplate.Replace("[CopaymentAnt]", FormatNumber(detcoamt, decimalCount, , , ))
                 Else
                     HtmlTemplate = HtmlTemplate.Replace("[CopaymentAnt]", FormatNumber(0, decimalCount, , , ))
@@ -622,13 +622,13 @@ Partial Class Pharmacy_PrintPharmacy
                 ' Net amount is gross plus summed sale tax minus summed discount, rounded to
                 ' decimalCount digits. For example, gross 1000, tax 50 and discount 30 give
                 ' 1020.00.
-                con = FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("BMN_GRAMT").ToString()) + GSTTotal - totalDiscount, decimalCount, , , )
-                renAmount = Math.Round(Convert.ToDecimal(con), decimalCount)
+                netAmountText = FormatNumber(Convert.ToDecimal(dtBilledDetails.Rows(0).Item("BMN_GRAMT").ToString()) + GSTTotal - totalDiscount, decimalCount, , , )
+                renAmount = Math.Round(Convert.ToDecimal(netAmountText), decimalCount)
 
 
                 HtmlTemplate = HtmlTemplate.Replace("[Net Amount]", FormatNumber(renAmount, decimalCount, , , ))
 
-                If CDec(noninsAmount) > 0 Then
+                If noninsAmount > 0 Then
                     HtmlTemplate = HtmlTemplate.Replace("[noninsamt]", FormatNumber(noninsAmount, decimalCount, , , ))
                 Else
                     HtmlTemplate = HtmlTemplate.Replace("[noninsamt]", FormatNumber(0, decimalCount, , , ))
@@ -690,16 +690,16 @@ Partial Class Pharmacy_PrintPharmacy
                 HtmlTemplate = HtmlTemplate.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt"))
                 HtmlTemplate = HtmlTemplate.Replace("[UserName]", Session("UserName").ToString())
 
-                Dim disCount As String
-                Dim Name As String
-                Name = _genfun.NumberToWords(cash, decimalCount, strCurrency, strCoinnotation, "")
-                HtmlTemplate = HtmlTemplate.Replace("[rupees]", Name.ToString())
+                Dim claimInWords As String
+                Dim cashInWords As String
+                cashInWords = _genfun.NumberToWords(cash, decimalCount, strCurrency, strCoinnotation, "")
+                HtmlTemplate = HtmlTemplate.Replace("[rupees]", cashInWords)
                 ' Claim words are printed only for a positive claim. Otherwise the "Rupees :" and
                 ' "Crupees :" labels are stripped along with the placeholder.
                 If ClaimedAmount > 0 Then
 
-                    disCount = _genfun.NumberToWords(ClaimedAmount, decimalCount, strCurrency, strCoinnotation, "")
-                    HtmlTemplate = HtmlTemplate.Replace("[Crupees]", disCount.ToString())
+                    claimInWords = _genfun.NumberToWords(ClaimedAmount, decimalCount, strCurrency, strCoinnotation, "")
+                    HtmlTemplate = HtmlTemplate.Replace("[Crupees]", claimInWords)
                 Else
 
                     HtmlTemplate = HtmlTemplate.Replace("Rupees :", "")
@@ -723,7 +723,6 @@ Partial Class Pharmacy_PrintPharmacy
                 Response.ContentType = "application/pdf"
                 Response.AddHeader("content-disposition", "inline;filename=" & pdfFilename)
                 Response.Write(objPdfGenerator.GeneratePdfDocument(True))
-                Dim sd As String = objPdfGenerator.ErrorString
 
                 'checking error
 
