@@ -33,7 +33,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim oHocData As New MultiHospitalBLL
         Dim dthospital As DataTable
         Dim stritems As New StringBuilder
-        Dim deccoinvalue As Decimal
+        Dim decSaleTax As Decimal
         Dim dbDisamt As Decimal
         Dim intsino As Integer = 0
         Dim dtDetails As New DataTable
@@ -49,7 +49,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim strtotaldisc As Decimal = 0
         Dim strtotalamt As Decimal = 0
         Dim strtaxamt As Decimal = 0
-        Dim dtTaxAmt As Decimal = 0
+        Dim decLineAmt As Decimal = 0
         Dim strbilltype As String = ""
         Dim strguatamount As Decimal = 0
         Dim strDeptDesc As String = ""
@@ -409,14 +409,14 @@ Partial Class Pharmacy_PrintPharmacy
                     ' print and is only logged by the Catch below.
                     dbDisamt = Convert.ToDouble(drMedRet.Item("detldiscamt"))
 
-                    dtTaxAmt = Convert.ToDouble(drMedRet.Item("detlmrnamount"))
+                    decLineAmt = Convert.ToDouble(drMedRet.Item("detlmrnamount"))
 
                     ' Row amount is line amount minus line discount plus sale tax. The tax is
                     ' first rounded to decimalCount places by FormatNumber and converted back, and
                     ' an empty tax counts as zero. Example with two places: 100.00 - 5.00 + 12.00
                     ' = 107.00. This value fills the Amount column and builds the Amount footer
                     ' total.
-                    strtaxamt = dtTaxAmt - dbDisamt + IIf(drMedRet.Item("MRN_SALETAX").ToString <> "", FormatNumber(drMedRet.Item("MRN_SALETAX"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault), FormatNumber(0, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                    strtaxamt = decLineAmt - dbDisamt + IIf(drMedRet.Item("MRN_SALETAX").ToString <> "", FormatNumber(drMedRet.Item("MRN_SALETAX"), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault), FormatNumber(0, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                     intsino += 1
                     stritems.AppendLine("<tr style='" & printtable.ItemRowStyle & "' >")
                     ' Counts the visible columns of this row. It becomes the colspan of the
@@ -612,9 +612,9 @@ Partial Class Pharmacy_PrintPharmacy
                         strsubdetails = strsubdetails.Replace("[HSNCODE]", drMedRet.Item("ITC_HSNCODE").ToString)
 
                         If strlowercase = "Y" Then
-                            stritems.AppendLine("<td colspan='" & irowfldscnt & "' style='" & printtable.ItemDefaultCellStyle & "'>" & StrConv(strsubdetails.ToString, VbStrConv.ProperCase) & "</td>")
+                            stritems.AppendLine("<td colspan='" & irowfldscnt & "' style='" & printtable.ItemDefaultCellStyle & "'>" & StrConv(strsubdetails, VbStrConv.ProperCase) & "</td>")
                         Else
-                            stritems.AppendLine("<td colspan='" & irowfldscnt & "' style='" & printtable.ItemDefaultCellStyle & "'>" & strsubdetails.ToString & "</td>")
+                            stritems.AppendLine("<td colspan='" & irowfldscnt & "' style='" & printtable.ItemDefaultCellStyle & "'>" & strsubdetails & "</td>")
                         End If
 
                         stritems.AppendLine("</tr>")
@@ -623,7 +623,7 @@ Partial Class Pharmacy_PrintPharmacy
                     ' the claimed amount), cess, discounts, gross line amounts and the three GST
                     ' components. dblNet holds the summed discounts, which the net amount
                     ' subtracts from gross.
-                    deccoinvalue += Convert.ToDouble(drMedRet.Item("MRN_SALETAX"))
+                    decSaleTax += Convert.ToDouble(drMedRet.Item("MRN_SALETAX"))
                     deccess += Convert.ToDouble(drMedRet.Item("MRN_CESS"))
                     dblNet += Convert.ToDouble(drMedRet.Item("detldiscamt"))
                     dbltotal += Convert.ToDouble(drMedRet.Item("detlmrnamount"))
@@ -708,7 +708,7 @@ Partial Class Pharmacy_PrintPharmacy
                 strlstrHTML = strlstrHTML.Replace("[CGST]", FormatNumber(deccgstamt, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 strlstrHTML = strlstrHTML.Replace("[SGST]", FormatNumber(decsgstamt, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 strlstrHTML = strlstrHTML.Replace("[CESS]", FormatNumber(deccess, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
-                strlstrHTML = strlstrHTML.Replace("[Vat]", FormatNumber(deccoinvalue, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
+                strlstrHTML = strlstrHTML.Replace("[Vat]", FormatNumber(decSaleTax, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
 
                 strlstrHTML = strlstrHTML.Replace("[Discount]", FormatNumber(dtMedRet.Rows(0).Item("MRN_DISAMT").ToString, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 Dim decclaimsetAmt As Decimal
@@ -718,7 +718,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' 60.00 + 5.00 = 565.00. A zero or negative credit prints 0 and takes the
                 ' claimed-amount-in-words branch that clears its labels.
                 If decclaimsetAmt > 0 Then
-                    decclaimsetAmt = decclaimsetAmt + deccoinvalue + deccess
+                    decclaimsetAmt = decclaimsetAmt + decSaleTax + deccess
                     strlstrHTML = strlstrHTML.Replace("[ClaimedAmount]", FormatNumber(decclaimsetAmt, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 Else
                     strlstrHTML = strlstrHTML.Replace("[ClaimedAmount]", FormatNumber(0, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
@@ -743,15 +743,15 @@ Partial Class Pharmacy_PrintPharmacy
                 strlstrHTML = strlstrHTML.Replace("[User]", dtMedRet.Rows(0).Item("USC_NAME").ToString)
                 strlstrHTML = strlstrHTML.Replace("[Counter]", dtMedRet.Rows(0).Item("PCC_DESC").ToString)
                 strlstrHTML = strlstrHTML.Replace("[Outlet]", dtMedRet.Rows(0).Item("OUC_DESC").ToString)
-                Dim strGuamain As String
+                Dim strPayableWords As String
 
-                strGuamain = _genfun.NumberToWords(IIf(strBillDetail = "M", 0D, CDec(dtMedRet.Rows(0).Item("RPN_FINALRTPTPAYABLE"))), decimalCount, strCurrency, strcoinnotation, strlowercase)
-                strlstrHTML = strlstrHTML.Replace("[rupees]", strGuamain.ToString)
+                strPayableWords = _genfun.NumberToWords(IIf(strBillDetail = "M", 0D, CDec(dtMedRet.Rows(0).Item("RPN_FINALRTPTPAYABLE"))), decimalCount, strCurrency, strcoinnotation, strlowercase)
+                strlstrHTML = strlstrHTML.Replace("[rupees]", strPayableWords)
 
                 If decclaimsetAmt > 0 Then
                     Dim strclaimedrupees As String
                     strclaimedrupees = _genfun.NumberToWords(decclaimsetAmt, decimalCount, strCurrency, strcoinnotation, strlowercase)
-                    strlstrHTML = strlstrHTML.Replace("[Crupees]", strclaimedrupees.ToString)
+                    strlstrHTML = strlstrHTML.Replace("[Crupees]", strclaimedrupees)
                 Else
                     ' Both label texts are removed wherever they occur in the template, not only
                     ' near the claimed amount.
@@ -798,8 +798,8 @@ Partial Class Pharmacy_PrintPharmacy
                 Dim oMedRetBll As New MedicineReturnBLL
                 ' The count is read again just before writing, and the stored value becomes that
                 ' count plus one.
-                Dim prn1 As Integer = oMedRetBll.GetPrintCount(billslno)
-                oMedRetBll.UpdateBillForPrint(billslno, prn1 + 1)
+                Dim printCount As Integer = oMedRetBll.GetPrintCount(billslno)
+                oMedRetBll.UpdateBillForPrint(billslno, printCount + 1)
 
                 ' Opens the browser print dialog once the page has loaded.
                 RunScript(" $(window).load(function () { window.print(); });", True)

@@ -35,8 +35,8 @@ Partial Public Class Pharmacy_PrintPharmacy
         Dim currente As String = ""
         Dim coinname As String = ""
         Dim printcout As Integer
-        Dim priceamt As Decimal
-        Dim discamt As Decimal
+        Dim linedisc As Decimal
+        Dim lineamt As Decimal
         Dim totalafterdisc As Decimal
         sbResult.Append("")
         Try
@@ -170,8 +170,8 @@ Partial Public Class Pharmacy_PrintPharmacy
                     Case "I"
                         HtmlString = HtmlString.Replace("[Billtype]", "IP CREDIT BILL  " & cancelstr)
                 End Select
-                priceamt = 0
-                discamt = 0
+                linedisc = 0
+                lineamt = 0
                 totalafterdisc = 0
                 sbResult.AppendLine("        <table id='tblproList' style='width:100%;  font-size: 11px; border-bottom: 1px solid grey;'>")
                 sbResult.AppendLine("    <thead style='border-bottom: 1px solid black;'>")
@@ -203,12 +203,12 @@ Partial Public Class Pharmacy_PrintPharmacy
                 ' Select with no filter returns every row, and each row becomes one numbered item
                 ' line.
                 For Each drtab As DataRow In table.Select
-                    priceamt = Convert.ToDouble(drtab("detldiscamt"))
-                    discamt = Convert.ToDouble(drtab("detlmrnamount"))
-                    ' priceamt holds the line discount and discamt the line amount, so this is
+                    linedisc = Convert.ToDouble(drtab("detldiscamt"))
+                    lineamt = Convert.ToDouble(drtab("detlmrnamount"))
+                    ' linedisc holds the line discount and lineamt the line amount, so this is
                     ' amount minus discount. For example, 120.00 - 20.00 gives 100.00 in the
                     ' Amount column.
-                    totalafterdisc = discamt - priceamt
+                    totalafterdisc = lineamt - linedisc
                     Srno = Srno + 1
                     sbResult.AppendLine("<tr style='border-top: 1px solid lightgray;'>")
                     sbResult.AppendLine("<td style='width:2px;text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & Srno & "</td>")
@@ -217,19 +217,19 @@ Partial Public Class Pharmacy_PrintPharmacy
                     sbResult.AppendLine("<td style='width:3px;text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & Server.HtmlEncode(drtab("ITC_BATCHNO").ToString) & "</td>")
                     sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & drtab("retqty") & "</td>")
                     sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & drtab("retloose") & "</td>")
-                    sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("ITN_MRP"), Convert.ToInt32(decimalCount), , , ) & "</td>")
-                    sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("detldiscamt"), Convert.ToInt32(decimalCount), , , ) & "</td>")
-                    sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(totalafterdisc, Convert.ToInt32(decimalCount), , , ) & "</td>")
+                    sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("ITN_MRP"), decimalCount, , , ) & "</td>")
+                    sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("detldiscamt"), decimalCount, , , ) & "</td>")
+                    sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(totalafterdisc, decimalCount, , , ) & "</td>")
                     If GST = "V" Then
-                        sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & IIf(drtab("TXN_SALPER").ToString <> "", FormatNumber(drtab("TXN_SALPER"), Convert.ToInt32(decimalCount), , , ), FormatNumber(0, Convert.ToInt32(decimalCount), , , )) & "</td>")
-                        sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("MRN_SALETAX"), Convert.ToInt32(decimalCount), , , ) & "</td>")
+                        sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & IIf(drtab("TXN_SALPER").ToString <> "", FormatNumber(drtab("TXN_SALPER"), decimalCount, , , ), FormatNumber(0, decimalCount, , , )) & "</td>")
+                        sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("MRN_SALETAX"), decimalCount, , , ) & "</td>")
                     ElseIf GST = "Y" Then
                         ' CGST and SGST percents always use 2 decimals, while the amounts use
                         ' decimalCount.
                         sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("MRN_CGSTPER"), 2, , , ) & "</td>")
-                        sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("MRN_CGSTAMT"), Convert.ToInt32(decimalCount), , , ) & "</td>")
+                        sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("MRN_CGSTAMT"), decimalCount, , , ) & "</td>")
                         sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("MRN_SGSTPER"), 2, , , ) & "</td>")
-                        sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("MRN_SGSTAMT"), Convert.ToInt32(decimalCount), , , ) & "</td>")
+                        sbResult.AppendLine("<td style='width:3px;text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(drtab("MRN_SGSTAMT"), decimalCount, , , ) & "</td>")
                     End If
 
                     ' These totals add up every row whatever the GST mode. NT feeds [Vat], and DIS
@@ -246,9 +246,9 @@ Partial Public Class Pharmacy_PrintPharmacy
                 ' Net is the header gross minus the summed line discounts. It is rounded to
                 ' decimalCount digits here and parsed back, so the value printed is the rounded
                 ' one. For example, 500.00 - 20.50 gives 479.50.
-                Dim netamntstr As String = FormatNumber(Convert.ToDecimal(table.Rows(0).Item("MRN_GRAMT").ToString) - DIS, Convert.ToInt32(decimalCount), , , )
-                Dim mrcaf As Decimal = Convert.ToDecimal(netamntstr)
-                HtmlString = HtmlString.Replace("[Net Amount]", FormatNumber(mrcaf, Convert.ToInt32(decimalCount), , , ))
+                Dim netamntstr As String = FormatNumber(Convert.ToDecimal(table.Rows(0).Item("MRN_GRAMT").ToString) - DIS, decimalCount, , , )
+                Dim netamnt As Decimal = Convert.ToDecimal(netamntstr)
+                HtmlString = HtmlString.Replace("[Net Amount]", FormatNumber(netamnt, decimalCount, , , ))
                 Dim nonins As Decimal
                 ' A DBNull non-insured amount counts as 0. When the request's GST value is "V", a
                 ' credit bill ("R") with an empty SC_CODE shows 0.
@@ -267,11 +267,11 @@ Partial Public Class Pharmacy_PrintPharmacy
                     nonins = Convert.ToDecimal(IIf(IsDBNull(table.Rows(0).Item("nonisured")), "0.00", table.Rows(0).Item("nonisured").ToString))
                 End If
                 If nonins > 0 Then
-                    HtmlString = HtmlString.Replace("[noninsamt]", FormatNumber(nonins, Convert.ToInt32(decimalCount), , , ))
+                    HtmlString = HtmlString.Replace("[noninsamt]", FormatNumber(nonins, decimalCount, , , ))
                 Else
-                    HtmlString = HtmlString.Replace("[noninsamt]", FormatNumber(0, Convert.ToInt32(decimalCount), , , ))
+                    HtmlString = HtmlString.Replace("[noninsamt]", FormatNumber(0, decimalCount, , , ))
                 End If
-                HtmlString = HtmlString.Replace("[gross]", FormatNumber(table.Rows(0).Item("MRN_GRAMT").ToString, Convert.ToInt32(decimalCount), , , ))
+                HtmlString = HtmlString.Replace("[gross]", FormatNumber(table.Rows(0).Item("MRN_GRAMT").ToString, decimalCount, , , ))
 
                 ' Only the "V" request value hides the GST section and keeps the VAT section. A
                 ' missing value or any other value hides the VAT section.
@@ -293,22 +293,22 @@ Partial Public Class Pharmacy_PrintPharmacy
                 Else
                     HtmlString = HtmlString.Replace("[TaxHead]", "Tax Amnount")
                 End If
-                HtmlString = HtmlString.Replace("[Vat]", FormatNumber(NT, Convert.ToInt32(decimalCount), , , ))
-                HtmlString = HtmlString.Replace("[Discount]", FormatNumber(table.Rows(0).Item("MRN_DISAMT").ToString, Convert.ToInt32(decimalCount), , , ))
+                HtmlString = HtmlString.Replace("[Vat]", FormatNumber(NT, decimalCount, , , ))
+                HtmlString = HtmlString.Replace("[Discount]", FormatNumber(table.Rows(0).Item("MRN_DISAMT").ToString, decimalCount, , , ))
                 ' A claimed amount of zero or less prints as 0, and the words line for the claim
                 ' is dropped below.
                 Dim claimedAmount As Decimal = Convert.ToDecimal(table.Rows(0).Item("BMN_RTCREDIT").ToString)
-                If Convert.ToDecimal(claimedAmount) > 0 Then
-                    HtmlString = HtmlString.Replace("[ClaimedAmount]", FormatNumber(claimedAmount, Convert.ToInt32(decimalCount), , , ))
+                If claimedAmount > 0 Then
+                    HtmlString = HtmlString.Replace("[ClaimedAmount]", FormatNumber(claimedAmount, decimalCount, , , ))
                 Else
-                    HtmlString = HtmlString.Replace("[ClaimedAmount]", FormatNumber(0, Convert.ToInt32(decimalCount), , , ))
+                    HtmlString = HtmlString.Replace("[ClaimedAmount]", FormatNumber(0, decimalCount, , , ))
                 End If
 
                 ' A complimentary bill ("M") always shows a payable amount of 0.
                 If CACR = "M" Then
-                    HtmlString = HtmlString.Replace("[Payable Amount]", FormatNumber(0, Convert.ToInt32(decimalCount), , , ))
+                    HtmlString = HtmlString.Replace("[Payable Amount]", FormatNumber(0, decimalCount, , , ))
                 Else
-                    HtmlString = HtmlString.Replace("[Payable Amount]", FormatNumber(table.Rows(0).Item("RPN_FINALRTPTPAYABLE").ToString, Convert.ToInt32(decimalCount), , , ))
+                    HtmlString = HtmlString.Replace("[Payable Amount]", FormatNumber(table.Rows(0).Item("RPN_FINALRTPTPAYABLE").ToString, decimalCount, , , ))
                 End If
 
                 HtmlString = HtmlString.Replace("[PrintDate]", New GenFunction().GetDateString(System.DateTime.Today, "dd/MM/yyyy"))
@@ -317,12 +317,12 @@ Partial Public Class Pharmacy_PrintPharmacy
                 Dim strRpFormat As String
                 ' The amount in words is built from the payable printed above (0 for a complimentary
                 ' bill), in the currency and coin names read above.
-                strRpFormat = _genfun.NumberToWords(IIf(CACR = "M", 0, table.Rows(0).Item("RPN_FINALRTPTPAYABLE")), Convert.ToInt32(decimalCount), currente, coinname, "")
+                strRpFormat = _genfun.NumberToWords(IIf(CACR = "M", 0, table.Rows(0).Item("RPN_FINALRTPTPAYABLE")), decimalCount, currente, coinname, "")
 
-                HtmlString = HtmlString.Replace("[rupees]", strRpFormat.ToString)
+                HtmlString = HtmlString.Replace("[rupees]", strRpFormat)
                 If claimedAmount > 0 Then
-                    Dim strCRFormat As String = _genfun.NumberToWords(claimedAmount, Convert.ToInt32(decimalCount), currente, coinname, "")
-                    HtmlString = HtmlString.Replace("[Crupees]", strCRFormat.ToString)
+                    Dim strCRFormat As String = _genfun.NumberToWords(claimedAmount, decimalCount, currente, coinname, "")
+                    HtmlString = HtmlString.Replace("[Crupees]", strCRFormat)
                 Else
                     ' With no claim, the label text "Rupees :" and "Crupees :" is removed from the
                     ' template along with its value, so no empty caption is printed.

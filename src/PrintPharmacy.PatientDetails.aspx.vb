@@ -15,7 +15,7 @@ Partial Public Class Pharmacy_PrintPharmacy
 
     Private Function PatientDetails(ByRef _FileData As String) As Boolean
 
-        Dim _PatientDetails As PatientBLL = New PatientBLL()
+        Dim _patientBLL As PatientBLL = New PatientBLL()
         Dim _OpPatientDetails As DataTable = New DataTable
         Dim _RefDoctor As DataTable = New DataTable
         Dim _criteriaData As New Criteria
@@ -31,7 +31,7 @@ Partial Public Class Pharmacy_PrintPharmacy
         _Pdcode = ""
 
         If Len(Request("PT_NO")) > 0 Then
-            _OpPatientDetails = _PatientDetails.GetPatientById(Request("Pt_No"), "", "", "", "")
+            _OpPatientDetails = _patientBLL.GetPatientById(Request("Pt_No"), "", "", "", "")
             If _OpPatientDetails.Rows.Count > 0 Then
                 _FileData = _FileData.Replace("[PatientID]", _OpPatientDetails.Rows(0)("PT_NO"))
                 _FileData = _FileData.Replace("[PatientName]", StrConv(_OpPatientDetails.Rows(0)("PTC_PTNAME"), VbStrConv.ProperCase))

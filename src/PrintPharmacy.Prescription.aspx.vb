@@ -31,15 +31,15 @@ Partial Class Pharmacy_PrintPharmacy
             Dim drDetTable As DataTable
             Dim drdate As Date
 
-            Dim AllergyClass As PharmacyBLL
+            Dim bllPharmacy As PharmacyBLL
             Dim DoctorDetails As New DoctorSettingsDto
 
             Dim printpdf As String = "N"
-            Dim pdfPath As String = Server.MapPath("~") & "\html\"
-            Dim pdfFile = New FileInfo(pdfPath & "PharmacyPrescription.html")
-            Dim sr2 = pdfFile.OpenText()
-            html = Server.HtmlDecode(sr2.ReadToEnd())
-            sr2.Close()
+            Dim templatePath As String = Server.MapPath("~") & "\html\"
+            Dim templateFile = New FileInfo(templatePath & "PharmacyPrescription.html")
+            Dim reader = templateFile.OpenText()
+            html = Server.HtmlDecode(reader.ReadToEnd())
+            reader.Close()
 
             _genfun.HospitalInformation(html, "")
             PatientDetails(html)
@@ -54,10 +54,10 @@ Partial Class Pharmacy_PrintPharmacy
             End If
             '***1.Prescription ***
             drDetTable = New DataTable
-            AllergyClass = New PharmacyBLL
+            bllPharmacy = New PharmacyBLL
             Dim count As Integer = 0
             If drSlno <> "" Then
-                drDetTable = AllergyClass.GetMedicinePrescriptionDetails("'" & drSlno.Replace("'", "''") & "'")
+                drDetTable = bllPharmacy.GetMedicinePrescriptionDetails("'" & drSlno.Replace("'", "''") & "'")
                 If drDetTable.Rows.Count > 0 Then
                     'Doctor speciality & department replacing into html
                     Dim clsCriteria As Criteria
@@ -183,7 +183,7 @@ Partial Class Pharmacy_PrintPharmacy
             resultStr.Append("")
             '***2.Allergic Details ***
             allergyTable = New DataTable
-            allergyTable = AllergyClass.GetAllergeticMedicineDetails(ptNo)
+            allergyTable = bllPharmacy.GetAllergeticMedicineDetails(ptNo)
             count = 0
             If allergyTable.Rows.Count > 0 Then
                 resultStr.AppendLine("<table class='TableData' style='width:100%;'>")
@@ -210,7 +210,7 @@ Partial Class Pharmacy_PrintPharmacy
             resultStr.Append("")
             '*** Other Advices ***
             advicedTable = New DataTable
-            advicedTable = AllergyClass.GetOtherAdvices(vscSlno, ptNo, doCode)
+            advicedTable = bllPharmacy.GetOtherAdvices(vscSlno, ptNo, doCode)
 
             If advicedTable.Rows.Count > 0 Then
                 resultStr.AppendLine(" <table class='TableData' style='width:100%;'>")
