@@ -497,14 +497,14 @@ Partial Class Pharmacy_PrintPharmacy
                 tempstr = tempstr.Replace("[ActNet Amount]", FormatNumber(Math.Round(Convert.ToDecimal(actNetTot), decimalCount)))
 
 
-                Dim credittottals As Decimal
-                Dim credittot As String
+                Dim netAmount As Decimal
+                Dim netAmountText As String
 
 
-                credittot = FormatNumber(((Convert.ToDecimal(dtBill.Rows(0)("BMN_GRAMT").ToString())) + actvatgamount - Convert.ToDouble(discounttot)), decimalCount)
-                credittottals = Math.Round(Convert.ToDecimal(credittot), decimalCount)
+                netAmountText = FormatNumber(((Convert.ToDecimal(dtBill.Rows(0)("BMN_GRAMT").ToString())) + actvatgamount - Convert.ToDouble(discounttot)), decimalCount)
+                netAmount = Math.Round(Convert.ToDecimal(netAmountText), decimalCount)
 
-                tempstr = tempstr.Replace("[Net Amount]", FormatNumber(credittottals, decimalCount))
+                tempstr = tempstr.Replace("[Net Amount]", FormatNumber(netAmount, decimalCount))
 
                 If nonInsAmt > 0 Then
                     tempstr = tempstr.Replace("[noninsamt]", FormatNumber(nonInsAmt, decimalCount))

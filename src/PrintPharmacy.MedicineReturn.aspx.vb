@@ -385,7 +385,7 @@ Partial Class Pharmacy_PrintPharmacy
                 Dim dbltotal As Decimal = 0
                 Dim dblVat As Decimal = 0
                 Dim dblprardisc As Decimal = 0
-                Dim dblNet As Decimal = 0
+                Dim dblDiscount As Decimal = 0
                 Dim dblIGST As Double = 0
 
 
@@ -621,11 +621,11 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                     ' Totals for the footer and summary: sale tax (printed as [Vat] and added to
                     ' the claimed amount), cess, discounts, gross line amounts and the three GST
-                    ' components. dblNet holds the summed discounts, which the net amount
+                    ' components. dblDiscount holds the summed discounts, which the net amount
                     ' subtracts from gross.
                     decSaleTax += Convert.ToDouble(drMedRet.Item("MRN_SALETAX"))
                     deccess += Convert.ToDouble(drMedRet.Item("MRN_CESS"))
-                    dblNet += Convert.ToDouble(drMedRet.Item("detldiscamt"))
+                    dblDiscount += Convert.ToDouble(drMedRet.Item("detldiscamt"))
                     dbltotal += Convert.ToDouble(drMedRet.Item("detlmrnamount"))
                     strtotaldisc += Convert.ToDouble(drMedRet.Item("detldiscamt"))
                     deccgstamt += Convert.ToDouble(drMedRet.Item("MRN_CGSTAMT"))
@@ -669,7 +669,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' Net is the header gross MRN_GRAMT less the summed line discounts, rounded by
                 ' FormatNumber and parsed back. Example with two places: 1,250.00 gross and 50.00
                 ' of discounts give 1,200.00.
-                Dim strNet As String = FormatNumber(Convert.ToDecimal(dtMedRet.Rows(0).Item("MRN_GRAMT").ToString) - dblNet, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                Dim strNet As String = FormatNumber(Convert.ToDecimal(dtMedRet.Rows(0).Item("MRN_GRAMT").ToString) - dblDiscount, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
                 Dim decNet As Decimal = Convert.ToDecimal(strNet)
                 strlstrHTML = strlstrHTML.Replace("[Net Amount]", FormatNumber(decNet, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault))
                 Dim decnisAmt As Decimal

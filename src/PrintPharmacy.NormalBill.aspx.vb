@@ -26,7 +26,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim sb As New Text.StringBuilder
         Dim tot_vat As Double = 0
         Dim gross As Double = 0
-        Dim Cnt As String = ""
+        Dim billType As String = ""
         ' Nothing assigned to a Decimal or Integer is zero. These totals therefore start at 0, and
         ' later assignments of Nothing to netamount or totPriceMrp set them to 0.
         Dim adj As Decimal = Nothing
@@ -99,9 +99,9 @@ Partial Class Pharmacy_PrintPharmacy
             netTax = 0
             If dt.Rows.Count > 0 Then
                 If gstStatus = "Y" Then
-                    ' Cnt keeps the bill type code. Its value "M" (complimentary) later clears the
+                    ' billType keeps the bill type code. Its value "M" (complimentary) later clears the
                     ' cash amount.
-                    Cnt = dt.Rows(0)("BMC_CACR")
+                    billType = dt.Rows(0)("BMC_CACR")
                     If dtlicno.Rows.Count > 0 Then
                         str = str.Replace("[Drug Lic No]", dtlicno.Rows(0).Item("PHD_DLDATE").ToString)
                     End If
@@ -189,7 +189,7 @@ Partial Class Pharmacy_PrintPharmacy
                     Dim bll As New PharmacyBLL
                     Dim dtp As New DataTable
                     Dim objMenu As New MenuBLL
-                    Dim showReprint As Boolean = False
+                    Dim allowOriginalPrint As Boolean = False
                     ' The user's menu rights for the bill screen are scanned for
                     ' ALLOW_ORIGINAL_BILL_PRINT. Holding that right suppresses the duplicate mark
                     ' on reprints.
@@ -197,7 +197,7 @@ Partial Class Pharmacy_PrintPharmacy
                     If dtp.Rows.Count > 0 Then
                         For l = 0 To dtp.Rows.Count - 1
                             If dtp.Rows(l).Item("CMENU_UNIQUEID").ToString = "ALLOW_ORIGINAL_BILL_PRINT" Then
-                                showReprint = True
+                                allowOriginalPrint = True
                             End If
                         Next
                     End If
@@ -208,7 +208,7 @@ Partial Class Pharmacy_PrintPharmacy
                     Dim prtcnt As Integer = po.GetPrintCount(billslno)
                     Dim tot_text As String = ""
                     If prtcnt > 1 Then
-                        If showReprint = False Then
+                        If allowOriginalPrint = False Then
                             str = str.Replace("[DuplicateBill]", "Duplicate Bill")
                         Else
                             str = str.Replace("[DuplicateBill]", "")
@@ -386,7 +386,7 @@ Partial Class Pharmacy_PrintPharmacy
                         netTax = netTax + Convert.ToDouble(dr("BMN_SALETAX"))
                         totaltaxabaleamt = totaltaxabaleamt + Convert.ToDouble(dr("TAXABLEAMT"))
                     Next
-                    If Cnt = "M" Then
+                    If billType = "M" Then
                         totPriceMrp = Nothing
                     End If
                     sb.AppendLine("        </tbody>")
@@ -527,7 +527,7 @@ Partial Class Pharmacy_PrintPharmacy
                     ' The GST layout takes the cash figure from RPN_FINALPTPAYABLE, while the
                     ' simple layout uses RPN_PTPAYABLE. A complimentary bill prints 0 in both.
                     netamount = CDec(dt.Rows(0).Item("RPN_FINALPTPAYABLE").ToString)
-                    If Cnt = "M" Then
+                    If billType = "M" Then
                         netamount = Nothing
                     End If
                     str = str.Replace("[Cash]", FormatNumber(netamount, decimalCount))
@@ -592,7 +592,7 @@ Partial Class Pharmacy_PrintPharmacy
                     prtcnt = po.GetPrintCount(billslno)
                     po.UpdateBillForPrint(billslno, prtcnt + 1)
                 Else
-                    Cnt = dt.Rows(0)("BMC_CACR")
+                    billType = dt.Rows(0)("BMC_CACR")
                     If dtlicno.Rows.Count > 0 Then
                         str = str.Replace("[Drug Lic No]", dtlicno.Rows(0).Item("PHD_DLDATE").ToString)
                     End If
@@ -665,19 +665,19 @@ Partial Class Pharmacy_PrintPharmacy
                     Dim bll As New PharmacyBLL
                     Dim dtp As New DataTable
                     Dim objMenu As New MenuBLL
-                    Dim showReprint As Boolean = False
+                    Dim allowOriginalPrint As Boolean = False
                     dtp = objMenu.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "PB", "S", "")
                     If dtp.Rows.Count > 0 Then
                         For l = 0 To dtp.Rows.Count - 1
                             If dtp.Rows(l).Item("CMENU_UNIQUEID").ToString = "ALLOW_ORIGINAL_BILL_PRINT" Then
-                                showReprint = True
+                                allowOriginalPrint = True
                             End If
                         Next
                     End If
                     Dim prtcnt As Integer = po.GetPrintCount(billslno)
                     Dim tot_text As String = ""
                     If prtcnt > 1 Then
-                        If showReprint = False Then
+                        If allowOriginalPrint = False Then
                             str = str.Replace("[DuplicateBill]", "Duplicate Bill")
                         Else
                             str = str.Replace("[DuplicateBill]", "")
@@ -804,7 +804,7 @@ Partial Class Pharmacy_PrintPharmacy
                         tot_Disc = tot_Disc + Convert.ToDouble(dr("detdisamt"))
                         coamtper = coamtper + Convert.ToDouble(dr("detcoamt"))
                     Next
-                    If Cnt = "M" Then
+                    If billType = "M" Then
                         totPriceMrp = Nothing
                     End If
                     sb.AppendLine("        </tbody></table>")
@@ -892,18 +892,18 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
                     ' Credit ("R") and complimentary ("M") bills show a payable amount of 0 in the
                     ' simple layout.
-                    If Cnt = "R" Or Cnt = "M" Then
+                    If billType = "R" Or billType = "M" Then
                         str = str.Replace("[Payable Amount]", FormatNumber(0, decimalCount))
                     Else
                         str = str.Replace("[Payable Amount]", FormatNumber(Convert.ToDecimal(dt.Rows(0).Item("RPN_PTPAYABLE").ToString), decimalCount))
                     End If
                     Dim netamount As Decimal = Nothing
-                    If Cnt = "O" Then
+                    If billType = "O" Then
                         netamount = Convert.ToDecimal(dt.Rows(0).Item("RPN_PTPAYABLE").ToString)
                     Else
                         netamount = CDec(dt.Rows(0).Item("RPN_PTPAYABLE").ToString)
                     End If
-                    If Cnt = "M" Then
+                    If billType = "M" Then
                         netamount = Nothing
                     End If
                     str = str.Replace("[Cash]", FormatNumber(netamount, decimalCount))

@@ -33,7 +33,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim detcoamt As Decimal
         Dim totalDiscount As Decimal
         Dim copayFlag As Integer
-        Dim GSTNO As String
+        Dim gstStatus As String
         Dim insSeparateBillPrint As Boolean
         Dim totinsuredAmount As Double
         Dim detdisamt As Decimal
@@ -59,7 +59,7 @@ Partial Class Pharmacy_PrintPharmacy
         objPharBLL = New PharmacyBLL
         strCurrency = ""
         strCoinnotation = ""
-        GSTNO = ""
+        gstStatus = ""
         copayFlag = 0
         Sb.Append("")
         Dim ObjPharmecyBll As PharmacyBLL
@@ -102,7 +102,7 @@ Partial Class Pharmacy_PrintPharmacy
                 ' "V" selects VAT columns and "Y" selects CGST and SGST columns; DBNull becomes
                 ' "", which prints no tax columns.
                 GSTFLAG = IIf(IsDBNull(dtparam.Rows(0)("MHC_GST")), "", dtparam.Rows(0)("MHC_GST"))
-                GSTNO = dtparam.Rows(0)("MHC_GST").ToString()
+                gstStatus = dtparam.Rows(0)("MHC_GST").ToString()
                 ' "Y" in phc_insseparatebillprint sets the flag that keeps the discount inside
                 ' each printed line amount.
                 Dim insSeparate As Object = IIf(IsDBNull(dtparam.Rows(0)("phc_insseparatebillprint")), "N", dtparam.Rows(0)("phc_insseparatebillprint"))
@@ -511,9 +511,9 @@ Partial Class Pharmacy_PrintPharmacy
 
                 Dim gstAmount As Double = cgst + sgst
 
-                ' GSTNO holds the same MHC_GST column as GSTFLAG, read with ToString instead of
+                ' gstStatus holds the same MHC_GST column as GSTFLAG, read with ToString instead of
                 ' IIf, so "V" means VAT here too and a DBNull value counts as non-"V".
-                If (GSTNO <> "V") Then
+                If (gstStatus <> "V") Then
                     If (gstAmount <> 0.0) Then
                         HtmlTemplate = HtmlTemplate.Replace("[GSTAmt]", FormatNumber(gstAmount, decimalCount, , , TriState.False))
                     Else
@@ -531,7 +531,7 @@ Partial Class Pharmacy_PrintPharmacy
                     HtmlTemplate = HtmlTemplate.Replace("GST", "")
                 End If
 
-                If (GSTNO = "V") Then
+                If (gstStatus = "V") Then
                     HtmlTemplate = HtmlTemplate.Replace("[TaxAmt]", FormatNumber(vat, decimalCount, , , TriState.False))
                     HtmlTemplate = HtmlTemplate.Replace("[GSTAmt]", "")
                     HtmlTemplate = HtmlTemplate.Replace("GST", "")

@@ -32,7 +32,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim copayment As Decimal
         Dim intCopayFlag As Integer
         Dim billOption As Boolean
-        Dim rupees As Double
+        Dim nonInsAmt As Double
         Dim copayAmt As Decimal
         Dim slNo As Integer = 0
         Dim dtExcel As New DataTable
@@ -170,22 +170,22 @@ Partial Class Pharmacy_PrintPharmacy
                     End If
 
 
-                    Dim genderAge As String = GetGender(billdetails.Rows(0).Item("PTC_SEX"))
+                    Dim gender As String = GetGender(billdetails.Rows(0).Item("PTC_SEX"))
                     ' Gender is always upper case, whatever the template flag says.
-                    genderAge = StrConv(GetGender(billdetails.Rows(0).Item("PTC_SEX")), VbStrConv.Uppercase)
+                    gender = StrConv(GetGender(billdetails.Rows(0).Item("PTC_SEX")), VbStrConv.Uppercase)
 
                     contentsplit = contentsplit.Replace("[Tin No]", billdetails.Rows(0).Item("PHC_TINNUMBER").ToString)
 
                     ' Ages are compared as text against "0". Years print if non-zero, else months,
                     ' else days. When all three are "0" the bill shows "0 Y".
                     If billdetails.Rows(0).Item("BMN_YEARAGE").ToString <> "0" Then
-                        contentsplit = contentsplit.Replace("[Age]", billdetails.Rows(0).Item("BMN_YEARAGE").ToString & " Y / " & genderAge)
+                        contentsplit = contentsplit.Replace("[Age]", billdetails.Rows(0).Item("BMN_YEARAGE").ToString & " Y / " & gender)
                     ElseIf billdetails.Rows(0).Item("BMN_YEARAGE").ToString = "0" And billdetails.Rows(0).Item("BMN_MONTHAGE").ToString <> "0" Then
-                        contentsplit = contentsplit.Replace("[Age]", billdetails.Rows(0).Item("BMN_MONTHAGE").ToString & " M / " & genderAge)
+                        contentsplit = contentsplit.Replace("[Age]", billdetails.Rows(0).Item("BMN_MONTHAGE").ToString & " M / " & gender)
                     ElseIf billdetails.Rows(0).Item("BMN_YEARAGE").ToString = "0" And billdetails.Rows(0).Item("BMN_MONTHAGE").ToString = "0" And billdetails.Rows(0).Item("BMN_DAYAGE").ToString <> "0" Then
-                        contentsplit = contentsplit.Replace("[Age]", billdetails.Rows(0).Item("BMN_DAYAGE").ToString & " D / " & genderAge)
+                        contentsplit = contentsplit.Replace("[Age]", billdetails.Rows(0).Item("BMN_DAYAGE").ToString & " D / " & gender)
                     Else
-                        contentsplit = contentsplit.Replace("[Age]", billdetails.Rows(0).Item("BMN_YEARAGE").ToString & " Y / " & genderAge)
+                        contentsplit = contentsplit.Replace("[Age]", billdetails.Rows(0).Item("BMN_YEARAGE").ToString & " Y / " & gender)
                     End If
 
                     If flagUppercase = True Then
@@ -674,7 +674,7 @@ Partial Class Pharmacy_PrintPharmacy
 
                     ' The non-insured amount is rounded to decimalCount through a formatted string
                     ' before it is compared below.
-                    rupees = CDec(FormatNumber(CDec(billdetails.Rows(0).Item("noninsured").ToString()), decimalCount))
+                    nonInsAmt = CDec(FormatNumber(CDec(billdetails.Rows(0).Item("noninsured").ToString()), decimalCount))
 
                     If bd_disc > 0 Then
 
@@ -860,8 +860,8 @@ Partial Class Pharmacy_PrintPharmacy
                     contentsplit = contentsplit.Replace("[Net Amount]", FormatNumber(netamt, decimalCount))
 
 
-                    If rupees > 0 Then
-                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(rupees, decimalCount))
+                    If nonInsAmt > 0 Then
+                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(nonInsAmt, decimalCount))
                     Else
                         contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(0, decimalCount))
                     End If
@@ -1242,7 +1242,7 @@ Partial Class Pharmacy_PrintPharmacy
                     contentsplit = contentsplit.Replace("[item List]", billSB.ToString)
                     ' The formatted string is converted back to Double, so the value compared
                     ' below is already rounded to decimalCount.
-                    rupees = FormatNumber(CDec(billdetails.Rows(0).Item("noninsured").ToString()), decimalCount)
+                    nonInsAmt = FormatNumber(CDec(billdetails.Rows(0).Item("noninsured").ToString()), decimalCount)
 
                     If bd_disc > 0 Then
 
@@ -1343,8 +1343,8 @@ Partial Class Pharmacy_PrintPharmacy
                     netamt = System.Math.Round(netamt, decimalCount)
                     contentsplit = contentsplit.Replace("[Net Amount]", FormatNumber(netamt, decimalCount))
 
-                    If rupees > 0 Then
-                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(rupees, decimalCount))
+                    If nonInsAmt > 0 Then
+                        contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(nonInsAmt, decimalCount))
                     Else
                         contentsplit = contentsplit.Replace("[noninsamt]", FormatNumber(0, decimalCount))
                     End If
