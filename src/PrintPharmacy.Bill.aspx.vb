@@ -607,14 +607,14 @@ Partial Class Pharmacy_PrintPharmacy
                     Else
                         med_rate = FormatNumber((Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_STRIP")) * Convert.ToDouble(dr("BDN_QTY").ToString())), decimalCount)
                     End If
-                    Dim bmdlooseqty1 As Integer = 0
+                    Dim brkqty As Integer = 0
                     ' A breakable item with a break quantity of 0 or less is divided by 1 instead
                     ' of 0. A non-breakable item may keep 0 here, but its loose rate is never
                     ' computed. Assigning to Integer rounds a fractional break quantity.
                     If dr("PBC_ITC_BREAKABLE") = "Y" And Convert.ToDecimal(dr("PBN_ITN_BREAKQTY")) <= 0 Then
-                        bmdlooseqty1 = 1
+                        brkqty = 1
                     Else
-                        bmdlooseqty1 = dr("PBN_ITN_BREAKQTY")
+                        brkqty = dr("PBN_ITN_BREAKQTY")
                     End If 'added on 16-09-2013 to prevent the loose qty is 0
                     ' Loose units are charged only on breakable items with a non-zero loose
                     ' quantity. For "N" the charge is MRP / break qty × loose, e.g. 50 / 10 × 3 =
@@ -622,11 +622,11 @@ Partial Class Pharmacy_PrintPharmacy
                     ' is MRP / strip × loose / break qty, e.g. 100 / 10 × 5 / 2 = 25.
                     If dr("BDN_LOOSE") <> "0" And dr("PBC_ITC_BREAKABLE") = "Y" Then
                         If dr("itc_mrpType") = "N" Then
-                            med_looseRate = FormatNumber((Convert.ToDouble(dr("ITN_MRP") / bmdlooseqty1) * Convert.ToDouble(dr("BDN_LOOSE"))), decimalCount)
+                            med_looseRate = FormatNumber((Convert.ToDouble(dr("ITN_MRP") / brkqty) * Convert.ToDouble(dr("BDN_LOOSE"))), decimalCount)
                         ElseIf dr("itc_mrpType") = "B" Then
-                            med_looseRate = FormatNumber((Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_PACK")) / Convert.ToDouble(dr("ITN_STRIP")) / bmdlooseqty1 * Convert.ToDouble(dr("BDN_LOOSE").ToString())), decimalCount)
+                            med_looseRate = FormatNumber((Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_PACK")) / Convert.ToDouble(dr("ITN_STRIP")) / brkqty * Convert.ToDouble(dr("BDN_LOOSE").ToString())), decimalCount)
                         Else
-                            med_looseRate = FormatNumber(((Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_STRIP")) * Convert.ToDouble(dr("BDN_LOOSE").ToString())) / bmdlooseqty1), decimalCount)
+                            med_looseRate = FormatNumber(((Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_STRIP")) * Convert.ToDouble(dr("BDN_LOOSE").ToString())) / brkqty), decimalCount)
                         End If
                     Else
                         med_looseRate = 0

@@ -55,7 +55,7 @@ Partial Class Pharmacy_PrintPharmacy
         Dim copayexists As Integer = 0
         Dim rowIndex As Integer = 0
         Dim strMRPper As String
-        Dim strMRPwithdisper As String
+        Dim loosemrp As String
         Dim tot_amt As Decimal
         Dim strPay As String
         Dim decNetItemAmt As Decimal
@@ -283,7 +283,7 @@ Partial Class Pharmacy_PrintPharmacy
                 For Each DtRow As DataRow In dtreqDetl.Select()
 
                     strMRPper = "0"
-                    strMRPwithdisper = "0"
+                    loosemrp = "0"
                     rowIndex = rowIndex + 1
                     strTotalAmount.AppendLine("<tr>")
                     strTotalAmount.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & rowIndex & "</td>")
@@ -340,14 +340,14 @@ Partial Class Pharmacy_PrintPharmacy
                             ' The per-unit price is the pack price divided by the break quantity,
                             ' times the loose count. For example, MRP 100, break quantity 10 and 5
                             ' loose units give 50.
-                            strMRPwithdisper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP") / unitsqty) * Convert.ToDouble(DtRow("BDN_LOOSE")), decimalCount)
+                            loosemrp = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP") / unitsqty) * Convert.ToDouble(DtRow("BDN_LOOSE")), decimalCount)
                         ElseIf DtRow("itc_mrpType") = "B" Then
-                            strMRPwithdisper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_PACK")) / Convert.ToDouble(DtRow("ITN_STRIP")) / unitsqty * Convert.ToDouble(DtRow("BDN_LOOSE").ToString()), decimalCount)
+                            loosemrp = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_PACK")) / Convert.ToDouble(DtRow("ITN_STRIP")) / unitsqty * Convert.ToDouble(DtRow("BDN_LOOSE").ToString()), decimalCount)
                         Else
-                            strMRPwithdisper = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_STRIP")) * Convert.ToDouble(DtRow("BDN_LOOSE").ToString()) / unitsqty, decimalCount)
+                            loosemrp = FormatNumber(Convert.ToDouble(DtRow("ITN_MRP")) / Convert.ToDouble(DtRow("ITN_STRIP")) * Convert.ToDouble(DtRow("BDN_LOOSE").ToString()) / unitsqty, decimalCount)
                         End If
                     Else
-                        strMRPwithdisper = 0
+                        loosemrp = 0
                     End If
                     tot_amt = 0
                     If flagBill = True Then
@@ -355,9 +355,9 @@ Partial Class Pharmacy_PrintPharmacy
                         ' the discount in. With it off, the discount is taken off. For example,
                         ' with 30 for full units, 5 for loose units, tax 2 and discount 4, the row
                         ' shows 37 with the setting on and 33 with it off.
-                        tot_amt = (Convert.ToDecimal(strMRPper) + Convert.ToDecimal(strMRPwithdisper)) + Convert.ToDouble(DtRow("BMN_SALETAX"))
+                        tot_amt = (Convert.ToDecimal(strMRPper) + Convert.ToDecimal(loosemrp)) + Convert.ToDouble(DtRow("BMN_SALETAX"))
                     Else
-                        tot_amt = ((Convert.ToDecimal(strMRPper) + Convert.ToDecimal(strMRPwithdisper)) + Convert.ToDouble(DtRow("BMN_SALETAX"))) - Convert.ToDouble(DtRow("detdisamt"))
+                        tot_amt = ((Convert.ToDecimal(strMRPper) + Convert.ToDecimal(loosemrp)) + Convert.ToDouble(DtRow("BMN_SALETAX"))) - Convert.ToDouble(DtRow("detdisamt"))
                     End If
 
                     strTotalAmount.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" + FormatNumber(tot_amt, decimalCount) + "</td>")
@@ -365,11 +365,11 @@ Partial Class Pharmacy_PrintPharmacy
                     ' This running net always subtracts the row discount, whatever the separate
                     ' bill print setting is. It can therefore differ from the sum of the Amount
                     ' column.
-                    decTotNet = decTotNet + (Convert.ToDecimal(strMRPper) + Convert.ToDecimal(strMRPwithdisper) + Convert.ToDouble(DtRow("BMN_SALETAX"))) - Convert.ToDouble(DtRow("detdisamt"))
+                    decTotNet = decTotNet + (Convert.ToDecimal(strMRPper) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(DtRow("BMN_SALETAX"))) - Convert.ToDouble(DtRow("detdisamt"))
 
 
                     strTotalAmount.AppendLine("</tr>")
-                    decNetItemAmt = decNetItemAmt + (Convert.ToDecimal(strMRPper) + Convert.ToDecimal(strMRPwithdisper) + Convert.ToDouble(DtRow("BMN_SALETAX")) - Convert.ToDouble(DtRow("detdisamt")))
+                    decNetItemAmt = decNetItemAmt + (Convert.ToDecimal(strMRPper) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(DtRow("BMN_SALETAX")) - Convert.ToDouble(DtRow("detdisamt")))
                     ' These sums cover every detail row. They feed the footer totals rather than
                     ' the bill header values.
                     decTottaxamt = decTottaxamt + Convert.ToDouble(DtRow("BMN_SALETAX"))

@@ -301,7 +301,7 @@ Partial Class Pharmacy_PrintPharmacy
                     Dim dtcalloose As New DataTable
                     For Each dr In dt.Select()
                         Dim pricemrp As String = "0"
-                        Dim breakqty As String = "0"
+                        Dim loosemrp As String = "0"
                         count = count + 1
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td style='text-align:left;padding-top: .5em; padding-bottom: .5em;padding-left: .25em;border-bottom: .5px solid rgba(39, 42, 43, 0.24);;'>" & CStr(count) & "</td>")
@@ -356,27 +356,27 @@ Partial Class Pharmacy_PrintPharmacy
                         ' or "B", with MRP 120, strip 10, 4 loose and cs 2: 120/10*4/2 = 24.
                         If dr("BDN_LOOSE") <> "0" And dr("PBC_ITC_BREAKABLE") = "Y" Then
                             If dr("itc_mrpType") = "N" Then
-                                breakqty = FormatNumber(Convert.ToDouble(dr("ITN_MRP") / cs) * Convert.ToDouble(dr("BDN_LOOSE")), decimalCount)
+                                loosemrp = FormatNumber(Convert.ToDouble(dr("ITN_MRP") / cs) * Convert.ToDouble(dr("BDN_LOOSE")), decimalCount)
                             ElseIf dr("itc_mrpType") = "B" Then
-                                breakqty = FormatNumber(Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_PACK")) / Convert.ToDouble(dr("ITN_STRIP")) / cs * Convert.ToDouble(dr("BDN_LOOSE").ToString), decimalCount)
+                                loosemrp = FormatNumber(Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_PACK")) / Convert.ToDouble(dr("ITN_STRIP")) / cs * Convert.ToDouble(dr("BDN_LOOSE").ToString), decimalCount)
                             Else
-                                breakqty = FormatNumber(Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_STRIP")) * Convert.ToDouble(dr("BDN_LOOSE").ToString) / cs, decimalCount)
+                                loosemrp = FormatNumber(Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_STRIP")) * Convert.ToDouble(dr("BDN_LOOSE").ToString) / cs, decimalCount)
                             End If
                         Else
-                            breakqty = 0
+                            loosemrp = 0
                         End If
                         Dim total As Decimal = Nothing
                         ' vatflag decides only whether the line discount comes off the row total.
                         ' This layout never prints that total; the simple layout shows it in its
                         ' Amount column.
                         If vatflag Then
-                            total = Convert.ToDecimal(pricemrp) + Convert.ToDecimal(breakqty) + Convert.ToDouble(dr("BMN_SALETAX"))
+                            total = Convert.ToDecimal(pricemrp) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(dr("BMN_SALETAX"))
                         Else
-                            total = Convert.ToDecimal(pricemrp) + Convert.ToDecimal(breakqty) + Convert.ToDouble(dr("BMN_SALETAX")) - Convert.ToDouble(dr("detdisamt"))
+                            total = Convert.ToDecimal(pricemrp) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(dr("BMN_SALETAX")) - Convert.ToDouble(dr("detdisamt"))
                         End If
-                        tot_amount = tot_amount + (Convert.ToDecimal(pricemrp) + Convert.ToDecimal(breakqty) + Convert.ToDouble(dr("BMN_SALETAX"))) - Convert.ToDouble(dr("detdisamt"))
+                        tot_amount = tot_amount + (Convert.ToDecimal(pricemrp) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(dr("BMN_SALETAX"))) - Convert.ToDouble(dr("detdisamt"))
                         sb.AppendLine("</tr>")
-                        totPriceMrp = totPriceMrp + (Convert.ToDecimal(pricemrp) + Convert.ToDecimal(breakqty) + Convert.ToDouble(dr("BMN_SALETAX")) - Convert.ToDouble(dr("detdisamt")))
+                        totPriceMrp = totPriceMrp + (Convert.ToDecimal(pricemrp) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(dr("BMN_SALETAX")) - Convert.ToDouble(dr("detdisamt")))
                         tot_vat = tot_vat + Convert.ToDouble(dr("BMN_SALETAX"))
                         Cess = Cess + Convert.ToDouble(dr("BMN_CESS"))
                         tot_Disc = tot_Disc + Convert.ToDouble(dr("detdisamt"))
@@ -744,7 +744,7 @@ Partial Class Pharmacy_PrintPharmacy
                     Dim dtcalloose As New DataTable
                     For Each dr In dt.Select()
                         Dim pricemrp As String = "0"
-                        Dim breakqty As String = "0"
+                        Dim loosemrp As String = "0"
                         count = count + 1
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td style='width:2px;text-align:left;padding-top: .5em; padding-bottom: .5em;'>" & CStr(count) & "</td>")
@@ -776,29 +776,29 @@ Partial Class Pharmacy_PrintPharmacy
                         End If
                         If dr("BDN_LOOSE") <> "0" And dr("PBC_ITC_BREAKABLE") = "Y" Then
                             If dr("itc_mrpType") = "N" Then
-                                breakqty = FormatNumber(Convert.ToDouble(dr("ITN_MRP") / cs) * Convert.ToDouble(dr("BDN_LOOSE")), decimalCount)
+                                loosemrp = FormatNumber(Convert.ToDouble(dr("ITN_MRP") / cs) * Convert.ToDouble(dr("BDN_LOOSE")), decimalCount)
                             ElseIf dr("itc_mrpType") = "B" Then
-                                breakqty = FormatNumber(Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_PACK")) / Convert.ToDouble(dr("ITN_STRIP")) / cs * Convert.ToDouble(dr("BDN_LOOSE").ToString), decimalCount)
+                                loosemrp = FormatNumber(Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_PACK")) / Convert.ToDouble(dr("ITN_STRIP")) / cs * Convert.ToDouble(dr("BDN_LOOSE").ToString), decimalCount)
                             Else
-                                breakqty = FormatNumber(Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_STRIP")) * Convert.ToDouble(dr("BDN_LOOSE").ToString) / cs, decimalCount)
+                                loosemrp = FormatNumber(Convert.ToDouble(dr("ITN_MRP")) / Convert.ToDouble(dr("ITN_STRIP")) * Convert.ToDouble(dr("BDN_LOOSE").ToString) / cs, decimalCount)
                             End If
 
                         Else
-                            breakqty = 0
+                            loosemrp = 0
                         End If
                         Dim total As Decimal = Nothing
                         If vatflag Then
-                            total = Convert.ToDecimal(pricemrp) + Convert.ToDecimal(breakqty) + Convert.ToDouble(dr("BMN_SALETAX"))
+                            total = Convert.ToDecimal(pricemrp) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(dr("BMN_SALETAX"))
                         Else
-                            total = Convert.ToDecimal(pricemrp) + Convert.ToDecimal(breakqty) + Convert.ToDouble(dr("BMN_SALETAX")) - Convert.ToDouble(dr("detdisamt"))
+                            total = Convert.ToDecimal(pricemrp) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(dr("BMN_SALETAX")) - Convert.ToDouble(dr("detdisamt"))
                         End If
                         ' The Amount column shows the row total from the vatflag rule. Example:
                         ' price 36, loose 24, tax 3 and discount 5 give 63 with the flag on and 58
                         ' with it off.
                         sb.AppendLine("<td style='text-align:right;padding-top: .5em; padding-bottom: .5em;'>" & FormatNumber(total, decimalCount) & "</td>")
-                        tot_amount = tot_amount + (Convert.ToDecimal(pricemrp) + Convert.ToDecimal(breakqty) + Convert.ToDouble(dr("BMN_SALETAX"))) - Convert.ToDouble(dr("detdisamt"))
+                        tot_amount = tot_amount + (Convert.ToDecimal(pricemrp) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(dr("BMN_SALETAX"))) - Convert.ToDouble(dr("detdisamt"))
                         sb.AppendLine("</tr>")
-                        totPriceMrp = totPriceMrp + (Convert.ToDecimal(pricemrp) + Convert.ToDecimal(breakqty) + Convert.ToDouble(dr("BMN_SALETAX")) - Convert.ToDouble(dr("detdisamt")))
+                        totPriceMrp = totPriceMrp + (Convert.ToDecimal(pricemrp) + Convert.ToDecimal(loosemrp) + Convert.ToDouble(dr("BMN_SALETAX")) - Convert.ToDouble(dr("detdisamt")))
                         tot_vat = tot_vat + Convert.ToDouble(dr("BMN_SALETAX"))
                         Cess = Cess + Convert.ToDouble(dr("BMN_CESS"))
                         tot_Disc = tot_Disc + Convert.ToDouble(dr("detdisamt"))
