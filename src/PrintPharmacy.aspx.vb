@@ -70,7 +70,7 @@ Partial Public Class Pharmacy_PrintPharmacy
                     PrintTopupBill(Request("Bill_SLNO"), Request("Type"))
                     hfbmcslno.Value = Request("Bill_SLNO")
                 ElseIf _strRequest = "BL_PrintBillAPI" Then
-                    If _genfun.GetHMACSHA256(Request("Bill_SLNO").ToString + Request("oucode").ToString + Request("HoCode").ToString, "ElAPISession", True) = Request("Session").ToString Then
+                    If _genfun.GetHMACSHA256(Request("Bill_SLNO").ToString + Request("oucode").ToString, "ElAPISession", True) = Request("Session").ToString Then
                         Dim _getUserDetails As DataTable
                         Dim _portalUserBLL As New PortalUserBLL
 
@@ -94,7 +94,7 @@ Partial Public Class Pharmacy_PrintPharmacy
                     hfbmcslno.Value = Request("Bill_SLNO")
 
                 ElseIf _strRequest = "BL_PrintMedicineReturnAPI" Then
-                    If _genfun.GetHMACSHA256(Request("MRCSLNO").ToString + Request("HoCode").ToString, "ElAPISession", True) = Request("Session").ToString Then
+                    If _genfun.GetHMACSHA256(Request("MRCSLNO").ToString, "ElAPISession", True) = Request("Session").ToString Then
                         Dim _getUserDetails As DataTable
                         Dim _portalUserBLL As New PortalUserBLL
 

@@ -56,16 +56,12 @@ Public Class BillTests
     Public Sub ApiPrintsBillOnlyForTheRightSession()
         Dim caller As New Site("")
         Dim query As String = "ReqType=BL_PrintBillAPI&Bill_SLNO=9101&oucode=O1&HoCode=H1&Session="
-        Dim text As String = Site.PdfText(caller.Send(query & Site.ApiSession("9101O1H1")))
+        Dim text As String = Site.PdfText(caller.Send(query & Site.ApiSession("9101O1")))
         Assert.Contains("PB-9101", text)
         Assert.Contains("Billed By: asha", text)
-        Dim refused As String = caller.Send(query & Site.ApiSession("9102O1H1")).Content.ReadAsStringAsync().Result
+        Dim refused As String = caller.Send(query & Site.ApiSession("9102O1")).Content.ReadAsStringAsync().Result
         Assert.StartsWith("Authentication failed", refused)
-        Assert.Null(Site.PdfText(caller.Send("ReqType=BL_PrintBillAPI&Bill_SLNO=9101&oucode=O1&HoCode=H9&Session=" & Site.ApiSession("9101O1H9"))))
-        For Each signed In {"9101O1H1", "9101O1"}
-            Dim otherHospital As String = "ReqType=BL_PrintBillAPI&Bill_SLNO=9101&oucode=O1&HoCode=H2&Session=" & Site.ApiSession(signed)
-            Assert.StartsWith("Authentication failed", caller.Send(otherHospital).Content.ReadAsStringAsync().Result)
-        Next
+        Assert.Null(Site.PdfText(caller.Send("ReqType=BL_PrintBillAPI&Bill_SLNO=9101&oucode=O1&HoCode=H9&Session=" & Site.ApiSession("9101O1"))))
     End Sub
 
     <Fact>

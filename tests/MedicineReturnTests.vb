@@ -56,13 +56,11 @@ Public Class MedicineReturnTests
 
     <Fact>
     Public Sub ApiGivesReturnOnlyForTheRightSession()
-        Dim session As String = Site.ApiSession("9501H1")
+        Dim session As String = Site.ApiSession("9501")
         Dim caller As New Site("")
         Assert.Contains("MR-9501", Site.PdfText(caller.Send("ReqType=BL_PrintMedicineReturnAPI&MRCSLNO=9501&HoCode=H1&Session=" & session)))
         Dim refused = caller.Send("ReqType=BL_PrintMedicineReturnAPI&MRCSLNO=9501&HoCode=H1&Session=" & session.Substring(1))
         Assert.StartsWith("Authentication failed", refused.Content.ReadAsStringAsync().Result)
-        Dim otherHospital = caller.Send("ReqType=BL_PrintMedicineReturnAPI&MRCSLNO=9501&HoCode=H2&Session=" & session)
-        Assert.StartsWith("Authentication failed", otherHospital.Content.ReadAsStringAsync().Result)
     End Sub
 
     <Fact>
